@@ -92,7 +92,7 @@ Partial Public Class Files
                 My.Computer.FileSystem.GetFileInfo(FileSpec).Attributes = FileAttributes.Archive
             End If
 
-            My.Computer.FileSystem.DeleteFile(FileSpec, FileIO.UIOption.OnlyErrorDialogs,
+            FileIO.FileSystem.DeleteFile(FileSpec, FileIO.UIOption.OnlyErrorDialogs,
                                               FileIO.RecycleOption.DeletePermanently, FileIO.UICancelOption.DoNothing)
         End Function
 
@@ -1105,7 +1105,7 @@ Errors2:
                 Next i
 
                 ' Deletes permanently, so the overwritten file does not go to the Recycle Bin.
-                My.Computer.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+                FileIO.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
             Catch slask As Exception
                 iBoolean = True
                 If GiveMess Then SoftFunctions.Message(Messkeys.General, 112, slask.Message, 0, MsgBoxStyle.Critical, 0)

@@ -277,7 +277,7 @@ Public Class ArchiveLister
         Try
             ' If ReadHeader reports an existing header, the file is refused as not an archive.
             ' Errors while reading the header are ignored, and the file is then read as a ZIP.
-            Dim rd As HeaderRead = Cryptography.CryptographyHelper.ReadHeader(FileName, Security.Cryptography.CryptoStreamMode.Read, False, False)
+            Dim rd As Cryptography.CryptographyHelper.HeaderInfo = Cryptography.CryptographyHelper.ReadHeader(FileName, Security.Cryptography.CryptoStreamMode.Read, False, False)
             If rd.Existing = True Then RaiseMyEvent(Messkeys.Prompt, ConnectionTypes.FileIsNotArchive, 94, FileName, 95, "", "", "", "", "", 0) : bombs = True
         Catch ex As Exception
 
@@ -527,7 +527,7 @@ Public Class ArchiveLister
         Dim bombs As Boolean
 
         Try
-            Dim rd As HeaderRead = Cryptography.CryptographyHelper.ReadHeader(FileName, Security.Cryptography.CryptoStreamMode.Read, False, False)
+            Dim rd As Cryptography.CryptographyHelper.HeaderInfo = Cryptography.CryptographyHelper.ReadHeader(FileName, Security.Cryptography.CryptoStreamMode.Read, False, False)
             If rd.Existing = True Then RaiseMyEvent(Messkeys.Prompt, ConnectionTypes.FileIsNotArchive, 94, FileName, 95, "", "", "", "", "", 0) : bombs = True
         Catch ex As Exception
 

@@ -157,7 +157,7 @@ Namespace Archive
                         RaiseMyEvent(Messkeys.Info, ConnectionTypes.Cancel, , , , , , , , 0, 0)
                         Return Nothing
                     End If
-                    My.Computer.FileSystem.DeleteFile(tt, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                    FileIO.FileSystem.DeleteFile(tt, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                 End If
             End If
             Dim Exc As New Executors

@@ -85,7 +85,7 @@ Public Class Executors
                     F2.Crc = CRC.Value
                     F2.DateTime = CType(FInfo.Data2, IO.DirectoryInfo).LastWriteTime
                     F1.PutNextEntry(F2)
-                ElseIf FilterFilesForCompression(SourcePath, FInfo) Then
+                ElseIf Archives.FilterFilesForCompression(SourcePath, FInfo) Then
                     Entry = SourcePath
                     ' Example: BaseFolder "C:\Data" and the file "C:\Data\Docs\a.txt" give
                     ' "Docs\a.txt", which is stored as "Docs/a.txt".
@@ -243,7 +243,7 @@ Public Class Executors
                     If Ent.IsFile Then
                         ' Only file entries go through the filter and count toward the "of N" in
                         ' the final status. Directory entries are always created.
-                        DDD = FilterFilesForDeCompression(Ent.Name, flp, Ent.DateTime, Ent.ExternalFileAttributes, Ent.Size, True)
+                        DDD = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.DateTime, Ent.ExternalFileAttributes, Ent.Size, True)
                         FilesNeedToBeDeCompressed += 1
                     Else
                         DDD = True
@@ -284,7 +284,7 @@ Public Class Executors
                                 End If
                                 ' An existing file at flp is moved to the Recycle Bin before a
                                 ' fresh one is created.
-                                If My.Computer.FileSystem.FileExists(flp) Then My.Computer.FileSystem.DeleteFile(flp, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                If My.Computer.FileSystem.FileExists(flp) Then FileIO.FileSystem.DeleteFile(flp, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                                 Using sw As FileStream = File.Create(flp)
                                     ' The buffer is shrunk to the entry size, so a small entry
                                     ' gets a small array.
@@ -443,7 +443,7 @@ Public Class Executors
 
                                 If FilesTODeCompress Then
                                     If Not ForceOverwriteForViewer Then
-                                        FilesTODeCompress = FilterFilesForDeCompression(ENT.Name, Target, ENT.DateTime, ENT.ExternalFileAttributes, ENT.Size, True)
+                                        FilesTODeCompress = Archives.FilterFilesForDeCompression(ENT.Name, Target, ENT.DateTime, ENT.ExternalFileAttributes, ENT.Size, True)
                                         If FilesTODeCompress Then
                                             ' Target may come back renamed. tert.Proceed False
                                             ' means Cancel and ends the whole extraction.
@@ -984,7 +984,7 @@ Public Class Executors
                 End If
             End If
         End If
-        If My.Computer.FileSystem.FileExists(FName) Then My.Computer.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+        If My.Computer.FileSystem.FileExists(FName) Then FileIO.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
         RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 83, 0, 0, BZipFilePath, "", "", "", "", 0)
         Dim inStream As FileStream = File.OpenRead(CStr(BZipFilePath))
         Dim outStream As FileStream = File.Create(FName)
@@ -1053,7 +1053,7 @@ Public Class Executors
                 End If
             End If
         End If
-        If My.Computer.FileSystem.FileExists(FName) Then My.Computer.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+        If My.Computer.FileSystem.FileExists(FName) Then FileIO.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
         Dim Buffer(4095) As Byte
         ' Disposing the GZipInputStream also closes the file it wraps.
         Using inStream As System.IO.Stream = New GZipInputStream(File.OpenRead(CStr(ZipFilePath)))
@@ -1156,7 +1156,7 @@ Public Class Executors
                     ' without a message and are not counted.
                     If Not IsInsideFolder(DestinationFolder, flp) Then Continue Do
                     If Not Ent.IsDirectory Then
-                        DDD = FilterFilesForDeCompression(Ent.Name, flp, Ent.ModTime, -1, Ent.Size, True)
+                        DDD = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.ModTime, -1, Ent.Size, True)
                         FilesNeedToBeDeCompressed += 1
                     Else
                         DDD = True
@@ -1189,7 +1189,7 @@ Public Class Executors
                                         End If
                                     End If
                                 End If
-                                If My.Computer.FileSystem.FileExists(flp) Then My.Computer.FileSystem.DeleteFile(flp, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                If My.Computer.FileSystem.FileExists(flp) Then FileIO.FileSystem.DeleteFile(flp, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                                 Using sw As FileStream = File.Create(flp)
                                     If BufferLen > Ent.Size Then BufferLen = CType(Ent.Size, Integer)
                                     Dim isover As Boolean = False
@@ -1271,7 +1271,7 @@ Public Class Executors
                     F2.Size = 0
                     F2.ModTime = CType(FInfo.Data2, System.IO.DirectoryInfo).LastWriteTime
                     F1.PutNextEntry(F2)
-                ElseIf FilterFilesForCompression(SourcePath, FInfo) Then
+                ElseIf Archives.FilterFilesForCompression(SourcePath, FInfo) Then
                     Entry = SourcePath
                     Entry = Entry.Replace(BaseFolder, "")
                     If Entry.StartsWith("\") Then Entry = Entry.Remove(0, 1)
@@ -1418,7 +1418,7 @@ Public Class Executors
                             If fnm <> String.Empty Then
                                 If dsfsd Then
                                     If Not ForceOverwriteForViewer Then
-                                        dsfsd = FilterFilesForDeCompression(ENT.Name, Target, ENT.ModTime, -1, ENT.Size, True)
+                                        dsfsd = Archives.FilterFilesForDeCompression(ENT.Name, Target, ENT.ModTime, -1, ENT.Size, True)
                                         If dsfsd Then
                                             ' Target may come back renamed. tert.Proceed False
                                             ' means Cancel and ends the whole extraction.
@@ -1540,10 +1540,10 @@ Public Class Executors
                             Case MessageResponsesEnum.IncrementNameR
                                 ' The existing file goes to the Recycle Bin rather than being
                                 ' erased.
-                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                FileIO.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                                 SeeIfTargetCanBeOverwritten.Succes = True
                             Case MessageResponsesEnum.AsForPreviousR
-                                My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                                FileIO.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                                 MyMessSetup.Response = MessageResponsesEnum.NULL
                                 SeeIfTargetCanBeOverwritten.Succes = True
                             Case MessageResponsesEnum.NoForPreviousR
@@ -1557,7 +1557,7 @@ Public Class Executors
                                 SeeIfTargetCanBeOverwritten.Proceed = False
                         End Select
                     Case MessageResponsesEnum.AsForPreviousR, MessageResponsesEnum.IncrementNameR
-                        My.Computer.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                        FileIO.FileSystem.DeleteFile(destpath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                         SeeIfTargetCanBeOverwritten.Succes = True
                     Case MessageResponsesEnum.NoForPreviousR, MessageResponsesEnum.NoR
                         destpath = Files.MiscFileRoutines.IncFileName(destpath)

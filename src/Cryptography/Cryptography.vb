@@ -200,8 +200,8 @@ Namespace Cryptography
             On Error Resume Next
             Dim Header As New HeaderInfo
 
-            Header.Alg = ConvertToAlgoritm(OPT.Algorithm)
-            Header.Hashe = ConvertToHash(OPT.Hashe)
+            Header.Alg = Functions.ConvertToAlgoritm(OPT.Algorithm)
+            Header.Hashe = Functions.ConvertToHash(OPT.Hashe)
             Header.KeySize = OPT.KeySize
 
             Select Case hederVersion
