@@ -397,7 +397,7 @@ Public Class Explorer
             ' True. On False, its Erroro text is shown instead.
             If Drives.OneDriveInfo(key) Then
                 inform = IO.Path.GetPathRoot(key) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & _
-              Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, Mathematic.CurrencyMethoda.Ecclesiastic, True) & " of " & Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, Mathematic.CurrencyMethoda.Ecclesiastic, True) & " total"
+              Helper.CurrencyToString(False, Drives.DRW.FreeSizeB, Helper.CurrencyMethoda.Auto, True) & " of " & Helper.CurrencyToString(False, Drives.DRW.TotalSizeB, Helper.CurrencyMethoda.Auto, True) & " total"
             Else
                 inform = IO.Path.GetPathRoot(key) & " " & Drives.DRW.Erroro
 
@@ -419,7 +419,7 @@ Public Class Explorer
                     Case Else
                         If Drives.OneDriveInfo(key) Then
                             inform = IO.Path.GetPathRoot(key) & " Total " & explorerBrowser.Items.Count & " object(s) Free: " & _
-                              Mathematic.CurrencyToString(False, Drives.DRW.FreeSizeB, Mathematic.CurrencyMethoda.Ecclesiastic, True) & " of " & Mathematic.CurrencyToString(False, Drives.DRW.TotalSizeB, Mathematic.CurrencyMethoda.Ecclesiastic, True) & " total"
+                              Helper.CurrencyToString(False, Drives.DRW.FreeSizeB, Helper.CurrencyMethoda.Auto, True) & " of " & Helper.CurrencyToString(False, Drives.DRW.TotalSizeB, Helper.CurrencyMethoda.Auto, True) & " total"
                         Else
                             inform = IO.Path.GetPathRoot(key) & " " & Drives.DRW.Erroro
                         End If

@@ -231,7 +231,7 @@ Public Class FTPServer
                         Long.TryParse(match.Groups("size").Value, size)
 
 
-                        CurrencyString = CurrencyToString(False, size, CurrencyMethoda.SHORT_STRING, True)
+                        CurrencyString = CurrencyToString(False, size, CurrencyMethoda.Auto, True)
 
 
                         file.Data1 = size

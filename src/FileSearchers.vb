@@ -15,6 +15,9 @@ Imports PRIBENIXCommon
 ''' </summary>
 Public Class FileSearchers
 
+    ' The "With Helper" blocks below take the shared members of GaltaRel.Helper through this.
+    Private Shared ReadOnly Helper As Helper
+
 #Region "Public DLL's and constants"
     ' ===========
     ' Declare variables used in function calls.

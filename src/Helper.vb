@@ -232,15 +232,15 @@ Public Class Helper
     ''' </summary>
     Protected Friend Shared Sub RaiseMyEvent(ByVal HpId As PRIBENIXCommon.Helper.Messkeys, _
                                              ByVal ID As PRIBENIXCommon.Helper.ConnectionTypes, _
-                                             ByVal SIData1 As Object, _
-                                             ByVal SIData2 As Object, _
-                                             ByVal SIData3 As Object, _
-                                             ByVal SIData1Plus As String, _
-                                             ByVal SIData2Plus As String, _
-                                             ByVal SIData3Plus As String, _
-                                             ByVal PlainText As String, _
-                                             ByRef AddData As Object, _
-                                             ByRef AddData2 As Object)
+                                             Optional ByVal SIData1 As Object = 0, _
+                                             Optional ByVal SIData2 As Object = 0, _
+                                             Optional ByVal SIData3 As Object = 0, _
+                                             Optional ByVal SIData1Plus As String = "", _
+                                             Optional ByVal SIData2Plus As String = "", _
+                                             Optional ByVal SIData3Plus As String = "", _
+                                             Optional ByVal PlainText As String = "", _
+                                             Optional ByRef AddData As Object = 0, _
+                                             Optional ByRef AddData2 As Object = 0)
 
         On Error Resume Next
 

@@ -2,7 +2,7 @@ Option Compare Text
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Drawing
-Imports SPBCommon
+Imports PRIBENIXCommon
 
 Module Declarations
 	Public Tempstring As String
@@ -97,7 +97,7 @@ Public Class TextProcs
 		Dim frmTemp As Graphics
 		lblTemp.Text = SomeText
 		frmTemp = lblTemp.CreateGraphics
-		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, SPBCommon.Options.SoftFont)
+		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, PRIBENIXCommon.Options.SoftFont)
 		lblTemp.Dispose()
 		lblTemp = Nothing
 		Return SizeOfString.Height
@@ -108,7 +108,7 @@ Public Class TextProcs
 		Dim frmTemp As Graphics
 		lblTemp.Text = SomeText
 		frmTemp = lblTemp.CreateGraphics
-		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, SPBCommon.Options.SoftFont)
+		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, PRIBENIXCommon.Options.SoftFont)
 		' Never below CurrentMaxLenght: a width of 120.6 with a max of 100 gives 121.
 		Dim Lenght As Integer = CInt(Math.Max(SizeOfString.Width, CSng(CurrentMaxLenght)))
 		lblTemp.Dispose()

@@ -1,6 +1,6 @@
 Option Compare Text
 
-Imports SPBCommon
+Imports PRIBENIXCommon
 
 Imports ICSharpCode.SharpZipLib
 Imports System.Drawing
@@ -410,8 +410,8 @@ Public Class ArchiveLister
                     ' Columns after the name are type, size, compressed size, date, encrypted
                     ' flag, and a key that starts with "B" for files. Folder rows fill the same
                     ' six columns with blanks and a key that starts with "A".
-                    sLVI.SubItems.Add(Mathematic.CurrencyToString(False, FItem.Size, Mathematic.CurrencyMethoda.AutoUnit, True))
-                    sLVI.SubItems.Add(Mathematic.CurrencyToString(False, FItem.CompressedSize, Mathematic.CurrencyMethoda.AutoUnit, True))
+                    sLVI.SubItems.Add(Helper.CurrencyToString(False, FItem.Size, Helper.CurrencyMethoda.Auto, True))
+                    sLVI.SubItems.Add(Helper.CurrencyToString(False, FItem.CompressedSize, Helper.CurrencyMethoda.Auto, True))
 
                     sLVI.SubItems.Add(FItem.DateTime.ToString)
                     sLVI.SubItems.Add(FItem.IsCrypted)
@@ -605,8 +605,8 @@ Public Class ArchiveLister
                     sLVI.ImageIndex = LoopSIcon.iIcon
                     sLVI.SubItems.Add(LoopSIcon.szTypeName)
 
-                    sLVI.SubItems.Add(Mathematic.CurrencyToString(False, FItem.TarHeader.Size, Mathematic.CurrencyMethoda.AutoUnit, True))
-                    sLVI.SubItems.Add(Mathematic.CurrencyToString(False, FItem.Size, Mathematic.CurrencyMethoda.AutoUnit, True))
+                    sLVI.SubItems.Add(Helper.CurrencyToString(False, FItem.TarHeader.Size, Helper.CurrencyMethoda.Auto, True))
+                    sLVI.SubItems.Add(Helper.CurrencyToString(False, FItem.Size, Helper.CurrencyMethoda.Auto, True))
 
                     sLVI.SubItems.Add(FItem.ModTime.ToString)
                     ' TAR entries carry no encryption, so this column is always False.

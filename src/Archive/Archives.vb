@@ -281,15 +281,15 @@ Namespace Archive
                             Return False
                         End If
                     Case "KB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KiloBytes) > OPT.SizeSmallerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KB) > OPT.SizeSmallerDataCM Then
                             Return False
                         End If
                     Case "MB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MegaBytes) > OPT.SizeSmallerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MB) > OPT.SizeSmallerDataCM Then
                             Return False
                         End If
                     Case "GB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GigaBytes) > OPT.SizeSmallerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GB) > OPT.SizeSmallerDataCM Then
                             Return False
                         End If
                 End Select
@@ -301,15 +301,15 @@ Namespace Archive
                             Return False
                         End If
                     Case "KB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KiloBytes) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KB) > OPT.SizeLargerDataCM Then
                             Return False
                         End If
                     Case "MB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MegaBytes) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MB) > OPT.SizeLargerDataCM Then
                             Return False
                         End If
                     Case "GB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GigaBytes) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GB) > OPT.SizeLargerDataCM Then
                             Return False
                         End If
                 End Select

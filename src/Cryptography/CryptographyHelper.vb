@@ -204,14 +204,14 @@ Namespace Cryptography
             On Error Resume Next
             If Tryb = CryptoStreamMode.Write Then
                 If vHeader.Existing Then
-                    If GiveInfo Then Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Info, 84, FilePath, 0, "", "", "", "", 0, 0)
-                    If GiveMessage Then Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.MessageBox, 84, FilePath, 0, "", "", "", "", 0, 0)
+                    If GiveInfo Then Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Info, 84, FilePath, 0, "", "", "", "", 0, 0)
+                    If GiveMessage Then Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.MessageBox, 84, FilePath, 0, "", "", "", "", 0, 0)
                     Return False
                 End If
             Else
                 If Not vHeader.Existing Then
-                    If GiveInfo Then Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Info, 85, FilePath, 0, "", "", "", "", 0, 0)
-                    If GiveMessage Then Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.MessageBox, 85, FilePath, 0, "", "", "", "", 0, 0)
+                    If GiveInfo Then Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Info, 85, FilePath, 0, "", "", "", "", 0, 0)
+                    If GiveMessage Then Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.MessageBox, 85, FilePath, 0, "", "", "", "", 0, 0)
                     Return False
                 End If
             End If

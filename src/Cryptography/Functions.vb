@@ -41,7 +41,7 @@ Namespace Cryptography
 
             Catch ex As Exception
                 Blad = True
-                Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Error, 75, ex.Message, 0, "", "", "", "", 0, 0)
+                Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Error, 75, ex.Message, 0, "", "", "", "", 0, 0)
             Finally
                 FileStr.Close() : FileStr.Dispose()
                 If Not Blad Then ReturnString = BitConverter.ToString(ReturnBytes).Replace("-", "").ToLower()
@@ -184,7 +184,7 @@ Namespace Cryptography
         ''' <param name="Hashe">Hash ktory zwróci</param>
         ''' <remarks></remarks>
         Public Shared Function GetTextHash(ByVal TextToGetFrom As String, ByVal Algorithm As CryptographyHelper.AlgorithmEnums, ByVal Hashe As CryptographyHelper.HASHEnums) As String
-            If Hashe = HASHEnums.CRC32 Then Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Info, SoftFunctions.SI(Helper.Messkeys.Errors, 29S), 83, 0, "", "", "", "", 0, 0) : Return ""
+            If Hashe = HASHEnums.CRC32 Then Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Info, SoftFunctions.SI(PRIBENIXCommon.Helper.Messkeys.Errors, 29S), 83, 0, "", "", "", "", 0, 0) : Return ""
 
             Dim ReturnBytes() As Byte = Nothing, Blad As Boolean = False, ReturnString As String = ""
             Dim re() As Char = TextToGetFrom.ToCharArray()
@@ -197,7 +197,7 @@ Namespace Cryptography
             Dim ByteText() As Byte = Text.Encoding.UTF8.GetBytes(TextToGetFrom)
 
             Try
-                Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Status, 82, 0, 0, "", "", "", "", 0, 0)
+                Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Status, 82, 0, 0, "", "", "", "", 0, 0)
                 Select Case Hashe
                     Case HASHEnums.SHA512
                         Dim Hash As New System.Security.Cryptography.SHA512Managed
@@ -218,7 +218,7 @@ Namespace Cryptography
 
             Catch ex As Exception
                 Blad = True
-                Helper.RaiseMyEvent(Helper.Messkeys.Cryptography, Helper.ConnectionTypes.Error, 75, ex.Message, 0, "", "", "", "", 0, 0)
+                Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Error, 75, ex.Message, 0, "", "", "", "", 0, 0)
             Finally
                 If Not Blad Then ReturnString = BitConverter.ToString(ReturnBytes).Replace("-", "").ToLower()
             End Try
