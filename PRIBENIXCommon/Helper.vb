@@ -1,9 +1,10 @@
 ''' <summary>
 ''' Sections of the program's texts and kinds of the messages a job reports through
 ''' GaltaRel.Helper.Connection. Callers also pass raw numbers: 12 for Folder, 1 for General and,
-''' as a connection type, 1 for Status.
+''' as a connection type, 1 for Status. A module, so files that import PRIBENIXCommon name the
+''' enums unqualified.
 ''' </summary>
-Public NotInheritable Class Helper
+Public Module Helper
 
     ''' <summary>
     ''' Section of the program's texts (SoftFunctions.SI) a message comes from.
@@ -93,4 +94,4 @@ Public NotInheritable Class Helper
         toplabel
     End Enum
 
-End Class
+End Module
