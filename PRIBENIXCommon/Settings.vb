@@ -8,8 +8,6 @@ Public NotInheritable Class Options
     Public Shared SoftFont As Font = Control.DefaultFont
     ''' <summary>Extensions (".psd.svg", searched with InStr) whose thumbnails are drawn square.</summary>
     Public Shared RenderedThumbnails As String = ""
-    ''' <summary>Scratch text for a routine's work in progress.</summary>
-    Public Shared Tempstring As String
 End Class
 
 Public NotInheritable Class DataRoutines
