@@ -1298,16 +1298,16 @@ Public Class FileSearchers
         For i = 1 To col.Count - 1
             ' assume the next one is best
             Obj = col.Item(i)
-            vCompare = CallByName(Obj, psSortPropertyName, VbGet)
+            vCompare = If(psSortPropertyName = "", Obj, CallByName(Obj, psSortPropertyName, VbGet))
             jBest = i
             For j = i + 1 To col.Count
                 ' loop through the rest to find the lowest/highest one
                 Obj = col.Item(j)
-                vValue = CallByName(Obj, psSortPropertyName, VbGet)
+                vValue = If(psSortPropertyName = "", Obj, CallByName(Obj, psSortPropertyName, VbGet))
                 If (pbAscending) Then
-                    blnmove = CInt(vValue) < CInt(vCompare)
+                    blnmove = If(psSortPropertyName = "", vValue < vCompare, CInt(vValue) < CInt(vCompare))
                 Else
-                    blnmove = CInt(vValue) > CInt(vCompare)
+                    blnmove = If(psSortPropertyName = "", vValue > vCompare, CInt(vValue) > CInt(vCompare))
                 End If
                 If (blnmove) Then
                     vCompare = vValue
@@ -1382,7 +1382,7 @@ Public Class FileSearchers
                     fs.FindFiles()
 
                     If Helper.cFoldersCol.Count = 0 Then Return ""
-                    fs.Init("*.*", CStr(Helper.cFoldersCol.Item(0)), True, EFileFinderOutputStyle.FillFoldersOnlyCollection, False, False)
+                    fs.Init("*.*", CStr(Helper.cFoldersCol.Item(1)), True, EFileFinderOutputStyle.FillFoldersOnlyCollection, False, False)
                     fs.FindFiles()
                 End If
                 fs = Nothing

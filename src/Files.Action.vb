@@ -486,7 +486,7 @@ Ender:
                     oLink.Description = Info.FileDescription
                 End If
                 If IconNumber > -1 Then
-                    oLink.IconLocation = ", " & IconNumber
+                    oLink.IconLocation = IconFile & ", " & IconNumber
                 ElseIf IconFile > "" Then
                     oLink.IconLocation = IconFile
                 Else
@@ -700,7 +700,7 @@ Ender:
             If SegSize >= FileLen Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Warning, 34, 33, 0, "", "", "", "", 0, 0) : Exit Sub
 
             'Calculate segments
-            tl = CType(FileLen / SegSize, Integer) + 1
+            tl = CType(Math.Ceiling(FileLen / SegSize), Integer)
             'Calculate read file segments (typical 1 MB)
             Segments = 1048576
             ' The read buffer is the smaller of 1 MB and SegSize.
@@ -732,7 +732,7 @@ Ender:
                     Do
                         ' FsegSize counts the bytes in the current part and is checked against
                         ' SegSize.
-                        BufferSegment = ReadFileFstream.Read(bReadStream, 0, bReadStream.Length) : FsegSize += BufferSegment
+                        BufferSegment = ReadFileFstream.Read(bReadStream, 0, CInt(Math.Min(bReadStream.Length, SegSize - FsegSize))) : FsegSize += BufferSegment
                         If BufferSegment > 0 Then WriteFstream.Write(bReadStream, 0, BufferSegment)
                         ' Check if segment is completed
                         If FsegSize >= SegSize Then Exit Do
@@ -1076,7 +1076,7 @@ Errors2:
                             Do
                                 vLen = fsWrite.Read(bReadStream, 0, bReadStream.Length)
                                 Array.Clear(bReadStream, 0, bReadStream.Length)
-                                If vLen > 0 Then bw.Write(bReadStream, 0, vLen) Else Exit Do
+                                If vLen > 0 Then fsWrite.Seek(-vLen, SeekOrigin.Current) : bw.Write(bReadStream, 0, vLen) Else Exit Do
                                 SoftFunctions.EventDo()
                                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, proceedings, fsWrite.Length, 0, "", "", "", "", 0, 0)
                                 If ScanResponse = ScanFilesResponse.Aborted Then Exit For
@@ -1090,7 +1090,7 @@ Errors2:
                                 For j As Integer = 0 To bReadStream.Length - 1 Step 1 ' Randomise Bytes
                                     bReadStream(j) = CByte(rnd.Next(0, 255))
                                 Next j
-                                If vLen > 0 Then bw.Write(bReadStream, 0, vLen) Else Exit Do
+                                If vLen > 0 Then fsWrite.Seek(-vLen, SeekOrigin.Current) : bw.Write(bReadStream, 0, vLen) Else Exit Do
                                 SoftFunctions.EventDo()
                                 proceedings = Mathematic.PercentOfCurr(fsWrite.Position + (fsWrite.Length * (i - 1)), fsWrite.Length * 2)
                                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, proceedings, fsWrite.Length, 0, "", "", "", "", 0, 0)

@@ -245,7 +245,7 @@ Partial Public Class Files
                     FII.SizeStrGB = CurrencyToString(False, FII.Size, CurrencyMethoda.GB, False)
                     FII.Version = FileVersionInfo.GetVersionInfo(GivenPath).FileVersion
                     If FII.Version > "" Then
-                        FII.VersionProd = CStr(FII.Version = FileVersionInfo.GetVersionInfo(GivenPath).ProductVersion)
+                        FII.VersionProd = FileVersionInfo.GetVersionInfo(GivenPath).ProductVersion
                     Else
                         FII.VersionProd = ""
                     End If
