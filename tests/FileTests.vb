@@ -158,14 +158,10 @@ Public Class FileTests
             Assert.Equal({Zip, "dir\f.txt"}, {S.MainPath, S.BasePath})
             Assert.True(S.IsFromWithinArchive)
             Assert.True(Files.Info.ValidatePath(T.Path))
+            Dim Valid As Boolean = True
+            Assert.Equal(1, Run(Sub() Valid = Files.Info.ValidatePath(T.Path & vbNullChar)))
+            Assert.False(Valid)
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub SafetyChecksAskBeforeASystemItem()
-        Dim Refused As Boolean
-        Assert.Equal(1, Run(Sub() Refused = Files.Info.NoSystemFile(IO.FileAttributes.System), "No"))
-        Assert.True(Refused)
     End Sub
 
     <Fact>
@@ -253,6 +249,111 @@ Public Class FileTests
             Run(Sub() Call New Files.Action().SplitFile(Src, SegSize, T.Path))
             Assert.Equal(Sizes, String.Join(" ", IO.Directory.GetFiles(T.Path, "d.bin.0*").OrderBy(Function(F) F).Select(Function(F) New IO.FileInfo(F).Length)))
             If Sizes = "" Then Assert.Contains("Warning:34", Seen)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("r.txt", "", "r.txt")>
+    <InlineData("r.txt", "r.txt", "r 2.txt")>
+    <InlineData("r.txt", "r.txt|r 2.txt", "r 3.txt")>
+    <InlineData("New", "New/", "New (2)")>
+    <InlineData("New", "New/|New (2)/", "New (3)")>
+    Public Sub IncrementedNameIsTheFirstFreeOne(ByVal Name As String, ByVal Existing As String, ByVal Expected As String)
+        Using T As New TempFolder
+            For Each E As String In Existing.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
+                If E.EndsWith("/") Then IO.Directory.CreateDirectory(T.File(E)) Else T.File(E, "")
+            Next
+            Dim Result As String = If(Name.Contains("."), Files.MiscFileRoutines.IncFileName(T.File(Name)), Files.MiscFileRoutines.IncDirName(T.File(Name)))
+            Assert.Equal(T.File(Expected), Result)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("a/b/c.txt", True, "|a/b/|c.txt")>
+    <InlineData("a/b/c.txt", False, "|a|b||c.txt")>
+    <InlineData("c.txt", True, "||c.txt")>
+    <InlineData("c.txt", False, "|c.txt")>
+    Public Sub ParsePathSplitsRootFoldersAndName(ByVal P As String, ByVal ThreeWay As Boolean, ByVal Parts As String)
+        Assert.Equal(Parts, String.Join("|", Files.MiscFileRoutines.ParsePath(P, ThreeWay).Cast(Of String)))
+    End Sub
+
+    <Theory>
+    <InlineData("a", "a\", "a/", "a")>
+    <InlineData("a\", "a\", "a\/", "a")>
+    <InlineData("a/", "a/\", "a/", "a")>
+    Public Sub SlashesAreAddedAndRemovedOnce(ByVal P As String, ByVal Slash As String, ByVal Web As String, ByVal Removed As String)
+        Assert.Equal({Slash, Web, Removed}, {Files.MiscFileRoutines.AddSlash(P), Files.MiscFileRoutines.AddSlashWeb(P), Files.MiscFileRoutines.RemoveSlash(P)})
+    End Sub
+
+    <Theory>
+    <InlineData("WINDOWS/system32", "No", True)>
+    <InlineData("Windows", "Yes", False)>
+    <InlineData("Docs", "No", False)>
+    Public Sub NoWinFoldAsksOnlyInsideTheWindowsFolder(ByVal Folder As String, ByVal Button As String, ByVal Refused As Boolean)
+        Using T As New TempFolder
+            Environment.SetEnvironmentVariable("windir", T.File("windows"))
+            Try
+                Dim P As String = T.File(Folder), Result As Boolean
+                Assert.Equal(If(Folder = "Docs", 0, 1), Run(Sub() Result = Files.Info.NoWinFold(P), Button))
+                Assert.Equal(Refused, Result)
+            Finally
+                Environment.SetEnvironmentVariable("windir", Nothing)
+            End Try
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(IO.FileAttributes.System Or IO.FileAttributes.Hidden, "No", True, 1)>
+    <InlineData(IO.FileAttributes.System, "Yes", False, 1)>
+    <InlineData(IO.FileAttributes.Hidden, "No", False, 0)>
+    Public Sub NoSystemFileAsksOnlyForSystemItems(ByVal Attr As IO.FileAttributes, ByVal Button As String, ByVal Refused As Boolean, ByVal Asked As Integer)
+        Dim Result As Boolean
+        Assert.Equal(Asked, Run(Sub() Result = Files.Info.NoSystemFile(Attr), Button))
+        Assert.Equal(Refused, Result)
+    End Sub
+
+    <Fact>
+    Public Sub DriveChecksLeaveAFolderBelowTheRoot()
+        Using T As New TempFolder
+            Dim Result As Boolean = True
+            Assert.Equal(0, Run(Sub() Result = Files.Info.NoEntireDrive(T.Path) Or Files.Info.NoEntireSystem(T.Path) Or Files.Info.NoSystemFile(T.Path)))
+            Assert.False(Result)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(0, 8)>
+    <InlineData(4, 5)>
+    <InlineData(6, 8)>
+    Public Sub CollectionFileSizesStopsOnceEnough(ByVal Enough As Long, ByVal Total As Long)
+        Using T As New TempFolder
+            Files.Search.FeedFilesToCollectionFromArray({T.File("a", "12345"), T.File("missing"), T.File("b", "123")})
+            Assert.Equal(Total, Files.Info.CollectionFileSizes(Enough))
+            cFilesCol.Clear()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SortCollectionOrdersByANamedPropertyWithKeys()
+        Dim C As New Collection From {"bb", "a", "ccc"}
+        Call New FileSearchers().SortCollection(C, "Length", False, "ToUpper")
+        Assert.Equal({"ccc", "bb", "a"}, C.Cast(Of String))
+        Assert.Equal("ccc", C("CCC"))
+    End Sub
+
+    <Theory>
+    <InlineData("a", FileSearchers.Directions.p_previous, True, "")>
+    <InlineData("c", FileSearchers.Directions.p_next, True, "")>
+    <InlineData("x", FileSearchers.Directions.p_next, True, "a")>
+    <InlineData("a", FileSearchers.Directions.p_current, True, "")>
+    <InlineData("a/", FileSearchers.Directions.p_next, False, "b/")>
+    Public Sub SearchNextPrevStopsAtTheEnds(ByVal From As String, ByVal Direction As FileSearchers.Directions, ByVal FilesOnly As Boolean, ByVal Expected As String)
+        Using T As New TempFolder
+            For Each N As String In {"a", "b", "c"}
+                If FilesOnly Then T.File(N, "") Else IO.Directory.CreateDirectory(T.File(N))
+            Next
+            Dim Found As String = New FileSearchers().SearchNextPrev(T.File(From.TrimEnd("/"c)), Direction, SortOrder.Ascending, FilesOnly, False)
+            Assert.Equal(If(Expected = "", "", T.File(Expected.TrimEnd("/"c))), Found)
         End Using
     End Sub
 End Class
