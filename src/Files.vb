@@ -424,7 +424,7 @@ Errors:
             On Error Resume Next
             Tempstring = Strings.Right(ifPath, 5)
             Select Case LCase(Path.GetExtension(ifPath))
-                Case ".zip", ".cab", ".rar", ".tar", ".bz", ".tib", ".gz", ".bzip", ".bzip2", ".gzip"
+                Case ".zip", ".cab", ".rar", ".tar", ".bz", ".tib", ".gz", ".bzip", ".bzip2", ".gzip", ".bz2", ".jar", ".war", ".epub"
                     Return True
                 Case Else
                     Return False

@@ -297,19 +297,19 @@ Namespace Archive
             If OPT.SizeLargerUseCM Then
                 Select Case OPT.SizeLargerTypeCM
                     Case "Bytes"
-                        If finfo.Length > OPT.SizeLargerDataCM Then
+                        If finfo.Length < OPT.SizeLargerDataCM Then
                             Return False
                         End If
                     Case "KB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KB) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.KB) < OPT.SizeLargerDataCM Then
                             Return False
                         End If
                     Case "MB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MB) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.MB) < OPT.SizeLargerDataCM Then
                             Return False
                         End If
                     Case "GB"
-                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GB) > OPT.SizeLargerDataCM Then
+                        If PRIBENIXCommon.Mathematic.ConvertBytes(finfo.Length, , CurrencyMethoda.GB) < OPT.SizeLargerDataCM Then
                             Return False
                         End If
                 End Select
@@ -414,19 +414,19 @@ Namespace Archive
             If OPT.SizeLargerUseDE Then
                 Select Case OPT.SizeLargerTypeDE
                     Case "Bytes"
-                        If vSize > OPT.SizeLargerDataDE Then
+                        If vSize < OPT.SizeLargerDataDE Then
                             If FeedToActionTable Then mResults = 189 : GoTo BB Else Return False
                         End If
                     Case "KB"
-                        If vSize / 1024 > OPT.SizeLargerDataDE Then
+                        If vSize / 1024 < OPT.SizeLargerDataDE Then
                             If FeedToActionTable Then mResults = 189 : GoTo BB Else Return False
                         End If
                     Case "MB"
-                        If vSize / 1024 / 1024 > OPT.SizeLargerDataDE Then
+                        If vSize / 1024 / 1024 < OPT.SizeLargerDataDE Then
                             If FeedToActionTable Then mResults = 189 : GoTo BB Else Return False
                         End If
                     Case "GB"
-                        If vSize / 1024 / 1024 / 1024 > OPT.SizeLargerDataDE Then
+                        If vSize / 1024 / 1024 / 1024 < OPT.SizeLargerDataDE Then
                             If FeedToActionTable Then mResults = 189 : GoTo BB Else Return False
                         End If
 

@@ -288,7 +288,7 @@ Public Class Executors
                                 Using sw As FileStream = File.Create(flp)
                                     ' The buffer is shrunk to the entry size, so a small entry
                                     ' gets a small array.
-                                    If BufferLen > Ent.Size Then BufferLen = CType(Ent.Size, Integer)
+                                    If Ent.Size >= 0 And BufferLen > Ent.Size Then BufferLen = CType(Ent.Size, Integer)
                                     Dim isover As Boolean = False
                                     While (True)
                                         If ScanResponse = ScanFilesResponse.Aborted Then Exit While
@@ -365,6 +365,9 @@ Public Class Executors
                     If IsNothing(ENT3) = True Then
                         Exit Do
                     Else
+                        If ENT3.IsCrypted And Archives.CurrentPassword = "" Then RaiseMyEvent(Messkeys.Message_question, ConnectionTypes.toplabel, 0, 0, 0, "", "", "", "passarch", ZipFilePath, 0)
+                        If Archives.CurrentPassword = "cancel" Then MErrors = True : Exit Do
+                        F1.Password = Archives.CurrentPassword
                         If ENT3.IsFile Then
                             For i = 1 To cFilesCol.Count
                                 ' This size pass matches by substring, while extraction below
@@ -400,6 +403,7 @@ Public Class Executors
         Try
             Using F1 As New ZipInputStream(File.OpenRead(CStr(ZipFilePath)))
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 93, 0, 0, ZipFilePath, "", "", "", "", 0)
+                F1.Password = Archives.CurrentPassword
 
                 Dim ENT As ZipEntry = F1.GetNextEntry
                 ' For each entry the selection is scanned. The first exact match is handled, and
@@ -428,7 +432,7 @@ Public Class Executors
                                     ' Example: BasePath "docs" and entry "docs/sub/a.txt" leave
                                     ' "sub", so the file goes to DestinationFolder\sub\a.txt.
                                     If pth.StartsWith(BasePath) Then pth = pth.Remove(0, BasePath.Length)
-                                    If pth.StartsWith("\") Then pth = pth.Remove(0, 1)
+                                    If pth.StartsWith(Path.DirectorySeparatorChar) Then pth = pth.Remove(0, 1)
                                     Target = System.IO.Path.Combine(System.IO.Path.Combine(DestinationFolder, pth), fnm)
                                 Else
                                     Target = System.IO.Path.Combine(DestinationFolder, fnm)
@@ -467,7 +471,7 @@ Public Class Executors
                                         End If
 
                                         Dim sw As FileStream = File.Create(Target)
-                                        If BufferLen > ENT.Size Then BufferLen = CType(ENT.Size, Integer)
+                                        If ENT.Size >= 0 And BufferLen > ENT.Size Then BufferLen = CType(ENT.Size, Integer)
                                         ExtractedCount += 1
                                         While (True)
                                             If ScanResponse = ScanFilesResponse.Aborted Then Exit While
@@ -774,9 +778,9 @@ Public Class Executors
                                 If DSTSFile Then
                                     If fnm <> String.Empty Then
                                         ZipFileObj.BeginUpdate()
-                                        ' The entry is read in one call into a buffer of its
-                                        ' declared size.
-                                        Dim Buff(ENT.Size - 1) As Byte
+                                        ' The entry is read whole, since a data descriptor leaves
+                                        ' its declared size -1.
+                                        Dim MS As New MemoryStream : ZipFi.CopyTo(MS) : Dim Buff() As Byte = MS.ToArray
                                         Dim SDFDSF As Integer = ZipFi.Read(Buff, 0, Buff.Length)
                                         Dim STRDT As New MemoryDataSource(Buff)
                                         STRDT.GetSource()
@@ -938,8 +942,8 @@ Public Class Executors
     End Sub
     ''' <summary>
     ''' Runs ZipFile.TestArchive with data testing on, stopping at the first error. Problems it
-    ''' finds are reported through ZipTestResults. The return value is False only when an exception
-    ''' is thrown.
+    ''' finds are reported through ZipTestResults. The return value is False when it finds one or
+    ''' when an exception is thrown.
     ''' </summary>
     Public Function TestZipArchive(ByVal ZipFilePath As String) As Boolean
         ArchHelper.LoadArchOpt()
@@ -949,7 +953,7 @@ Public Class Executors
         Dim MErrors As Boolean
 
         Try
-            ZipFileObj.TestArchive(True, TestStrategy.FindFirstError, AddressOf ZipTestResults)
+            MErrors = Not ZipFileObj.TestArchive(True, TestStrategy.FindFirstError, AddressOf ZipTestResults)
         Catch ex As Exception
             MErrors = True
             RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.Message_error, 172, ex.Message, 0, "", "", "", "", "", 0)
@@ -1409,7 +1413,7 @@ Public Class Executors
                                 ' Example: BasePath "docs" and entry "docs/sub/a.txt" leave "sub",
                                 ' so the file goes to DestinationFolder\sub\a.txt.
                                 If pth.StartsWith(BasePath) Then pth = pth.Remove(0, BasePath.Length)
-                                If pth.StartsWith("\") Then pth = pth.Remove(0, 1)
+                                If pth.StartsWith(Path.DirectorySeparatorChar) Then pth = pth.Remove(0, 1)
                                 Target = System.IO.Path.Combine(System.IO.Path.Combine(DestinationFolder, pth), fnm)
                             Else
                                 Target = System.IO.Path.Combine(DestinationFolder, fnm)
@@ -1551,6 +1555,7 @@ Public Class Executors
                                 MyMessSetup.Response = MessageResponsesEnum.NULL
                                 SeeIfTargetCanBeOverwritten.Succes = True
                             Case MessageResponsesEnum.NoR
+                                destpath = Files.MiscFileRoutines.IncFileName(destpath)
                                 SeeIfTargetCanBeOverwritten.Succes = True
                             Case MessageResponsesEnum.Cancel
                                 RaiseMyEvent(Messkeys.Message_error, ConnectionTypes.Message_info, 37, 0, 0, "", "", "", "", 0, 0)
