@@ -781,7 +781,7 @@ Partial Public Class Files
             End If
 
             vReturn.Add(vPaath)
-            s1 = Replace(vpath, vPaath, "")
+            s1 = Replace(vpath, vPaath, "", 1, 1)
             s1 = GetDirectoryName(s1)
             If s1 > "" Then
                 If s1.StartsWith(conZ) Then s1 = s1.Remove(0, 1)
