@@ -868,7 +868,7 @@ Friend Class Executors
 
             temp = fpa2(0) & fpa2(1) & System.IO.Path.GetFileName(FileToEncrypt)
             If RedirectPath > "" Then : temp = RedirectPath : End If
-            If Not OnlyForViewing Then
+            If Not OnlyForViewing Or RedirectPath = "" Then
                 If Tryb = CryptoStreamMode.Write Then
                     If My.Computer.FileSystem.FileExists(temp) Then temp = fpa2(0) & fpa2(1) & System.IO.Path.GetFileNameWithoutExtension(FileToEncrypt) & "_ENCRYPTED" & System.IO.Path.GetExtension(FileToEncrypt)
                     If InStr(temp, "_DECRYPTED", CompareMethod.Text) > 0 Then temp = temp.Replace("_DECRYPTED", "")
@@ -1112,7 +1112,6 @@ Friend Class Executors
 
     Friend Function EncryptFileToArray(ByVal FileToEncrypt As String, ByVal Pass As String, ByRef vHeader As HeaderInfo) As Helper.ActionResults
         Dim ar As New Helper.ActionResults
-        If Not CheckOriginal(vHeader, Pass) Then Return ar
         Dim msTemp As System.IO.FileStream = Nothing
         Dim msFile As System.IO.MemoryStream = Nothing
         Dim csCrypto As System.Security.Cryptography.CryptoStream = Nothing
@@ -1127,10 +1126,30 @@ Friend Class Executors
             Dim byteTemp As Integer
             Dim bytArray(bytBuffer) As Byte
 
-            Dim longPosition As Long = 124
+            Dim longPosition As Long = 0
             msTemp.Position = longPosition
-            ReDim FileByte((CInt(longFileSize - longPosition)))
-            msFile = New System.IO.MemoryStream(FileByte)
+            msFile = New System.IO.MemoryStream()
+            If vHeader.ExpireDate Is Nothing Then vHeader.ExpireDate = "Never"
+            If vHeader.Tag Is Nothing Then vHeader.Tag = SoftName
+            Dim bwh As New System.IO.BinaryWriter(msFile)
+            Dim byteResult As Byte()
+            bwh.Write("IxvonixFileManagerCryptography5")
+            bwh.Write(vHeader.Alg.ToString())
+            bwh.Write(vHeader.Hashe.ToString())
+            bwh.Write(CUInt(vHeader.KeySize))
+            bwh.Write(CUInt(longFileSize))
+            bwh.Write(vHeader.Expire)
+            bwh.Write(vHeader.ExpireDate)
+            bwh.Write(vHeader.Tag)
+            Dim byteTmp = Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5")
+            byteResult = EncryptChunkData(vHeader, Pass, byteTmp)
+            If byteResult Is Nothing Then
+                ar.Succes = False
+                Exit Try
+            End If
+            bwh.Write(CUInt(byteResult.Length))
+            bwh.Write(byteResult)
+            bwh = Nothing
             If longFileSize > 1024 * 1024 Then
                 RaiseMyEvent(Messkeys.Progress, ConnectionTypes.Security, 0, 0, 0, "", "", "", "openprogress")
             End If
@@ -1204,7 +1223,7 @@ Friend Class Executors
             End While
 
 
-            csCrypto.FlushFinalBlock()
+            csCrypto.FlushFinalBlock() : FileByte = msFile.ToArray
             msTemp.Close()
             msFile.Close()
             csCrypto.Close()
@@ -1348,7 +1367,7 @@ Friend Class Executors
                 RaiseMyEvent(Messkeys.Functions, ConnectionTypes.ProgressValue, CInt((CDbl(longPosition) / CDbl(longFileSize)) * 100))
             End While
 
-            csCrypto.FlushFinalBlock()
+            csCrypto.FlushFinalBlock() : Dim DecryptedLength As Long = msFile.Position
             msTemp.Close()
             msFile.Close()
             csCrypto.Close()
@@ -1358,7 +1377,7 @@ Friend Class Executors
             msTemp = Nothing
             msFile = Nothing
             csCrypto = Nothing
-            ReDim Preserve FileByte(longFileSize - 1)
+            ReDim Preserve FileByte(CInt(DecryptedLength) - 1)
 
         Catch cEx As Security.Cryptography.CryptographicException
             ar.Succes = False
