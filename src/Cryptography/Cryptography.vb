@@ -118,7 +118,7 @@ Namespace Cryptography
                     If Result.Succes Then
                         ' EncryptFileToArray leaves its output in the shared FileByte. It is read
                         ' as UTF-8 and cleared so a later call cannot pick it up.
-                        ExitRezults.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
+                        ExitRezults.Succes = True : ExitRezults.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                         FileByte = Nothing
                         Return ExitRezults
                     Else
@@ -177,7 +177,7 @@ Namespace Cryptography
                 Case FileProcessingMethod.FileToText
                     Dim Result As Helper.ActionResults = Exec.DecryptFileToArray(vFile, vPass, Header)
                     If Result.Succes Then
-                        ExitRezults.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
+                        ExitRezults.Succes = True : ExitRezults.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
                         FileByte = Nothing
                         Return ExitRezults
                     Else

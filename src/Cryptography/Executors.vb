@@ -585,7 +585,7 @@ Friend Class Executors
             End While
             csCrypto.FlushFinalBlock()
 
-            msFile.Position = 0
+            msFile.SetLength(msFile.Position) : msFile.Position = 0
             FileByte = msFile.ToArray
             If Tryb = CryptoStreamMode.Read AndAlso NewVHeader.Header = "IxvonixFileManagerCryptography5" Then
                 ReDim Preserve FileByte(NewVHeader.SourceLenght - 1)
