@@ -213,7 +213,7 @@ Public Class Explorer
                     If My.Computer.FileSystem.DirectoryExists(FolPath) Then
                         ' This is a substring test against ".zip.tar", so both ".zip" and ".tar"
                         ' match.
-                        If InStr(".zip.tar", explorerBrowser.SelectedItems(i).Properties.System.FileExtension.Value.ToLower) > 0 Then 'viewing
+                        If explorerBrowser.SelectedItems(i).Properties.System.FileExtension.Value <> "" AndAlso InStr(".zip.tar", explorerBrowser.SelectedItems(i).Properties.System.FileExtension.Value.ToLower) > 0 Then 'viewing
                             RaiseEvent Connection(Connections.CheckMojeStart, explorerBrowser.SelectedItems(i).ParsingName, 0)
                         Else
                             LoadingFilesContents(FolPath)
@@ -480,7 +480,7 @@ Public Class Explorer
                     Dim i As Integer
                     For i = 0 To explorerBrowser.Items.Count - 1
                         If explorerBrowser.SelectedItems.Contains(explorerBrowser.Items(i)) Then
-                            Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.SelectedItems(0).ParsingName)
+                            Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.Items(i).ParsingName)
                             she = ConvertToBSC(shel)
                             Return she
                         End If
@@ -1329,7 +1329,7 @@ DDo:
             ' this loop before the first item.
             If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Sub
 
-            If Folders.IsFolder(explorerBrowser.SelectedItems(i).ParsingName) Then
+            If Not Folders.IsFolder(explorerBrowser.SelectedItems(i).ParsingName) Then
                 RaiseEvent ListFiles(explorerBrowser.SelectedItems(i).ParsingName, False)
             Else
                 RaiseEvent ListFiles(explorerBrowser.SelectedItems(i).ParsingName, True)

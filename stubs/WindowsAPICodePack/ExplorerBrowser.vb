@@ -12,8 +12,9 @@ Namespace Microsoft.WindowsAPICodePack.Shell
             _lv = lv
             _selected = selected
         End Sub
+        ''' <summary>As the shell's selection (SVGIO_SELECTION): the focused item first, then the others.</summary>
         Private Function List() As IList
-            Return If(_selected, CType(_lv.SelectedItems, IList), _lv.Items)
+            Return If(_selected, _lv.SelectedItems.Cast(Of ListViewItem).OrderBy(Function(i) i IsNot _lv.FocusedItem).ToList, CType(_lv.Items, IList))
         End Function
         Public ReadOnly Property Count As Integer
             Get
@@ -30,7 +31,7 @@ Namespace Microsoft.WindowsAPICodePack.Shell
         End Function
         ''' <summary>For the selection, deselects every item.</summary>
         Public Sub Clear()
-            List.Clear()
+            _lv.SelectedItems.Clear()
         End Sub
     End Class
 End Namespace
