@@ -41,6 +41,7 @@ Public Class Folders
                         Dim LL As New GaltaRel.Libraries
                         LL.CreateLibrary()
                         LL = Nothing
+                        Return RaportString
                     Else : Return RaportString
                     End If
                 Else
@@ -327,8 +328,7 @@ Public Class Folders
                 Case 11
                     SpecialFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
                 Case 12
-                    SpecialFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.Templates) & _
-                    "\system32"
+                    SpecialFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.System)
                     'Windows System	
                 Case 13
                     SpecialFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.System)
@@ -709,6 +709,8 @@ Public Class Folders
                     CSLIDToLiteral = "Common Start Menu"
                 Case SystemCommons.CSIDL.INTERNET_CACHE
                     CSLIDToLiteral = "Internet Cache"
+                Case SystemCommons.CSIDL.PROGRAM_FILES
+                    CSLIDToLiteral = "Program Files"
                 Case Else
                     CSLIDToLiteral = "Unknown"
             End Select

@@ -67,12 +67,12 @@ Public Class Libraries
             [Lib] = ShellLibrary.Load(LibName, False)
             TmpList = New ArrayList
             For i = 1 To cFilesCol.Count
-                TmpString = CStr(cFilesCol(i))
+                TmpString = If(TypeOf cFilesCol(i) Is ShellFileInfo, CType(cFilesCol(i), ShellFileInfo).Path, CStr(cFilesCol(i)))
                 ' A file entry is mapped to its parent folder, and TmpList stops the same folder
                 ' from being removed twice when several files share it.
                 If Folders.IsFolder(TmpString) = False Then TmpString = My.Computer.FileSystem.GetParentPath(TmpString)
                 If TmpList.Contains(TmpString) = False Then
-                    UnableDelete = ([Lib].Remove(TmpString) = False)
+                    UnableDelete = UnableDelete Or ([Lib].Remove(TmpString) = False)
                     TmpList.Add(TmpString)
                 End If
             Next
@@ -167,7 +167,7 @@ Public Class Libraries
         ' "\Music.library-ms", these two lines build "library-msMusic.library-ms", so the name
         ' between the markers is "Music".
         LibPath = "library-ms" & vPath.Replace(KnownFolders.Libraries.Path, "")
-        LibPath = LibPath.Replace("\", "")
+        LibPath = LibPath.Replace("\", "").Replace("/", "")
         Return BetweenChars(LibPath, "library-ms", ".library-ms")
 
     End Function
