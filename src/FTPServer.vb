@@ -49,6 +49,7 @@ Public Class FTPServer
     Dim retValue As Integer
 
     Dim mes As String
+    Dim Rest As String = ""
     Dim Reply As String
     Dim ServerSocket As Socket
 
@@ -89,7 +90,7 @@ Public Class FTPServer
             ServerStatuses.LoggedIN = False
 
             sEvents = New SocketAsyncEventArgs
-            AddHandler sEvents.Completed, sHandler
+            AddHandler sEvents.Completed, AddressOf FTPServer_Completed
 
 
         Catch ex As Exception
@@ -117,6 +118,7 @@ Public Class FTPServer
         If retValue <> 250 Then
             RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
             RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 1, 0, 0, "", "", "", Reply.Substring(4))
+            Exit Sub
         End If
 
         RemotePath = dirName
@@ -143,7 +145,7 @@ Public Class FTPServer
             ' A receive shorter than the 512-byte buffer is taken as the end of the listing. A
             ' listing that is an exact multiple of 512 bytes needs one more receive, which returns
             ' 0 once the server closes the data connection.
-            If bytes < buffer.Length Then
+            If bytes <= 0 Then
                 Exit While
             End If
         End While
@@ -277,7 +279,7 @@ Public Class FTPServer
         On Error Resume Next
         Dim rx As Regex
         For i As Integer = 0 To ParseFormats.Length - 1
-            rx = New Regex(ParseFormats(i))
+            rx = New Regex(String.Join("|", ParseFormats))
             Dim matches As MatchCollection = rx.Matches(line)
 
             If matches.Count > 0 Then
@@ -372,12 +374,9 @@ Public Class FTPServer
         On Error Resume Next
         Select Case ServerStatuses.ConnectionMode
 
-            Case ConnectionModeEnums.Asynch
-
-                SendCommand("USER " & RemoteUser)
 
 
-            Case ConnectionModeEnums.Synch
+            Case Else
                 SendCommand("USER " & RemoteUser)
 
                 ' A 230 reply to USER means no password is required. A 331 reply means PASS must
@@ -412,6 +411,7 @@ Public Class FTPServer
 
 
         ServerStatuses.LoggedIN = False
+        Rest = ""
 
         Select Case ServerStatuses.ConnectionMode
             Case ConnectionModeEnums.Asynch
@@ -427,13 +427,13 @@ Public Class FTPServer
 
                     sEvents.RemoteEndPoint = EndPoint
 
-                    ServerSocket.ConnectAsync(sEvents)
+                    Dim vah As Boolean = ServerSocket.ConnectAsync(sEvents)
 
-                    Dim vah As Boolean
 
 
                     If Not vah Then
                         RaiseEvent Connection(ConnectionEnums.Connected, 0)
+                        ReadServerReply()
                         ConnectionEstablished()
                     End If
 
@@ -482,10 +482,13 @@ Public Class FTPServer
         Select Case ServerStatuses.ConnectionMode
             Case ConnectionModeEnums.Asynch
 
-                ' In asynchronous mode no reply is read here, so retValue and Reply still hold the
-                ' last reply that was read.
-                sEvents.SetBuffer(command1, 0, command1.Length)
-                ServerSocket.SendAsync(sEvents)
+                ' Each asynchronous send has its own event args, so a send still finishing never
+                ' stops the next one. The reply is then read as in synchronous mode.
+                Dim sendEvents As New SocketAsyncEventArgs
+                AddHandler sendEvents.Completed, AddressOf FTPServer_Completed
+                sendEvents.SetBuffer(command1, 0, command1.Length)
+                ServerSocket.SendAsync(sendEvents)
+                ReadServerReply()
 
             Case ConnectionModeEnums.Synch
                 ' In synchronous mode the reply is read right away, so retValue and Reply describe
@@ -531,7 +534,7 @@ Public Class FTPServer
                 streamWrite.Close()
             End If
 
-            Dim fs As New IO.FileStream(locFileName, IO.FileMode.Open)
+            Dim fs As New IO.FileStream(locFileName, If(ResumeTransfer, IO.FileMode.Open, IO.FileMode.Create))
             Dim dt As Socket = createDataSocket()
             Dim offset As Long
             'if file transfer is resumed then get
@@ -657,13 +660,13 @@ Public Class FTPServer
         If Not ServerStatuses.LoggedIN Then ConnectToServer()
 
 
+        SetBinaryMode(True)
         Dim dt As Socket = createDataSocket()
         Dim offset As Long = 0
 
         If [resume] Then
             Try
-                SetBinaryMode(True)
-                offset = GetFileSize(fileName)
+                offset = GetFileSize(IO.Path.GetFileName(fileName))
             Catch
                 offset = 0
             End Try
@@ -681,11 +684,12 @@ Public Class FTPServer
         SendCommand("STOR " & IO.Path.GetFileName(fileName))
         If retValue <> 125 AndAlso retValue <> 150 Then
             RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 1, 0, 0, "", "", "", Reply.Substring(4))
-
+            dt.Close()
+            Exit Sub
         End If
         Dim input As New IO.FileStream(fileName, IO.FileMode.Open)
 
-        If offset <> 0 Then
+        If offset > 0 Then
             input.Seek(offset, IO.SeekOrigin.Begin)
         End If
 
@@ -781,7 +785,7 @@ Public Class FTPServer
         Reply = ReadReplyLine()
         ' The reply code is the first three characters, for example 227 from "227 Entering Passive
         ' Mode (...)".
-        retValue = Integer.Parse(Reply.Substring(0, 3))
+        retValue = Val(Left(Reply, 3))
     End Sub
 
     Private Sub cleanup()
@@ -796,15 +800,17 @@ Public Class FTPServer
 
     Private Function ReadReplyLine() As String
         On Error Resume Next
-        While True
+        mes = Rest
+        While Not mes.Contains(vbLf)
             bytes = ServerSocket.Receive(buffer, buffer.Length, 0)
             mes += ASCII.GetString(buffer, 0, bytes)
-            If bytes < buffer.Length Then
+            If bytes <= 0 Then
                 Exit While
             End If
         End While
         Dim Separator = New Char() {CType(ControlChars.Lf, Char)}
-        Dim seperator() As String = mes.Split(Separator)
+        Dim seperator() As String = mes.Split(Separator, 2)
+        Rest = If(seperator.Length > 1, seperator(1), "")
 
         If mes.Length > 2 Then
             ' The text ends with CR LF, so splitting on LF leaves an empty last element and the
@@ -817,7 +823,7 @@ Public Class FTPServer
         ' A fourth character other than a space marks a continuation line of a multi-line reply,
         ' such as "220-". In that case more data is read and appended to this partial line until a
         ' line like "220 Ready" is last.
-        If Not mes.Substring(3, 1).Equals(" ") Then Return ReadReplyLine()
+        If bytes > 0 AndAlso Not mes.Substring(3, 1).Equals(" ") Then Return ReadReplyLine()
         Return mes
     End Function
 
@@ -891,7 +897,7 @@ Public Class FTPServer
 
             Case SocketAsyncOperation.Connect
                 RaiseEvent Connection(ConnectionEnums.Connected, 0)
-
+                ReadServerReply()
                 ' A finished asynchronous connect continues with the same login step that the
                 ' synchronous branch runs after its greeting.
                 ConnectionEstablished()

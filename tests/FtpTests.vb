@@ -1,0 +1,191 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports GaltaRel
+
+''' <summary>
+''' The FTP client (FTPServer) against a real FTP server from Debian's python3-pyftpdlib, started
+''' for each test on a free port of 127.0.0.1 and serving a fresh folder.
+''' </summary>
+Public Class FtpTests
+    Implements IDisposable
+    Private ReadOnly Root As New TempFolder, Here As New TempFolder
+    Private ReadOnly Server As Process
+    Private ReadOnly Ftp As New FTPServer
+    Private ReadOnly Seen As New List(Of String)
+
+    Public Sub New()
+        Dim L As New TcpListener(IPAddress.Loopback, 0)
+        L.Start() : Ftp.RemotePort = CType(L.LocalEndpoint, IPEndPoint).Port : L.Stop()
+        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -u tester -P secret -d ""{1}""", Ftp.RemotePort, Root.Path)) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Server.BeginErrorReadLine()
+        For I = 1 To 100
+            Try
+                Call New TcpClient("127.0.0.1", Ftp.RemotePort).Close()
+                Exit For
+            Catch
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Ftp.RemoteHost = "127.0.0.1" : Ftp.RemoteUser = "tester" : Ftp.RemotePassword = "secret"
+        AddHandler Ftp.Connection, Sub(ID, Dane) Note(ID.ToString)
+        AddHandler Helper.Connection, AddressOf OnHelper
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler Helper.Connection, AddressOf OnHelper
+        If Not Server.HasExited Then Server.Kill()
+        Server.WaitForExit(5000)
+        Root.Dispose() : Here.Dispose()
+    End Sub
+
+    Private Sub OnHelper(ByVal HpId As PRIBENIXCommon.Helper.Messkeys, ByVal ID As PRIBENIXCommon.Helper.ConnectionTypes, ByVal SIData1 As Object, ByVal SIData2 As Object, ByVal SIData3 As Object, ByVal SIData1Plus As String, ByVal SIData2Plus As String, ByVal SIData3Plus As String, ByVal PlainText As String, ByRef AddData As Object, ByRef AddData2 As Object)
+        If ID = PRIBENIXCommon.Helper.ConnectionTypes.Errors Then Note("Error " & PlainText.Trim)
+    End Sub
+
+    Private Sub Note(ByVal What As String)
+        SyncLock Seen
+            Seen.Add(What)
+        End SyncLock
+    End Sub
+
+    ''' <summary>Runs a job on another thread; it must end within 20 seconds.</summary>
+    Private Sub Run(ByVal Job As Action)
+        Assert.True(Threading.Tasks.Task.Run(Job).Wait(20000), "the job hangs")
+    End Sub
+
+    Private Sub WaitFor(ByVal What As String)
+        For I = 1 To 200
+            SyncLock Seen
+                If Seen.Contains(What) Then Exit Sub
+            End SyncLock
+            Threading.Thread.Sleep(50)
+        Next
+        Assert.Contains(What, Seen)
+    End Sub
+
+    Private Function Remote(ByVal Name As String, Optional ByVal Data() As Byte = Nothing) As String
+        Dim P = IO.Path.Combine(Root.Path, Name)
+        If Data IsNot Nothing Then IO.File.WriteAllBytes(P, Data)
+        Return P
+    End Function
+
+    Private Shared Function Bytes(ByVal Count As Integer) As Byte()
+        Dim B(Count - 1) As Byte
+        For I = 0 To Count - 1 : B(I) = CByte(If(I Mod 7 = 0, 13, If(I Mod 7 = 1, 10, I Mod 251))) : Next
+        Return B
+    End Function
+
+    Private Sub Connect()
+        Run(Sub() Ftp.ConnectToServer())
+        Assert.True(Ftp.ServerStatuses.LoggedIN)
+        Seen.Clear()
+    End Sub
+
+    <Theory, InlineData(FTPServer.ConnectionModeEnums.Synch), InlineData(FTPServer.ConnectionModeEnums.Asynch)>
+    Public Sub ConnectLogsInAndListsTheFolder(ByVal Mode As FTPServer.ConnectionModeEnums)
+        Remote("a.txt", Bytes(5))
+        Ftp.ServerStatuses.ConnectionMode = Mode
+        Run(Sub() Ftp.ConnectToServer())
+        WaitFor("ListingReady")
+        Assert.True(Ftp.ServerStatuses.LoggedIN)
+        Assert.Equal("a.txt", Ftp.FilesList.Single.Text)
+        If Mode = FTPServer.ConnectionModeEnums.Asynch Then Assert.Equal("Connected", Seen(0))
+    End Sub
+
+    <Fact>
+    Public Sub ServerDirAndGoUpListEveryEntryWithSizeAndDate()
+        For I = 1 To 30
+            Remote("a long enough file name number " & I & ".txt", Bytes(I))
+        Next
+        IO.File.SetLastWriteTime(Remote("old.txt", Bytes(3)), New Date(2020, 1, 5))
+        IO.Directory.CreateDirectory(Remote("sub"))
+        Remote("sub/inner.bin", Bytes(1))
+        Connect()
+        Run(Sub() Ftp.ServerDir("/sub"))
+        Assert.Equal("inner.bin", Ftp.FilesList.Single.Text)
+        Run(Sub() Ftp.GoUp())
+        Assert.Equal({"ListingReady", "ListingReady"}, Seen)
+        Assert.Equal("/", Ftp.RemotePath)
+        Assert.Equal("sub", Ftp.DirsList.Single.Text)
+        Assert.Equal(31, Ftp.FilesList.Length)
+        Dim Old = Ftp.FilesList.Single(Function(F) F.Text = "old.txt")
+        Assert.Equal(New Date(2020, 1, 5), Date.Parse(Old.SubItems(2).Text))
+        Assert.Equal(3L, CType(Old.Tag, Helper.ShellFileInfo).Data1)
+        Dim Newest = Ftp.FilesList.Single(Function(F) F.Text = "a long enough file name number 30.txt")
+        Assert.Equal(Date.Now.Date, Date.Parse(Newest.SubItems(2).Text).Date)
+        Assert.Equal(30L, CType(Newest.Tag, Helper.ShellFileInfo).Data1)
+    End Sub
+
+    <Theory, InlineData(0, False), InlineData(5000, False), InlineData(700, True)>
+    Public Sub DownloadFilesGivesTheServersBytes(ByVal LocalBefore As Integer, ByVal ResumeIt As Boolean)
+        Dim Data = Bytes(3000)
+        Remote("data.bin", Data)
+        Dim Local = Here.File("data.bin")
+        If LocalBefore > 0 Then IO.File.WriteAllBytes(Local, If(ResumeIt, Data.Take(LocalBefore).ToArray, Bytes(LocalBefore)))
+        Connect()
+        Run(Sub() Ftp.DownloadFiles("data.bin", Local, ResumeIt, "data.bin"))
+        Assert.Equal(Data, IO.File.ReadAllBytes(Local))
+        Assert.Equal("TransferComplete", Seen.Last)
+    End Sub
+
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub UploadGivesTheLocalBytes(ByVal ResumeIt As Boolean)
+        Dim Data = Bytes(3000)
+        Dim Local = Here.File("up.bin")
+        IO.File.WriteAllBytes(Local, Data)
+        If ResumeIt Then Remote("up.bin", Data.Take(1200).ToArray)
+        Connect()
+        If ResumeIt Then Run(Sub() Ftp.upload(Local, True)) Else Run(Sub() Ftp.upload(Local))
+        Assert.Equal(Data, IO.File.ReadAllBytes(Remote("up.bin")))
+        Assert.Empty(Seen)
+    End Sub
+
+    <Fact>
+    Public Sub GetFileSizeGivesTheRemoteSize()
+        Remote("a.txt", Bytes(1234))
+        Connect()
+        Ftp.SetBinaryMode(True)
+        Assert.Equal(1234L, Ftp.GetFileSize("a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub MkdirRenameDeleteRmdirChangeTheServersFolder()
+        Remote("a.txt", Bytes(4))
+        Connect()
+        Run(Sub() Ftp.mkdir("made"))
+        Assert.True(IO.Directory.Exists(Remote("made")))
+        Run(Sub() Ftp.renameRemoteFile("a.txt", "made/b.txt"))
+        Assert.True(IO.File.Exists(Remote("made/b.txt")))
+        Run(Sub() Ftp.deleteRemoteFile("made/b.txt"))
+        Assert.False(IO.File.Exists(Remote("made/b.txt")))
+        Run(Sub() Ftp.rmdir("made"))
+        Assert.False(IO.Directory.Exists(Remote("made")))
+        Assert.Empty(Seen)
+    End Sub
+
+    <Fact>
+    Public Sub AbortStopsADownloadAndTheNextReplyStillMatches()
+        Dim Data = Bytes(30000000)
+        Remote("big.bin", Data)
+        Dim Local = Here.File("big.bin")
+        Connect()
+        Dim Aborted As Boolean
+        AddHandler Ftp.Connection, Sub(ID, Dane)
+                                       If ID = FTPServer.ConnectionEnums.Downloading AndAlso Not Aborted Then Aborted = True : Ftp.Abort()
+                                   End Sub
+        Run(Sub() Ftp.DownloadFiles("big.bin", Local, False, "big.bin"))
+        Assert.True(New IO.FileInfo(Local).Length < Data.Length)
+        Assert.Equal(30000000L, Ftp.GetFileSize("big.bin"))
+    End Sub
+
+    <Fact>
+    Public Sub DisconnectAndCloseEndTheSession()
+        Connect()
+        Run(Sub() Ftp.Disconnect())
+        Assert.Equal({"Disconected"}, Seen)
+        Assert.False(Ftp.ServerStatuses.LoggedIN)
+        Run(Sub() Ftp.close())
+        Run(Sub() Ftp.ServerDir("/"))
+        Assert.Equal("ErrorOcurredStop", Seen.Last)
+    End Sub
+End Class
