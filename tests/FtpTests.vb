@@ -16,8 +16,8 @@ Public Class FtpTests
     Public Sub New()
         Dim L As New TcpListener(IPAddress.Loopback, 0)
         L.Start() : Ftp.RemotePort = CType(L.LocalEndpoint, IPEndPoint).Port : L.Stop()
-        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -u tester -P secret -d ""{1}""", Ftp.RemotePort, Root.Path)) With {.UseShellExecute = False, .RedirectStandardError = True})
-        Server.BeginErrorReadLine()
+        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -u tester -P secret -d ""{1}""", Ftp.RemotePort, Root.Path)) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+        Server.BeginErrorReadLine() : Server.BeginOutputReadLine()
         For I = 1 To 100
             Try
                 Call New TcpClient("127.0.0.1", Ftp.RemotePort).Close()
@@ -187,5 +187,90 @@ Public Class FtpTests
         Run(Sub() Ftp.close())
         Run(Sub() Ftp.ServerDir("/"))
         Assert.Equal("ErrorOcurredStop", Seen.Last)
+    End Sub
+
+    <Fact>
+    Public Sub AWrongPasswordEndsInErrorOcurredStop()
+        Ftp.RemotePassword = "wrong"
+        Run(Sub() Ftp.ConnectToServer())
+        Assert.False(Ftp.ServerStatuses.LoggedIN)
+        Assert.Equal({"ErrorOcurredStop", "Error Authentication failed."}, Seen)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingRemoteFolderEndsInErrorOcurredStopAndKeepsTheListing()
+        Remote("a.txt", Bytes(1))
+        Connect()
+        Run(Sub() Ftp.ServerDir("/missing"))
+        Assert.Equal("ErrorOcurredStop", Seen.First)
+        Assert.DoesNotContain("ListingReady", Seen)
+        Assert.Equal("/", Ftp.RemotePath)
+        Assert.Equal("a.txt", Ftp.FilesList.Single.Text)
+    End Sub
+
+    <Fact>
+    Public Sub AServerThatGoesAwayEndsCommandsWithoutAHang()
+        Connect()
+        Server.Kill() : Server.WaitForExit()
+        Run(Sub() Ftp.ServerDir("/"))
+        Assert.Equal("ErrorOcurredStop", Seen.First)
+    End Sub
+
+    ''' <summary>Each refusing reply reaches Helper.Connection as an error with the server's text.</summary>
+    <Theory, InlineData("DELE", "Error No such file or directory."), InlineData("RNFR", "Error No such file or directory."),
+        InlineData("RMD", "Error No such file or directory."), InlineData("MKD", "Error File exists."),
+        InlineData("SIZE", "Error SIZE not allowed in ASCII mode."), InlineData("STOR", "Error Is a directory.")>
+    Public Sub RefusedCommandsRaiseTheServersText(ByVal Command As String, ByVal Expected As String)
+        IO.Directory.CreateDirectory(Remote("there"))
+        IO.File.WriteAllBytes(Here.File("there"), Bytes(10))
+        Connect()
+        Select Case Command
+            Case "DELE" : Run(Sub() Ftp.deleteRemoteFile("none"))
+            Case "RNFR" : Run(Sub() Ftp.renameRemoteFile("none", "other"))
+            Case "RMD" : Run(Sub() Ftp.rmdir("none"))
+            Case "MKD" : Run(Sub() Ftp.mkdir("there"))
+            Case "SIZE" : Assert.Equal(-1L, Ftp.GetFileSize("there"))
+            Case "STOR" : Run(Sub() Ftp.upload(Here.File("there")))
+        End Select
+        Assert.Contains(Expected, Seen.Select(Function(S) Left(S, Expected.Length)))
+    End Sub
+
+    ''' <summary>
+    ''' Reply reading, with a scripted server on 127.0.0.1 that sends the 150 and 226 of LIST and
+    ''' RETR in one piece, as a busy server may: each reply is still taken in turn.
+    ''' </summary>
+    <Fact>
+    Public Sub RepliesArrivingTogetherAreReadOneByOne()
+        Dim Ctl As New TcpListener(IPAddress.Loopback, 0), Dat As New TcpListener(IPAddress.Loopback, 0)
+        Ctl.Start() : Dat.Start()
+        Dim DP = CType(Dat.LocalEndpoint, IPEndPoint).Port
+        Threading.Tasks.Task.Run(
+            Sub()
+                Using C = Ctl.AcceptTcpClient(), R As New StreamReader(C.GetStream), W As New StreamWriter(C.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    W.WriteLine("220 Hi")
+                    Dim Cmd = R.ReadLine()
+                    While Cmd IsNot Nothing
+                        Select Case Left(Cmd, 4)
+                            Case "USER" : W.WriteLine("230 In")
+                            Case "PASV" : W.WriteLine(String.Format("227 Passive (127,0,0,1,{0},{1})", DP >> 8, DP And 255))
+                            Case "LIST", "RETR"
+                                Using D = Dat.AcceptTcpClient(), DW As New StreamWriter(D.GetStream)
+                                    DW.Write(If(Cmd = "LIST", "-rw-r--r--   1 root     root            3 Dec 15 20:47 a.txt" & vbCrLf, "abc"))
+                                End Using
+                                Threading.Thread.Sleep(200)
+                                W.Write("150 Here" & vbCrLf & "226 Done" & vbCrLf)
+                            Case Else : W.WriteLine("250 Ok")
+                        End Select
+                        Cmd = R.ReadLine()
+                    End While
+                End Using
+            End Sub)
+        Ftp.RemotePort = CType(Ctl.LocalEndpoint, IPEndPoint).Port
+        Run(Sub() Ftp.ConnectToServer())
+        Run(Sub() Ftp.DownloadFiles("a.txt", Here.File("a.txt"), False, "a.txt"))
+        Run(Sub() Ftp.close())
+        Ctl.Stop() : Dat.Stop()
+        Assert.Equal({"ListingReady", "TransferStart", "Downloading", "TransferComplete"}, Seen)
+        Assert.Equal("abc", IO.File.ReadAllText(Here.File("a.txt")))
     End Sub
 End Class
