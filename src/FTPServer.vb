@@ -63,8 +63,8 @@ Public Class FTPServer
     Dim ASCII As System.Text.Encoding = System.Text.Encoding.ASCII
     Private Shared BLOCK_SIZE As Integer = 512
     ''' <summary>
-    ''' Patterns are tried in order, and the first one that matches anywhere in the listing is used
-    ''' for every entry. The first four read Unix-style lines, with a year or an hh:mm time and with
+    ''' Patterns are joined, so each entry is read by the first one that matches its line.
+    ''' The first four read Unix-style lines, with a year or an hh:mm time and with
     ''' owner and group as words or numbers. The last one reads DOS-style lines. ServerDir relies on
     ''' the group names dir, permission, size, timestamp and name.
     ''' </summary>
@@ -142,9 +142,7 @@ Public Class FTPServer
         While True
             Dim bytes As Integer = mySocket.Receive(buffer, buffer.Length, 0)
             listing += ASCII.GetString(buffer, 0, bytes)
-            ' A receive shorter than the 512-byte buffer is taken as the end of the listing. A
-            ' listing that is an exact multiple of 512 bytes needs one more receive, which returns
-            ' 0 once the server closes the data connection.
+            ' The listing ends when a receive returns 0, once the server closes the data connection.
             If bytes <= 0 Then
                 Exit While
             End If
@@ -813,16 +811,14 @@ Public Class FTPServer
         Rest = If(seperator.Length > 1, seperator(1), "")
 
         If mes.Length > 2 Then
-            ' The text ends with CR LF, so splitting on LF leaves an empty last element and the
-            ' second-to-last element is the final complete line. Example: "220-Hi\r\n220
-            ' Ready\r\n" gives "220 Ready\r", which still carries the CR.
+            ' Only the first line is taken; the text after it is kept in Rest for the next reply.
+            ' Example: "150 Here\r\n226 Done\r\n" gives "150 Here\r", which still carries the CR.
             mes = seperator(seperator.Length - 2)
         Else
             mes = seperator(0)
         End If
         ' A fourth character other than a space marks a continuation line of a multi-line reply,
-        ' such as "220-". In that case more data is read and appended to this partial line until a
-        ' line like "220 Ready" is last.
+        ' such as "220-". In that case the next line is read, until a line like "220 Ready".
         If bytes > 0 AndAlso Not mes.Substring(3, 1).Equals(" ") Then Return ReadReplyLine()
         Return mes
     End Function

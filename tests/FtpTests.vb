@@ -77,6 +77,7 @@ Public Class FtpTests
 
     Private Sub Connect()
         Run(Sub() Ftp.ConnectToServer())
+        WaitFor("ListingReady")
         Assert.True(Ftp.ServerStatuses.LoggedIN)
         Seen.Clear()
     End Sub
@@ -178,12 +179,13 @@ Public Class FtpTests
         Assert.Equal(30000000L, Ftp.GetFileSize("big.bin"))
     End Sub
 
-    <Fact>
-    Public Sub DisconnectAndCloseEndTheSession()
+    <Theory, InlineData(FTPServer.ConnectionModeEnums.Synch), InlineData(FTPServer.ConnectionModeEnums.Asynch)>
+    Public Sub DisconnectAndCloseEndTheSession(ByVal Mode As FTPServer.ConnectionModeEnums)
+        Ftp.ServerStatuses.ConnectionMode = Mode
         Connect()
         Run(Sub() Ftp.Disconnect())
-        Assert.Equal({"Disconected"}, Seen)
-        Assert.False(Ftp.ServerStatuses.LoggedIN)
+        WaitFor("Disconected")
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Not Ftp.ServerStatuses.LoggedIN, 5000))
         Run(Sub() Ftp.close())
         Run(Sub() Ftp.ServerDir("/"))
         Assert.Equal("ErrorOcurredStop", Seen.Last)
