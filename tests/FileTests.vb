@@ -11,6 +11,8 @@ Public Class FileTests
     ''' <summary>Runs Job as a host would, listening to Helper.Connection; a modal window it opens gets Text typed in and Button pressed. Returns the windows answered.</summary>
     Private Function Run(ByVal Job As Action, Optional ByVal Button As String = "OK", Optional ByVal Text As String = Nothing) As Integer
         Dim Count As Integer
+        ' A host clears an abort left by an earlier job before it starts the next.
+        Helper.ScanResponse = ScanFilesResponse.Accepted
         AddHandler Helper.Connection, AddressOf OnConnection
         Using T As New Timer With {.Interval = 50}
             AddHandler T.Tick, Sub()
@@ -82,6 +84,7 @@ Public Class FileTests
         Using T As New TempFolder
             Dim Src As String = T.File("a.bin"), Dst As String = T.File("sub/b.bin")
             IO.File.WriteAllBytes(Src, Bytes(1048577 + 10))
+            Helper.ScanResponse = ScanFilesResponse.Accepted
             Assert.True(Files.Action.BinaryReadWrite(Src, Dst, False, False, False))
             Assert.Equal(IO.File.ReadAllBytes(Src), IO.File.ReadAllBytes(Dst))
         End Using
