@@ -53,6 +53,7 @@ Public Class TextProcs
 						End Using
 				End Select
 		End Select
+		ConvertText = ReturnData IsNot Nothing
 	End Function
 	Public Shared Function RemoveHTMLTags(strText As String) As String
 		On Error Resume Next

@@ -178,6 +178,8 @@ Public Class Prints
     Private Sub m_PrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles m_PrintDocument.PrintPage
 
         On Error Resume Next
+        Dim Area As RectangleF = e.PageSettings.PrintableArea ' Mono leaves it empty and draws in points: the page in points serves
+        If Area.IsEmpty Then Area = New RectangleF(0, 0, e.PageSettings.Bounds.Width * 0.72F, e.PageSettings.Bounds.Height * 0.72F)
 
 
         Select Case WhatPrinting
@@ -186,10 +188,10 @@ Public Class Prints
 
                 ' An image larger than the printable area in either direction is resized to fit; a
                 ' smaller one prints at full size at the top-left.
-                If ImageToPrint.Width > e.PageSettings.PrintableArea.Width Or ImageToPrint.Height > e.PageSettings.PrintableArea.Height Then
+                If ImageToPrint.Width > Area.Width Or ImageToPrint.Height > Area.Height Then
 
                     Dim pe As New Picture.PictureEdit
-                    Dim NewImage As Bitmap = pe.ResizeImage(ImageToPrint, e.PageSettings.PrintableArea.Width, e.PageSettings.PrintableArea.Height)
+                    Dim NewImage As Bitmap = pe.ResizeImage(ImageToPrint, Area.Width, Area.Height)
                     e.Graphics.DrawImage(NewImage, 0, 0, NewImage.Width, NewImage.Height)
                     NewImage.Dispose()
                     pe = Nothing
@@ -235,11 +237,11 @@ Public Class Prints
 
                     LineNr += 1
 
-                    mesurY = e.PageSettings.PrintableArea.Top + LineNr * PrintFont.GetHeight(e.Graphics)
+                    mesurY += PrintFont.GetHeight(e.Graphics)
 
                     ' Leaving with HasMorePages True makes PrintPage run again, continuing from
                     ' the same reader position.
-                    If mesurY >= e.PageSettings.PrintableArea.Height Then
+                    If mesurY + PrintFont.GetHeight(e.Graphics) > Area.Height Then
 
                         Exit While
 

@@ -147,7 +147,7 @@ End Class
             Dim Str As New System.IO.MemoryStream()
             ' Always encodes as PNG, whatever format the bitmap was loaded from.
             bmp.Save(Str, Imaging.ImageFormat.Png)
-            BmpToBytes = Str.GetBuffer
+            BmpToBytes = Str.ToArray
             ' The caller's bitmap is disposed here, so it must not be used after this call.
             bmp.Dispose()
             Str.Close()
