@@ -11,7 +11,7 @@ if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null || exit 1
 fi
 # The default printer is a cups-pdf queue: each job lands as a PDF in ~/PDF.
-lpstat -r >/dev/null 2>&1 || { mkdir -p /run/cups; cupsd; sleep 2; }
+lpstat -r 2>/dev/null | grep -q 'is running' || { mkdir -p /run/cups; cupsd; sleep 2; }
 lpstat -d 2>/dev/null | grep -q ': PDF$' || { lpadmin -p PDF -E -v cups-pdf:/ -m lsb/usr/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null && lpadmin -d PDF; }
 dotnet build tests/GaltaRel.Tests.vbproj -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 export MONO_IOMAP=all
