@@ -51,6 +51,7 @@ Public Class FolderTests
         Dim T As New Timer With {.Interval = 100}
         AddHandler T.Tick, Sub()
                                For Each F As Form In Application.OpenForms.Cast(Of Form).ToList
+                                   If Not F.Visible Then Continue For
                                    Dim Cs As New List(Of Control) From {F}
                                    Dim i As Integer
                                    While i < Cs.Count
