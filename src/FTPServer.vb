@@ -449,6 +449,7 @@ Public Class FTPServer
 
                     sEvents.RemoteEndPoint = EndPoint
                     ServerSocket.Connect(EndPoint)
+                    RaiseEvent Connection(ConnectionEnums.Connected, 0)
                 Catch ex As Exception
                     RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
                     RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 1, 0, 0, "", "", "", "")

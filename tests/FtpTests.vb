@@ -90,7 +90,7 @@ Public Class FtpTests
         WaitFor("ListingReady")
         Assert.True(Ftp.ServerStatuses.LoggedIN)
         Assert.Equal("a.txt", Ftp.FilesList.Single.Text)
-        If Mode = FTPServer.ConnectionModeEnums.Asynch Then Assert.Equal("Connected", Seen(0))
+        Assert.Equal("Connected", Seen(0))
     End Sub
 
     <Fact>
@@ -196,7 +196,7 @@ Public Class FtpTests
         Ftp.RemotePassword = "wrong"
         Run(Sub() Ftp.ConnectToServer())
         Assert.False(Ftp.ServerStatuses.LoggedIN)
-        Assert.Equal({"ErrorOcurredStop", "Error Authentication failed."}, Seen)
+        Assert.Equal({"Connected", "ErrorOcurredStop", "Error Authentication failed."}, Seen)
     End Sub
 
     <Fact>
@@ -272,7 +272,7 @@ Public Class FtpTests
         Run(Sub() Ftp.DownloadFiles("a.txt", Here.File("a.txt"), False, "a.txt"))
         Run(Sub() Ftp.close())
         Ctl.Stop() : Dat.Stop()
-        Assert.Equal({"ListingReady", "TransferStart", "Downloading", "TransferComplete"}, Seen)
+        Assert.Equal({"Connected", "ListingReady", "TransferStart", "Downloading", "TransferComplete"}, Seen)
         Assert.Equal("abc", IO.File.ReadAllText(Here.File("a.txt")))
     End Sub
 End Class
