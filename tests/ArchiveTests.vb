@@ -19,9 +19,7 @@ Public Class ArchiveTests
     ''' <summary>Runs a job as a host does; Answer, when given, is the button pressed on any question.</summary>
     Private Function Run(Of T)(ByVal Job As Func(Of T), Optional ByVal Answer As String = "Cancel") As T
         AddHandler Helper.Connection, AddressOf OnConnection
-        Using Tm As New Windows.Forms.Timer With {.Interval = 50}
-            AddHandler Tm.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList.ForEach(Sub(F) Press(F, Answer))
-            Tm.Start()
+        Using New Answering(Answer)
             Try
                 Return Job()
             Finally
@@ -29,12 +27,6 @@ Public Class ArchiveTests
             End Try
         End Using
     End Function
-
-    Private Shared Sub Press(ByVal C As Windows.Forms.Control, ByVal Caption As String)
-        For Each B As Windows.Forms.Control In C.Controls
-            If TypeOf B Is Windows.Forms.Button AndAlso B.Text = Caption Then CType(B, Windows.Forms.Button).PerformClick() Else Press(B, Caption)
-        Next
-    End Sub
 
     ''' <summary>
     ''' Program settings. Reg reads Software\(Application.ProductName), which under the test runner

@@ -10,33 +10,17 @@ Public Class FileTests
 
     ''' <summary>Runs Job as a host would, listening to Helper.Connection; a modal window it opens gets Text typed in and Button pressed. Returns the windows answered.</summary>
     Private Function Run(ByVal Job As Action, Optional ByVal Button As String = "OK", Optional ByVal Text As String = Nothing) As Integer
-        Dim Count As Integer
         ' A host clears an abort left by an earlier job before it starts the next.
         Helper.ScanResponse = ScanFilesResponse.Accepted
         AddHandler Helper.Connection, AddressOf OnConnection
-        Using T As New Timer With {.Interval = 50}
-            AddHandler T.Tick, Sub()
-                                   For Each F As Form In Application.OpenForms
-                                       If Not F.Modal Then Continue For
-                                       Dim All As New List(Of Control) From {F}
-                                       For i As Integer = 0 To Integer.MaxValue
-                                           If i >= All.Count Then Exit For
-                                           All.AddRange(All(i).Controls.Cast(Of Control))
-                                       Next
-                                       If Text IsNot Nothing Then All.OfType(Of TextBox).First.Text = Text
-                                       Count += 1
-                                       All.OfType(Of Button).First(Function(B) B.Text.Replace("&", "") = Button).PerformClick()
-                                       Exit Sub
-                                   Next
-                               End Sub
-            T.Start()
+        Using A As New Answering(Button, Text)
             Try
                 Job()
             Finally
                 RemoveHandler Helper.Connection, AddressOf OnConnection
             End Try
+            Return A.Count
         End Using
-        Return Count
     End Function
 
     Private Shared Function Bytes(ByVal N As Integer) As Byte()

@@ -46,26 +46,9 @@ Public Class FolderTests
         Seen.Add(ID.ToString & ":" & CStr(SIData1) & ":" & CStr(SIData2))
     End Sub
 
-    ''' <summary>Presses the button captioned Reply in the next modal window that has one, typing Text into its box first.</summary>
+    ''' <summary>Presses the button captioned Reply in the next window that has one, typing Text into its box first.</summary>
     Private Shared Sub Answer(ByVal Reply As String, Optional ByVal Text As String = Nothing)
-        Dim T As New Timer With {.Interval = 100}
-        AddHandler T.Tick, Sub()
-                               For Each F As Form In Application.OpenForms.Cast(Of Form).ToList
-                                   If Not F.Visible Then Continue For
-                                   Dim Cs As New List(Of Control) From {F}
-                                   Dim i As Integer
-                                   While i < Cs.Count
-                                       Cs.AddRange(Cs(i).Controls.Cast(Of Control)) : i += 1
-                                   End While
-                                   Dim B As Button = Cs.OfType(Of Button).FirstOrDefault(Function(x) x.Text.Replace("&", "") = Reply)
-                                   If B Is Nothing Then Continue For
-                                   T.Dispose()
-                                   If Text IsNot Nothing Then Cs.OfType(Of TextBox).First.Text = Text
-                                   B.PerformClick()
-                                   Exit For
-                               Next
-                           End Sub
-        T.Start()
+        Dim Once As New Answering(Reply, Text, True)
     End Sub
 
     Private Function NewDir(ByVal Name As String) As String
