@@ -199,7 +199,9 @@ Public Class FTPServer
                     file.DisplayName = name.Trim().Trim(Char.Parse(" "))
 
                     itm = New ListViewItem(file.DisplayName)
-                    timestamp = Date.Parse(match.Groups("timestamp").Value).ToString()
+                    ' "Oct 15 22:08" (month, day and time of this year) is read exactly; other forms by Date.Parse.
+                    Dim stamp As Date
+                    If Date.TryParseExact(Regex.Replace(match.Groups("timestamp").Value, "\s+", " "), "MMM d H:mm", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, stamp) Then timestamp = stamp.ToString() Else timestamp = Date.Parse(match.Groups("timestamp").Value).ToString()
                     permission = match.Groups("permission").Value
                     file.Path = dirName & file.DisplayName
                     dir = match.Groups("dir").Value
@@ -628,6 +630,7 @@ Public Class FTPServer
 
     Public Function GetFileSize(ByVal vFileName As String) As Long
         On Error Resume Next
+        SetBinaryMode(True)
         SendCommand("SIZE " & vFileName)
 
         Dim vFileSize As Long = 0

@@ -393,6 +393,12 @@ Partial Public Class Files
 
                     Return iBoolean
                 End If
+                fs1.Close()
+                fs1.Dispose()
+
+                fs2.Close()
+                fs2.Dispose()
+
                 Return True
             Catch ex As Exception
                 Tempstring = ex.Message
@@ -655,7 +661,7 @@ Errors:
             On Error Resume Next
             Dim i As Integer
             For i = 1 To cFilesCol.Count
-                If CStr(cFilesCol(i)) = VPath Then Return True
+                If If(TypeOf cFilesCol(i) Is ShellFileInfo, CType(cFilesCol(i), ShellFileInfo).Path, CStr(cFilesCol(i))) = VPath Then Return True
             Next i
         End Function
 

@@ -23,6 +23,9 @@ Public Class Functions
         sb.Append("mailto:" & RecipientAddress)
         sb.Append("?subject= " & Subject)
         sb.Append("&body=" & vBody)
+        If CCRecipientAddress > "" Then
+            sb.Append("&cc=" & CCRecipientAddress)
+        End If
 
         ' With Option Compare Text, > "" is true only for a non-empty string, so the attach part
         ' is added only when a path is given.

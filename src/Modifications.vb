@@ -19,12 +19,13 @@ Public Class TextProcs
 	Public Shared ReturnData As Object
 	Public Shared InputData As Object
 	''' <summary>
-	''' Result goes to ReturnData, which is reset first so any failure leaves it Nothing; only TXT
+	''' Result goes to ReturnData, which is reset first with InputData so any failure leaves it Nothing; only TXT
 	''' output is produced.
 	''' </summary>
 	Public Shared Function ConvertText(IsFile As Boolean, InputFileOrText As String, RequiredOutput As TextTypes, Optional InputType As TextTypes = TextTypes.UNKNOWN) As Boolean
 		On Error Resume Next
 		ReturnData = Nothing
+		InputData = Nothing
 		If IsFile Then
 			InputData = My.Computer.FileSystem.ReadAllText(InputFileOrText, System.Text.Encoding.Default)
 			' A .rtf or .txt extension overrides the InputType argument; other files keep the

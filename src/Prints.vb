@@ -178,13 +178,15 @@ Public Class Prints
     Private Sub m_PrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles m_PrintDocument.PrintPage
 
         On Error Resume Next
-        Dim Area As RectangleF = e.PageSettings.PrintableArea ' Mono leaves it empty and draws in points: the page in points serves
+        Dim Area As RectangleF = e.PageSettings.PrintableArea ' Mono leaves it empty and draws text in points: the page in points serves
         If Area.IsEmpty Then Area = New RectangleF(0, 0, e.PageSettings.Bounds.Width * 0.72F, e.PageSettings.Bounds.Height * 0.72F)
 
 
         Select Case WhatPrinting
 
             Case PrintTypes.Obraz
+                ' Images are drawn in the page's own units, so the page itself serves.
+                If e.PageSettings.PrintableArea.IsEmpty Then Area = e.PageSettings.Bounds
 
                 ' An image larger than the printable area in either direction is resized to fit; a
                 ' smaller one prints at full size at the top-left.

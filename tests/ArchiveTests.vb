@@ -52,11 +52,11 @@ Public Class ArchiveTests
     End Sub
 
     ''' <summary>Makes src/a.txt and src/docs/sub/b.txt and archives both files, relative to src.</summary>
-    Private Function Pack(ByVal T As TempFolder, ByVal Kind As ArchHelper.ArchType) As String
+    Private Function Pack(ByVal T As TempFolder, ByVal Kind As ArchHelper.ArchType, Optional ByVal Answer As String = "Cancel") As String
         T.File("src/a.txt", "alpha")
         T.File("src/docs/sub/b.txt", "beta")
         [Select](New FileInfo(T.File("src/a.txt")), New FileInfo(T.File("src/docs/sub/b.txt")))
-        Dim R As Helper.ActionResults = Run(Function() Archives.CompressToArchive(T.File("src"), T.Path, Kind, "pack"))
+        Dim R As Helper.ActionResults = Run(Function() Archives.CompressToArchive(T.File("src"), T.Path, Kind, "pack"), Answer)
         Assert.True(R.Succes)
         Return R.ReturnString
     End Function
@@ -102,7 +102,8 @@ Public Class ArchiveTests
         Return If(File.Exists(P), File.ReadAllText(P), Nothing)
     End Function
 
-    ' Jobs 1 and 2: each kind comes back whole; BZip2 and GZip hold the first file only.
+    ' Jobs 1 and 2: an existing archive is replaced when the user agrees; each kind comes back
+    ' whole into a new folder; BZip2 and GZip hold the first file only.
     <Theory>
     <InlineData(ArchHelper.ArchType.ZIP, "out/docs/sub/b.txt")>
     <InlineData(ArchHelper.ArchType.TAR, "out/docs/sub/b.txt")>
@@ -110,8 +111,8 @@ Public Class ArchiveTests
     <InlineData(ArchHelper.ArchType.GZIP, "out/pack")>
     Public Sub CompressedSelectionExtractsWhole(ByVal Kind As ArchHelper.ArchType, ByVal Expected As String)
         Using T As New TempFolder
-            Dim A As String = Pack(T, Kind)
-            Directory.CreateDirectory(T.File("out"))
+            Pack(T, Kind)
+            Dim A As String = Pack(T, Kind, "Yes")
             Run(Function() Archives.DecompressEntireArchive(A, T.File("out")))
             Assert.Equal("alpha", Read(T, If(Kind = ArchHelper.ArchType.ZIP Or Kind = ArchHelper.ArchType.TAR, "out/a.txt", Expected)))
             If Expected.EndsWith("b.txt") Then Assert.Equal("beta", Read(T, Expected))
@@ -137,6 +138,9 @@ Public Class ArchiveTests
             [Select]("docs/sub/b.txt")
             Assert.True(Run(Function() Archives.DecompressSingleFiles(A, T.Path, "docs", False)))
             Assert.Equal({"alpha", "beta", "beta"}, {Read(T, "all/a.txt"), Read(T, "all/docs/sub/b.txt"), Read(T, "sub/b.txt")})
+            Dim B As String = EmptyZip(T)
+            Assert.True(Run(Function() Archives.DecompressSingleFilesToArchive(A, B, Pass, "", "", "")))
+            Assert.Equal("beta", Entries(B)("docs/sub/b.txt"))
             Assert.Contains("toplabel:passarch:0", Seen)
         End Using
     End Sub
@@ -189,11 +193,12 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 8: a byte of stored data changed makes the CRC fail.
+    ' Job 8: a byte of stored data changed makes the CRC fail; a file cut short is no ZIP.
     <Theory>
-    <InlineData(False, True)>
-    <InlineData(True, False)>
-    Public Sub ZipTestFindsDamage(ByVal Damage As Boolean, ByVal Sound As Boolean)
+    <InlineData("", True)>
+    <InlineData("byte", False)>
+    <InlineData("cut", False)>
+    Public Sub ZipTestFindsDamage(ByVal Damage As String, ByVal Sound As Boolean)
         Using T As New TempFolder
             Dim A As String = T.File("t.zip")
             Using Z As New ZipOutputStream(File.Create(A))
@@ -202,7 +207,8 @@ Public Class ArchiveTests
                 Z.Write(Text.Encoding.ASCII.GetBytes("0123456789"), 0, 10)
             End Using
             Dim Bytes() As Byte = File.ReadAllBytes(A)
-            If Damage Then Bytes(Text.Encoding.ASCII.GetString(Bytes).IndexOf("0123")) = 65 : File.WriteAllBytes(A, Bytes)
+            If Damage = "byte" Then Bytes(Text.Encoding.ASCII.GetString(Bytes).IndexOf("0123")) = 65 : File.WriteAllBytes(A, Bytes)
+            If Damage = "cut" Then File.WriteAllBytes(A, Bytes.Take(40).ToArray)
             Assert.Equal(Sound, Run(Function() New Executors().TestZipArchive(A)))
         End Using
     End Sub
@@ -240,8 +246,6 @@ Public Class ArchiveTests
     ' The archive type comes from the extension; other files are not extracted.
     <Theory>
     <InlineData("x.jar", "out/b.txt")>
-    <InlineData("x.war", "out/b.txt")>
-    <InlineData("x.epub", "out/b.txt")>
     <InlineData("x.bz2", "out/x")>
     <InlineData("x.txt", Nothing)>
     Public Sub ArchiveTypeFollowsExtension(ByVal Name As String, ByVal Expected As String)

@@ -116,6 +116,10 @@ Public Class CryptographyTests
         Assert.NotEqual(Plain, ReturnString)
         Assert.True(Crypto.TextDecrypting(ReturnString, Pass, FileProcessingMethod.DataToText))
         Assert.Equal(Plain, ReturnString)
+        Dim H As HeaderInfo = Hdr(AlgorithmEnums.TripleDES, 128)
+        Assert.True(Crypto.TextEncrypting(Plain, Pass, False, FileProcessingMethod.DataToText, , , H))
+        Assert.True(Crypto.TextDecrypting(ReturnString, Pass, FileProcessingMethod.DataToText, , , H))
+        Assert.Equal(Plain, ReturnString)
     End Sub
 
     ' Job 5: to an array and back; to a file (named *_ENCRYPTED), back to a file (*_DECRYPTED) and to an array.
@@ -208,6 +212,9 @@ Public Class CryptographyTests
         Assert.False(Crypto.TextDecrypting(ReturnString, "wrong password", FileProcessingMethod.DataToText))
         Assert.True(Crypto.DataEncrypting({1, 2, 3}, Pass, True, FileProcessingMethod.DataToArray, ""))
         Assert.False(Crypto.DataDecrypting(FileByte, "wrong password", FileProcessingMethod.DataToArray))
+        Assert.True(Crypto.DataEncrypting({1, 2, 3}, Pass, True, FileProcessingMethod.DataToFile, T.File("d.bin")))
+        Assert.False(Crypto.DataDecrypting(File.ReadAllBytes(T.File("d_ENCRYPTED.bin")), "wrong password", FileProcessingMethod.DataToFile, T.File("d.bin")))
+        Assert.False(File.Exists(T.File("d_DECRYPTED.bin")))
     End Sub
 
     ' Rule: a key size the algorithm does not take fails and leaves no file.

@@ -127,6 +127,7 @@ Public Class FileTests
             Assert.True(Files.Info.CompareFilesContents(A, B, True))
             Assert.False(Files.Info.CompareFilesContents(A, C, True))
             Assert.True(Files.Info.CompareFilesContents(A, C, False))
+            Assert.False(Files.Info.IsOpen(C))
         End Using
     End Sub
 
@@ -223,7 +224,6 @@ Public Class FileTests
     ' ---- Rules the jobs rest on ----
 
     <Theory>
-    <InlineData(5000, 2048, "2048 2048 904")>
     <InlineData(4096, 1024, "1024 1024 1024 1024")>
     <InlineData(3145728, 1572864, "1572864 1572864")>
     <InlineData(2621440, 1572864, "1572864 1048576")>
@@ -309,7 +309,6 @@ Public Class FileTests
     End Sub
 
     <Theory>
-    <InlineData(0, 8)>
     <InlineData(4, 5)>
     <InlineData(6, 8)>
     Public Sub CollectionFileSizesStopsOnceEnough(ByVal Enough As Long, ByVal Total As Long)

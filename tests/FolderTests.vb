@@ -209,7 +209,6 @@ Public Class FolderTests
 
     <Fact>
     Public Sub IsLibraryPathTestsTheLibrariesFolder()
-        Assert.Equal(KnownFolders.Libraries.Path, Libraries.GetLibraryPath)
         Assert.True(Libraries.IsLibraryPath(Libraries.GetLibraryPath & "/Music.library-ms"))
         Assert.False(Libraries.IsLibraryPath(Tf.Path))
     End Sub

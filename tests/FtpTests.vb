@@ -99,6 +99,8 @@ Public Class FtpTests
             Remote("a long enough file name number " & I & ".txt", Bytes(I))
         Next
         IO.File.SetLastWriteTime(Remote("old.txt", Bytes(3)), New Date(2020, 1, 5))
+        Dim Stamp As Date = Date.UtcNow.Date.AddHours(22).AddMinutes(8)
+        IO.File.SetLastWriteTimeUtc(Remote("a long enough file name number 30.txt"), Stamp)
         IO.Directory.CreateDirectory(Remote("sub"))
         Remote("sub/inner.bin", Bytes(1))
         Connect()
@@ -113,7 +115,7 @@ Public Class FtpTests
         Assert.Equal(New Date(2020, 1, 5), Date.Parse(Old.SubItems(2).Text))
         Assert.Equal(3L, CType(Old.Tag, Helper.ShellFileInfo).Data1)
         Dim Newest = Ftp.FilesList.Single(Function(F) F.Text = "a long enough file name number 30.txt")
-        Assert.Equal(Date.Now.Date, Date.Parse(Newest.SubItems(2).Text).Date)
+        Assert.Equal(Stamp, Date.Parse(Newest.SubItems(2).Text))
         Assert.Equal(30L, CType(Newest.Tag, Helper.ShellFileInfo).Data1)
     End Sub
 
@@ -145,7 +147,6 @@ Public Class FtpTests
     Public Sub GetFileSizeGivesTheRemoteSize()
         Remote("a.txt", Bytes(1234))
         Connect()
-        Ftp.SetBinaryMode(True)
         Assert.Equal(1234L, Ftp.GetFileSize("a.txt"))
     End Sub
 
@@ -221,7 +222,7 @@ Public Class FtpTests
     ''' <summary>Each refusing reply reaches Helper.Connection as an error with the server's text.</summary>
     <Theory, InlineData("DELE", "Error No such file or directory."), InlineData("RNFR", "Error No such file or directory."),
         InlineData("RMD", "Error No such file or directory."), InlineData("MKD", "Error File exists."),
-        InlineData("SIZE", "Error SIZE not allowed in ASCII mode."), InlineData("STOR", "Error Is a directory.")>
+        InlineData("SIZE", "Error /there is not retrievable."), InlineData("STOR", "Error Is a directory.")>
     Public Sub RefusedCommandsRaiseTheServersText(ByVal Command As String, ByVal Expected As String)
         IO.Directory.CreateDirectory(Remote("there"))
         IO.File.WriteAllBytes(Here.File("there"), Bytes(10))

@@ -8,12 +8,12 @@ Public Class TextPictureTests
     ' cups-pdf writes each job the default queue prints into ~/PDF (tests/run.sh sets the queue up).
     Private Shared ReadOnly PdfFolder As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
 
-    Private Shared Function PrintedText(ByVal Since As Date, Optional ByVal Layout As String = "-raw") As String
+    Private Shared Function PrintedText(ByVal Since As Date, Optional ByVal Layout As String = "-raw", Optional ByVal Tool As String = "pdftotext") As String
         For i As Integer = 1 To 60
             Dim Pdf = If(Directory.Exists(PdfFolder), Directory.GetFiles(PdfFolder, "*.pdf").Where(Function(f) File.GetLastWriteTime(f) >= Since).FirstOrDefault, Nothing)
             If Pdf IsNot Nothing Then
                 Threading.Thread.Sleep(500)
-                Dim P = Process.Start(New ProcessStartInfo("pdftotext", Layout & " """ & Pdf & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Dim P = Process.Start(New ProcessStartInfo(Tool, Layout & " """ & Pdf & """" & If(Tool = "pdftotext", " -", "")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
                 Dim Text = P.StandardOutput.ReadToEnd()
                 File.Delete(Pdf)
                 Return Text.Replace(vbCr, "")
@@ -45,6 +45,8 @@ Public Class TextPictureTests
             Assert.Equal("Hello bold text", CStr(TextProcs.ReturnData).Trim)
             Assert.True(TextProcs.ConvertText(False, "<p>Hi<br>there <b>you</b></p>", TextProcs.TextTypes.TXT, TextProcs.TextTypes.HTML))
             Assert.Equal("Hi" & vbCrLf & "there you", TextProcs.ReturnData)
+            Assert.False(TextProcs.ConvertText(True, T.File("missing.txt"), TextProcs.TextTypes.TXT))
+            Assert.Null(TextProcs.ReturnData)
             Assert.Equal("ab", TextProcs.TrimToNull("ab" & vbNullChar & "c"))
             Assert.Equal("/tmp/a b.txt", New TextProcs().URLDecode("file:///tmp/a%20b.txt"))
             Assert.Equal(System.Text.Encoding.ASCII.CodePage, TextProcs.FindEncoding("us-ascii").CodePage)
@@ -111,16 +113,19 @@ Public Class TextPictureTests
         Dim Since = Date.Now.AddSeconds(-1)
         Dim Answering = Answer(Shown)
         Try
-            Pr.ImageToPrint = New Bitmap(2000, 1000)
+            Pr.ImageToPrint = New Bitmap(200, 100)
             Pr.PrintPreviewImage()
             Assert.Null(Pr.ImageToPrint)
-            Pr.ImageToPrint = New Bitmap(200, 100)
+            Pr.ImageToPrint = New Bitmap(2000, 1000)
+            Graphics.FromImage(Pr.ImageToPrint).Clear(Color.Black)
             Pr.PrintOptionsImage(Nothing)
         Finally
             Answering.Dispose()
         End Try
         Assert.Equal({"PrintPreviewDialog", "DialogForm"}, Shown)
-        Assert.NotNull(PrintedText(Since))
+        ' The picture larger than the page fills the page's width (A4 or Letter): its pixels over its ppi, in hundredths of an inch.
+        Dim Listed() As String = PrintedText(Since, "-list", "pdfimages").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)(2).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.InRange(CInt(Listed(3)) * 100 \ CInt(Listed(12)), 827, 850)
     End Sub
 
     <Theory>

@@ -698,6 +698,11 @@ Public Class Executors
 
                 Dim ENT As ZipEntry = ZipFi.GetNextEntry
                 While Not IsNothing(ENT)
+                    ' Passing an encrypted entry written with a data descriptor needs the
+                    ' password too, so every encrypted entry gets it, selected or not.
+                    If ENT.IsCrypted Then
+                        ZipFi.Password = HasloSrc
+                    End If
                     For i = 1 To cFilesCol.Count
                         EventDo()
                         Dim DSTSFile As Boolean = False
@@ -716,9 +721,6 @@ Public Class Executors
                             DSTSFile = True
                         End If
                         If DSTSFile Then
-                            If ENT.IsCrypted Then
-                                ZipFi.Password = HasloSrc
-                            End If
                             Dim pth As String = ""
                             Dim pth1 As String = Path.GetDirectoryName(ENT.Name)
                             Dim fnm As String = Path.GetFileName(ENT.Name)
@@ -949,16 +951,17 @@ Public Class Executors
         ArchHelper.LoadArchOpt()
         Dim FilesComressed As Integer = 0
         Dim CompressedAll As Integer = 0
-        Dim ZipFileObj As New ZipFile(ZipFilePath)
+        Dim ZipFileObj As ZipFile = Nothing
         Dim MErrors As Boolean
 
         Try
+            ZipFileObj = New ZipFile(ZipFilePath)
             MErrors = Not ZipFileObj.TestArchive(True, TestStrategy.FindFirstError, AddressOf ZipTestResults)
         Catch ex As Exception
             MErrors = True
             RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.Message_error, 172, ex.Message, 0, "", "", "", "", "", 0)
         Finally
-            ZipFileObj.Close()
+            If ZipFileObj IsNot Nothing Then ZipFileObj.Close()
         End Try
 
         Return (MErrors = False)
@@ -989,6 +992,7 @@ Public Class Executors
             End If
         End If
         If My.Computer.FileSystem.FileExists(FName) Then FileIO.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+        If Not Directory.Exists(DestinationFolder) Then System.IO.Directory.CreateDirectory(DestinationFolder)
         RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 83, 0, 0, BZipFilePath, "", "", "", "", 0)
         Dim inStream As FileStream = File.OpenRead(CStr(BZipFilePath))
         Dim outStream As FileStream = File.Create(FName)
@@ -1058,6 +1062,7 @@ Public Class Executors
             End If
         End If
         If My.Computer.FileSystem.FileExists(FName) Then FileIO.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+        If Not Directory.Exists(DestinationFolder) Then System.IO.Directory.CreateDirectory(DestinationFolder)
         Dim Buffer(4095) As Byte
         ' Disposing the GZipInputStream also closes the file it wraps.
         Using inStream As System.IO.Stream = New GZipInputStream(File.OpenRead(CStr(ZipFilePath)))

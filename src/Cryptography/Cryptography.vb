@@ -311,7 +311,7 @@ Namespace Cryptography
             Dim Header As HeaderInfo
             Dim ExitRezults As Boolean
 
-            If FileMehod = FileProcessingMethod.DataToText Then Header = GetHeaderFromOptions(5) Else Header = ReadHeader(True, TextToDecrypt, CryptoStreamMode.Read, True, False)
+            If FileMehod = FileProcessingMethod.DataToText Then Header = If(vHeader.Proceed, vHeader, GetHeaderFromOptions(5)) Else Header = ReadHeader(True, TextToDecrypt, CryptoStreamMode.Read, True, False)
 
             If Not Header.Proceed Then
                 Return False

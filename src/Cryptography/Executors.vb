@@ -1590,6 +1590,7 @@ Friend Class Executors
             NewVHeader = vHeader
             If Not NewVHeader.Proceed Then Return False
         End If
+        If Not CheckOriginal(NewVHeader, Pass) Then Return False
         Dim msTemp As System.IO.MemoryStream = Nothing
         Dim msFile As System.IO.FileStream = Nothing
         Dim temp As String = ""
