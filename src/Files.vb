@@ -369,10 +369,9 @@ Partial Public Class Files
                 End If
 
                 ' Without DeepCompare, equal length alone is taken as a match.
+                Dim iBoolean As Boolean = True
                 If DeepCompare Then
                     Dim filebyte As Integer, filebyte2 As Integer
-                    Dim iBoolean As Boolean
-                    iBoolean = True
                     ' Both streams have the same length here, so both reach -1 together at the end
                     ' and the loop stops only at end of file or at the first differing byte.
                     Do
@@ -384,14 +383,6 @@ Partial Public Class Files
                             Exit Do
                         End If
                     Loop Until filebyte = -1
-
-                    fs1.Close()
-                    fs1.Dispose()
-
-                    fs2.Close()
-                    fs2.Dispose()
-
-                    Return iBoolean
                 End If
                 fs1.Close()
                 fs1.Dispose()
@@ -399,7 +390,7 @@ Partial Public Class Files
                 fs2.Close()
                 fs2.Dispose()
 
-                Return True
+                Return iBoolean
             Catch ex As Exception
                 Tempstring = ex.Message
                 Return False

@@ -178,15 +178,13 @@ Public Class Prints
     Private Sub m_PrintDocument_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles m_PrintDocument.PrintPage
 
         On Error Resume Next
-        Dim Area As RectangleF = e.PageSettings.PrintableArea ' Mono leaves it empty and draws text in points: the page in points serves
-        If Area.IsEmpty Then Area = New RectangleF(0, 0, e.PageSettings.Bounds.Width * 0.72F, e.PageSettings.Bounds.Height * 0.72F)
+        Dim Area As RectangleF = e.PageSettings.PrintableArea ' Mono leaves it empty: the page serves
+        If Area.IsEmpty Then Area = e.PageSettings.Bounds
 
 
         Select Case WhatPrinting
 
             Case PrintTypes.Obraz
-                ' Images are drawn in the page's own units, so the page itself serves.
-                If e.PageSettings.PrintableArea.IsEmpty Then Area = e.PageSettings.Bounds
 
                 ' An image larger than the printable area in either direction is resized to fit; a
                 ' smaller one prints at full size at the top-left.
@@ -206,6 +204,8 @@ Public Class Prints
 
 
             Case PrintTypes.Tekst
+                ' Mono draws text in points, so there the page is measured in points.
+                If e.PageSettings.PrintableArea.IsEmpty Then Area = New RectangleF(0, 0, Area.Width * 0.72F, Area.Height * 0.72F)
 
                 Dim brush As Brush = New SolidBrush(Color.Black)
                 ' Example with a line height of 20 and top 0: header at 0, rule line at 20, text
