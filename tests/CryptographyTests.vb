@@ -65,13 +65,14 @@ Public Class CryptographyTests
         Next
     End Sub
 
-    ' Job 1 to an array and to text; the array carries a header, so DataDecrypting takes it back.
+    ' Job 1 to an array and to text (Base64); both carry a header, so DataDecrypting takes them back.
     <Fact>
     Public Sub FileEncryptingToArrayAndText()
         Assert.True(Crypto.FileEncrypting(Src, Pass, True, FileProcessingMethod.FileToArray, "", Nothing, True).Succes)
         Dim Enc As Byte() = FileByte
         Dim R = Crypto.FileEncrypting(Src, Pass, True, FileProcessingMethod.FileToText, "", Nothing, True)
-        Assert.Equal(Text.Encoding.UTF8.GetString(Enc), R.ReturnString)
+        Assert.True(Crypto.DataDecrypting(Convert.FromBase64String(R.ReturnString), Pass, FileProcessingMethod.DataToArray))
+        Assert.Equal(Plain, Text.Encoding.UTF8.GetString(FileByte))
         Assert.True(Crypto.DataDecrypting(Enc, Pass, FileProcessingMethod.DataToArray))
         Assert.Equal(Plain, Text.Encoding.UTF8.GetString(FileByte))
     End Sub
@@ -154,20 +155,21 @@ Public Class CryptographyTests
         Assert.Equal({AlgorithmEnums.DES, HASHEnums.SHA1, 64S}, {CType(H.Alg, Object), H.Hashe, H.KeySize})
     End Sub
 
-    ' Job 7 on "abc"; job 8's ConvertToHash on the same names.
+    ' Job 7 on "abc" (CRC32 also on "c", whose CRC32 starts with a zero); job 8's ConvertToHash on the same names.
     <Theory>
     <InlineData(HASHEnums.MD5, "900150983cd24fb0d6963f7d28e17f72")>
     <InlineData(HASHEnums.SHA1, "a9993e364706816aba3e25717850c26c9cd0d89d")>
     <InlineData(HASHEnums.SHA256, "ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad")>
     <InlineData(HASHEnums.SHA384, "cb00753f45a35e8bb5a03d699ac65007272c32ab0eded1631a8b605a43ff5bed8086072ba1e7cc2358baeca134c825a7")>
     <InlineData(HASHEnums.SHA512, "ddaf35a193617abacc417349ae20413112e6fa4e89a97ea20a9eeee64b55d39a2192992a274fc1a836ba3c23a3feebbd454d4423643ce80e2a9ac94fa54ca49f")>
-    <InlineData(HASHEnums.CRC32, "352441C2")>
-    Public Sub HashesMatchKnownDigests(ByVal Hash As HASHEnums, ByVal Digest As String)
-        Dim F As String = T.File("abc.txt", "abc")
+    <InlineData(HASHEnums.CRC32, "352441c2")>
+    <InlineData(HASHEnums.CRC32, "06b9df6f", "c")>
+    Public Sub HashesMatchKnownDigests(ByVal Hash As HASHEnums, ByVal Digest As String, Optional ByVal Content As String = "abc")
+        Dim F As String = T.File("abc.txt", Content)
         Assert.Equal(Hash, Fn.ConvertToHash(Hash.ToString))
         Assert.Equal(Digest, Fn.GetFileHash(F, AlgorithmEnums.AES, Hash))
         ' Text has no CRC32: it answers "" and tells the host.
-        Assert.Equal(If(Hash = HASHEnums.CRC32, "", Digest), Fn.GetTextHash("abc", AlgorithmEnums.AES, Hash))
+        Assert.Equal(If(Hash = HASHEnums.CRC32, "", Digest), Fn.GetTextHash(Content, AlgorithmEnums.AES, Hash))
     End Sub
 
     ' Rule: the password (here the answer to the "pass" request) needs 8 characters, blanks alone do not count.
@@ -217,11 +219,14 @@ Public Class CryptographyTests
         Assert.False(File.Exists(T.File("d_DECRYPTED.bin")))
     End Sub
 
-    ' Rule: a key size the algorithm does not take fails and leaves no file.
+    ' Rule: a key size the algorithm does not take fails and leaves no file; a source that cannot be
+    ' opened fails with no output path.
     <Fact>
     Public Sub KeySizeNotTakenFails()
         Assert.False(Crypto.FileEncrypting(Src, Pass, False, FileProcessingMethod.FileToFile, T.File("x.enc"), Hdr(AlgorithmEnums.DES, 128), True).Succes)
         Assert.False(File.Exists(T.File("x.enc")))
+        Dim R = Crypto.FileEncrypting(T.File("missing.txt"), Pass, True, FileProcessingMethod.FileToFile, "", Nothing, True)
+        Assert.Equal({"False", ""}, {R.Succes.ToString, R.ReturnString})
     End Sub
 
     ' Expiry (Validation 96/97) stays in force: the caller's header gives the dates.

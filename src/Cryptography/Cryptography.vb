@@ -116,9 +116,10 @@ Namespace Cryptography
                 Case FileProcessingMethod.FileToText
                     Dim Result As Helper.ActionResults = Exec.EncryptFileToArray(vFile, vPass, Header)
                     If Result.Succes Then
-                        ' EncryptFileToArray leaves its output in the shared FileByte. It is read
-                        ' as UTF-8 and cleared so a later call cannot pick it up.
-                        ExitRezults.Succes = True : ExitRezults.ReturnString = System.Text.Encoding.UTF8.GetString(FileByte)
+                        ' EncryptFileToArray leaves its output in the shared FileByte. It is given
+                        ' as Base64, which keeps every byte (DataDecrypting takes the decoded bytes
+                        ' back), and cleared so a later call cannot pick it up.
+                        ExitRezults.Succes = True : ExitRezults.ReturnString = System.Convert.ToBase64String(FileByte)
                         FileByte = Nothing
                         Return ExitRezults
                     Else

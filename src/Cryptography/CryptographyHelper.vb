@@ -121,7 +121,7 @@ Namespace Cryptography
                 ReDim HeaderBytes(vArray.Length)
                 Array.Copy(vArray, HeaderBytes, vArray.Length)
             Else
-                Array.Copy(vArray, HeaderBytes, 500)
+                HeaderBytes = vArray
             End If
 
             Dim MS As New MemoryStream(HeaderBytes)
@@ -174,7 +174,7 @@ Namespace Cryptography
                 ReDim HeaderBytes(FileByte.Length)
                 Array.Copy(FileByte, HeaderBytes, FileByte.Length)
             Else
-                Array.Copy(FileByte, HeaderBytes, 500)
+                HeaderBytes = FileByte
             End If
             Return ReadHeader(HeaderBytes, Tryb, GiveMessage, GiveInfo)
         End Function
@@ -191,7 +191,7 @@ Namespace Cryptography
                 ReDim HeaderBytes(TextBytes.Length)
                 Array.Copy(TextBytes, HeaderBytes, TextBytes.Length)
             Else
-                Array.Copy(TextBytes, HeaderBytes, 500)
+                HeaderBytes = TextBytes
             End If
             Return ReadHeader(HeaderBytes, Tryb, GiveMessage, GiveInfo)
         End Function

@@ -1099,8 +1099,10 @@ Friend Class Executors
 
             Else
                 ScanResponse = ScanFilesResponse.Aborted
-                Dim fica As New System.IO.FileInfo(temp)
-                fica.Delete()
+                If temp > "" Then
+                    Dim fica As New System.IO.FileInfo(temp)
+                    fica.Delete()
+                End If
             End If
 
         End Try

@@ -96,8 +96,9 @@ Namespace Cryptography
                 Loop
 
                 FS.Close() : FS.Dispose()
-                Return Hex(Not (CRC32Result))
+                Return (Not CRC32Result).ToString("x8")
             Catch ex As Exception
+                Helper.RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.Cryptography, PRIBENIXCommon.Helper.ConnectionTypes.Error, 75, ex.Message, 0, "", "", "", "", 0, 0)
                 Return ""
             End Try
         End Function
