@@ -10,10 +10,13 @@ Imports PRIBENIXCommon.SoftFunctions
 Public Class ArchiveTests
     Private Seen As New List(Of String)
     Private Const Pass As String = "secret"
+    ''' <summary>The user aborts once the progress bar reaches this percent.</summary>
+    Private AbortAt As Integer = 101
 
     Private Sub OnConnection(ByVal HpId As PRIBENIXCommon.Helper.Messkeys, ByVal ID As PRIBENIXCommon.Helper.ConnectionTypes, ByVal SIData1 As Object, ByVal SIData2 As Object, ByVal SIData3 As Object, ByVal SIData1Plus As String, ByVal SIData2Plus As String, ByVal SIData3Plus As String, ByVal PlainText As String, ByRef AddData As Object, ByRef AddData2 As Object)
         Seen.Add(ID.ToString & ":" & PlainText & ":" & CStr(SIData1))
         If PlainText = "passarch" Then Archives.CurrentPassword = Pass
+        If ID = PRIBENIXCommon.Helper.ConnectionTypes.progress AndAlso CInt(SIData1) >= AbortAt Then Helper.ScanResponse = Helper.ScanFilesResponse.Aborted
     End Sub
 
     ''' <summary>Runs a job as a host does; Answer, when given, is the button pressed on any question.</summary>
@@ -302,6 +305,7 @@ Public Class ArchiveTests
     <InlineData("overwrite", 5, True)>
     <InlineData("older", 5, False)>
     <InlineData("ext", 5, False)>
+    <InlineData("noext", 5, True)>
     <InlineData("hidden", 5, False)>
     <InlineData("smallerKB", 5, True)>
     <InlineData("smallerKB", 2000, False)>
@@ -312,17 +316,36 @@ Public Class ArchiveTests
         Using T As New TempFolder
             Dim Dest As String = T.File("b.txt", "old")
             File.SetLastWriteTime(Dest, Now.AddHours(1))
-            ArchHelper.OPT = New ArchHelper.ArchiveOptions With {.SizeSmallerTypeDE = "KB", .SizeLargerTypeDE = "Bytes", .SizeSmallerDataDE = 1, .SizeLargerDataDE = 1000, .ExcludeFilesDataDE = ".txt", .ExcludeAttrDataCM = "hidden", .BeforeDateDataDE = Today.AddDays(2)}
+            ArchHelper.OPT = New ArchHelper.ArchiveOptions With {.SizeSmallerTypeDE = "KB", .SizeLargerTypeDE = "Bytes", .SizeSmallerDataDE = 1, .SizeLargerDataDE = 1000, .ExcludeFilesDataDE = ".txt", .ExcludeAttrDataCM = "readonly", .ExcludeAttrDataDE = "hidden", .BeforeDateDataDE = Today.AddDays(2)}
             Select Case Rule
                 Case "overwrite" : ArchHelper.OPT.OverwiteDE = True : ArchHelper.OPT.ExcludeFilesUseDE = True
                 Case "older" : ArchHelper.OPT.SkipIfOlderDE = True
-                Case "ext" : ArchHelper.OPT.ExcludeFilesUseDE = True
+                Case "ext", "noext" : ArchHelper.OPT.ExcludeFilesUseDE = True
                 Case "hidden" : ArchHelper.OPT.ExcludeAttrUseDE = True
                 Case "smallerKB" : ArchHelper.OPT.SizeSmallerUseDE = True
                 Case "larger" : ArchHelper.OPT.SizeLargerUseDE = True
                 Case "before" : ArchHelper.OPT.BeforeDateUseDE = True
             End Select
-            Assert.Equal(Kept, Archives.FilterFilesForDeCompression("docs/b.txt", Dest, Now, 2, Size, False))
+            Assert.Equal(Kept, Archives.FilterFilesForDeCompression(If(Rule = "noext", "docs/b", "docs/b.txt"), Dest, Now, 2, Size, False))
+        End Using
+    End Sub
+
+    ' An abort in the middle of a file still leaves a finished archive with the files before it.
+    <Theory>
+    <InlineData(ArchHelper.ArchType.ZIP)>
+    <InlineData(ArchHelper.ArchType.TAR)>
+    Public Sub AbortInAFileLeavesAFinishedArchive(ByVal Kind As ArchHelper.ArchType)
+        Using T As New TempFolder
+            T.File("src/a.txt", "alpha")
+            T.File("src/big.bin", New String("x"c, 2000000))
+            [Select](New FileInfo(T.File("src/a.txt")), New FileInfo(T.File("src/big.bin")))
+            Dim A As String = T.File("pack." & LCase(Kind.ToString))
+            AbortAt = 10
+            Run(Function() Archives.CompressToArchive(T.File("src"), T.Path, Kind, "pack"))
+            AbortAt = 101
+            If Kind = ArchHelper.ArchType.ZIP Then Assert.Equal("alpha", Entries(A)("a.txt"))
+            Run(Function() Archives.DecompressEntireArchive(A, T.File("out")))
+            Assert.Equal("alpha", Read(T, "out/a.txt"))
         End Using
     End Sub
 

@@ -40,6 +40,7 @@ Namespace Archive
             Dim ExcludeAttrUseCM As Boolean
             Dim ExcludeAttrUseDE As Boolean
             Dim ExcludeAttrDataCM As String
+            Dim ExcludeAttrDataDE As String
             Dim BeforeDateUseCM As Boolean
             Dim BeforeDateUseDE As Boolean
             Dim BeforeDateDataCM As Date
@@ -96,6 +97,7 @@ Namespace Archive
             OPT.ExcludeFilesUseDE = CBool(Reg.GetValue(True, "Archiver\Decompression", "ExcludeFilesUse", False))
             OPT.ExcludeFilesDataDE = Reg.GetValue(True, "Archiver\Decompression", "ExcludeFilesData", "")
             OPT.ExcludeAttrUseDE = CBool(Reg.GetValue(True, "Archiver\Decompression", "ExcludeAttrUse", False))
+            OPT.ExcludeAttrDataDE = Reg.GetValue(True, "Archiver\Decompression", "ExcludeAttrData", "")
             OPT.BeforeDateUseDE = CBool(Reg.GetValue(True, "Archiver\Decompression", "BeforeDateUse", False))
             OPT.BeforeDateDataDE = Reg.GetValue(True, "Archiver\Decompression", "BeforeDateData", Today)
             OPT.AfterDateUseDE = CBool(Reg.GetValue(True, "Archiver\Decompression", "AfterDateUse", False))

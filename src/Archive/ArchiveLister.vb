@@ -402,7 +402,7 @@ Public Class ArchiveLister
                     Else
                         ' A file without an extension gets the icon and type name looked up for
                         ' "*.*".
-                        SystemCommons.SHGetFileInfo("*.*", 0, LoopSIcon, SystemCommons.cbFileInfo, wFolderInfo)
+                        SystemCommons.SHGetFileInfo("*.*", 0, LoopSIcon, SystemCommons.cbFileInfo, dwFolderInfo)
                         sLVI.ImageIndex = LoopSIcon.iIcon
                         sLVI.SubItems.Add(LoopSIcon.szTypeName)
                     End If
@@ -571,7 +571,7 @@ Public Class ArchiveLister
                 nsFile.Pidl = Nothing
                 nsFile.Path = FItem.Name
 
-                If LCase(nsFile.Path).EndsWith(".Tar") Then
+                If LCase(nsFile.Path).EndsWith(".tar") Then
                     nsFile.IsFolder = False
                 Else
                     nsFile.IsFolder = FItem.IsDirectory

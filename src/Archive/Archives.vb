@@ -336,43 +336,43 @@ Namespace Archive
             End If
 
             If OPT.ExcludeFilesUseDE Then
-                If InStr(OPT.ExcludeFilesDataDE, LCase(IO.Path.GetExtension(FileExtracted))) > 0 Then
+                If IO.Path.GetExtension(FileExtracted) > "" And InStr(" " & OPT.ExcludeFilesDataDE & " ", " " & IO.Path.GetExtension(FileExtracted) & " ") > 0 Then
                     If FeedToActionTable Then mResults = 185 : GoTo BB Else Return False
                 End If
             End If
 
             If OPT.ExcludeAttrUseDE And Atrr > -1 Then
-                If InStr(OPT.ExcludeAttrDataCM, "readonly") > 0 And (Atrr And 1) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "readonly") > 0 And (Atrr And 1) <> 0 Then
                     If FeedToActionTable Then mResults = 174 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "hidden") > 0 And (Atrr And 2) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "hidden") > 0 And (Atrr And 2) <> 0 Then
                     If FeedToActionTable Then mResults = 175 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "system") > 0 And (Atrr And 4) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "system") > 0 And (Atrr And 4) <> 0 Then
                     If FeedToActionTable Then mResults = 176 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "compressed") > 0 And (Atrr And 2048) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "compressed") > 0 And (Atrr And 2048) <> 0 Then
                     If FeedToActionTable Then mResults = 177 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "encrypted") > 0 And (Atrr And 16384) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "encrypted") > 0 And (Atrr And 16384) <> 0 Then
                     If FeedToActionTable Then mResults = 178 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "reparsepoint") > 0 And (Atrr And 1024) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "reparsepoint") > 0 And (Atrr And 1024) <> 0 Then
                     If FeedToActionTable Then mResults = 179 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "sparsefile") > 0 And (Atrr And 512) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "sparsefile") > 0 And (Atrr And 512) <> 0 Then
                     If FeedToActionTable Then mResults = 180 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "offline") > 0 And (Atrr And 4096) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "offline") > 0 And (Atrr And 4096) <> 0 Then
                     If FeedToActionTable Then mResults = 181 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "archive") > 0 And (Atrr And 32) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "archive") > 0 And (Atrr And 32) <> 0 Then
                     If FeedToActionTable Then mResults = 182 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "notindexed") > 0 And (Atrr And 8192) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "notindexed") > 0 And (Atrr And 8192) <> 0 Then
                     If FeedToActionTable Then mResults = 183 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataCM, "temporary") > 0 And (Atrr And 256) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "temporary") > 0 And (Atrr And 256) <> 0 Then
                     If FeedToActionTable Then mResults = 184 : GoTo BB Else Return False
                 End If
             End If

@@ -94,7 +94,7 @@ Public Class Executors
                     Entry = TF.NameTransform.TransformFile(Entry)
                     Dim F2 As New ZipEntry(Entry)
                     Dim F33 As FileStream = File.OpenRead(SourcePath)
-                    Dim SegCnt As Integer = Convert.ToInt32(F33.Length - 1)
+                    Dim SegCnt As Long = Convert.ToInt64(F33.Length - 1)
                     F2.DateTime = CType(FInfo.Data2, IO.FileInfo).LastWriteTime
                     ' The size is declared before PutNextEntry writes the entry header.
                     F2.Size = F33.Length
@@ -125,6 +125,9 @@ Public Class Executors
                         End If
                         EventDo()
                     End While
+                    ' An abort in the middle of the file leaves fewer bytes than declared, which
+                    ' Finish refuses; the entry is cut to the bytes written.
+                    If ScanResponse = ScanFilesResponse.Aborted Then F2.Size = F33.Position
                     ' The source is closed before the abort test, so its handle is released even
                     ' when the loop ends here.
                     F1.Flush()
@@ -396,7 +399,7 @@ Public Class Executors
         If MErrors Then
             Return False
         End If
-        Dim SizeAcc As Integer
+        Dim SizeAcc As Long
 
         ' Cleared so a remembered overwrite answer from an earlier operation does not apply here.
         MyMessSetup.Response = MessageResponsesEnum.NULL
@@ -628,7 +631,7 @@ Public Class Executors
                             If pth <> String.Empty Then
                                 ' Every file gets its own BeginUpdate/CommitUpdate pair.
                                 ZipFileObj.BeginUpdate()
-                                Dim SourceStructure As New System.IO.FileStream(FileName, FileMode.Open)
+                                Dim SourceStructure As New System.IO.FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                                 ' The whole source file is read into memory and handed to ZipFile
                                 ' through MemoryDataSource.
                                 Dim Buff(SourceStructure.Length - 1) As Byte
@@ -1311,6 +1314,9 @@ Public Class Executors
                         End If
                         EventDo()
                     End While
+                    ' The header already holds the whole size, which Finish insists on, so an
+                    ' abort in the middle of the file still copies the rest of it.
+                    If ScanResponse = ScanFilesResponse.Aborted Then F33.CopyTo(F1)
 
                     F1.Flush()
                     F33.Close()
@@ -1388,7 +1394,7 @@ Public Class Executors
             RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.Message_error, 172, ex.Message, 0, "", "", "", "", "", 0)
         End Try
         If MErrors Then Return False
-        Dim SizeAcc As Integer
+        Dim SizeAcc As Long
         Dim dsfsd As Boolean
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
