@@ -336,7 +336,7 @@ Namespace Archive
             End If
 
             If OPT.ExcludeFilesUseDE Then
-                If IO.Path.GetExtension(FileExtracted) > "" And InStr(" " & OPT.ExcludeFilesDataDE & " ", " " & IO.Path.GetExtension(FileExtracted) & " ") > 0 Then
+                If IO.Path.GetExtension(FileExtracted) > "" And InStr(" " & OPT.ExcludeFilesDataDE & " ", " " & LCase(IO.Path.GetExtension(FileExtracted)) & " ") > 0 Then
                     If FeedToActionTable Then mResults = 185 : GoTo BB Else Return False
                 End If
             End If
