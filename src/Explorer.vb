@@ -298,7 +298,7 @@ Public Class Explorer
                 explorerBrowser.Focus()
                 ' Focus must come first, because SendKeys types Ctrl+A into whichever control has
                 ' focus.
-                SendKeys.Send("^A")
+                SendKeys.Send("^a")
 
             Case Helper.BrowserActions.DeselectChecked
                 If explorerBrowser.Items.Count > 0 Then
@@ -597,8 +597,10 @@ Public Class Explorer
 
             Dim dropFiles As String() = DirectCast(data.GetData(DataFormats.FileDrop), String())
             Dim fileops As IO.MemoryStream = DirectCast(data.GetData("Preferred DropEffect", True), IO.MemoryStream)
-            ' Only the low byte is read; 2 and 5 both fit in it.
-            Dim moveEffect As Integer = fileops.ReadByte()
+            ' Only the low byte is read; 2 and 5 both fit in it. ToArray reads from the start
+            ' wherever the stream stands (a paste in this process gets CopyToClipboard's stream
+            ' back at its end), and still works after the Dispose below.
+            Dim moveEffect As Integer = fileops.ToArray(0)
 
             fileops.Dispose()
 

@@ -46,6 +46,15 @@ Public Class ExplorerTests
         Lv.FocusedItem = Lv.Items(Places.Last)
     End Sub
 
+    ''' <summary>Lets the window work until the condition holds, for at most a second.</summary>
+    Private Sub WaitFor(ByVal Condition As Func(Of Boolean))
+        For K As Integer = 1 To 50
+            Application.DoEvents()
+            If Condition() Then Exit Sub
+            Threading.Thread.Sleep(20)
+        Next
+    End Sub
+
     <Fact>
     Public Sub BrowseNavigatesAndReportsTheNewFolder()
         Dim Folder As String = T.File("sub")
@@ -128,11 +137,7 @@ Public Class ExplorerTests
         XSetInputFocus(Display, F.Handle, 1, IntPtr.Zero)
         XCloseDisplay(Display)
         Ex.SpecialActions(Helper.BrowserActions.SelectAll)
-        For K As Integer = 1 To 50
-            Application.DoEvents()
-            If Ex.ItemSelectedCount = 3 Then Exit For
-            Threading.Thread.Sleep(20)
-        Next
+        WaitFor(Function() Ex.ItemSelectedCount = 3)
         Assert.Equal(3, Ex.ItemSelectedCount)
         For Each Action In {Helper.BrowserActions.CutSelected, Helper.BrowserActions.CopySelected}
             Ex.SpecialActions(Action)
@@ -140,6 +145,10 @@ Public Class ExplorerTests
             Assert.Equal({"sub", "b.txt", "c.zip"}.Select(AddressOf T.File), CType(Data.GetData(DataFormats.FileDrop), String()))
             Assert.Equal(If(Action = Helper.BrowserActions.CutSelected, 2, 5), CType(Data.GetData("Preferred DropEffect"), MemoryStream).ToArray(0))
         Next
+        ' A paste hands the copy on to the shell's copy, which reports when it ends.
+        Ex.SpecialActions(Helper.BrowserActions.PasteSelected)
+        WaitFor(Function() Seen.Contains("Helper Control_Status:0"))
+        Assert.Contains("Helper Control_Status:0", Seen)
         Ex.SpecialActions(Helper.BrowserActions.Deselect)
         Assert.Equal(0, Ex.ItemSelectedCount)
     End Sub

@@ -131,9 +131,9 @@ Namespace Microsoft.WindowsAPICodePack.Controls.WindowsForms
                                                       RaiseEvent SelectionChanged(Me, EventArgs.Empty)
                                                       RaiseEvent ViewSelectedItemChanged(Me, EventArgs.Empty)
                                                   End Sub
-            ' Ctrl+A selects every item; opening a folder or library item navigates into it.
+            ' Ctrl+A (not Ctrl+Shift+A) selects every item; opening a folder or library item navigates into it.
             AddHandler _lv.KeyDown, Sub(s As Object, e As KeyEventArgs)
-                                        If e.Control AndAlso e.KeyCode = Keys.A Then
+                                        If e.Control AndAlso Not e.Shift AndAlso e.KeyCode = Keys.A Then
                                             For Each i As ListViewItem In _lv.Items
                                                 i.Selected = True
                                             Next
