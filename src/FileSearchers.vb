@@ -416,7 +416,7 @@ Public Class FileSearchers
                     nResult = FindFirstFileW(Folder & "*.*", wfd)
                     If nResult > 0 Then
                         'First file
-                        Do While FindNextFile(nResult, wfd)
+                        Do
                             With Helper
                                 ' In the subfolder pass the host is asked on every entry, not on
                                 ' every sixth.
@@ -438,7 +438,7 @@ Public Class FileSearchers
                                 End If
                             End If
 
-                        Loop
+                        Loop While FindNextFile(nResult, wfd)
                         If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
                             inProgress = False
                             FindClose(nResult)
@@ -492,6 +492,7 @@ Public Class FileSearchers
             sFindFile = wfd.cFileName
             If sFindFile <> "." And sFindFile <> ".." Then
                 FilesCount += 1
+                vExto = Path.GetExtension(sFindFile)
                 FolderFile = Me.IsDirek(Folder & sFindFile)
 
                 RaiseEvent FoundFile(Folder & sFindFile, 0, 0, Nothing, Nothing, Nothing, Path.GetExtension(sFindFile), "", FolderFile)
@@ -513,6 +514,7 @@ Public Class FileSearchers
                 If sFindFile <> "." And sFindFile <> ".." Then
 
                     FilesCount += 1
+                    vExto = Path.GetExtension(sFindFile)
                     FolderFile = Me.IsDirek(Folder & sFindFile)
 
                     RaiseEvent FoundFile(Folder & sFindFile, 0, Nothing, Nothing, Nothing, Nothing, Path.GetExtension(sFindFile), "", FolderFile)
@@ -534,7 +536,7 @@ Public Class FileSearchers
             nResult = FindFirstFileW(Folder & "*.*", wfd)
             If nResult > 0 Then
                 'First file
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -554,7 +556,7 @@ Public Class FileSearchers
                             m_iRecCount -= 1
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
                     inProgress = False
                     FindClose(nResult)
@@ -629,7 +631,7 @@ Public Class FileSearchers
             nResult = FindFirstFileW(Folder & "*.*", wfd)
             If nResult > 0 Then
                 'First file
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -648,7 +650,7 @@ Public Class FileSearchers
                             m_iRecCount -= 1
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
                     inProgress = False
                     FindClose(nResult)
@@ -762,7 +764,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -778,7 +780,7 @@ Public Class FileSearchers
                             FindFilesInFolderSync(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -857,7 +859,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -872,7 +874,7 @@ Public Class FileSearchers
                             FindFilesInFolderSyncFF(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -947,7 +949,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -962,7 +964,7 @@ Public Class FileSearchers
                             FindFilesInFolderSyncFiles(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -1037,7 +1039,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -1052,7 +1054,7 @@ Public Class FileSearchers
                             FindFoldersInSyncFiles(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -1089,6 +1091,7 @@ Public Class FileSearchers
 
             If sSrcName <> "." And sSrcName <> ".." Then
 
+                vExto = Path.GetExtension(sSrcName)
                 If Not Me.IsDirek(Folder & sSrcName) Then
                     ' The name is compared case-sensitively with CompareMethod.Binary, overriding
                     ' Option Compare Text. Only the file name part of ReturnString takes part.
@@ -1116,6 +1119,7 @@ Public Class FileSearchers
 
                 sSrcName = wfd.cFileName
                 If sSrcName <> "." And sSrcName <> ".." Then
+                    vExto = Path.GetExtension(sSrcName)
                     If Not Me.IsDirek(Folder & sSrcName) Then
                         If StrComp(sSrcName, vFileName, CompareMethod.Binary) = 0 Then
                             Helper.cFilesCol.Add(Folder & sSrcName)
@@ -1141,7 +1145,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -1156,7 +1160,7 @@ Public Class FileSearchers
                             FindSpecificFile(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -1248,7 +1252,7 @@ Public Class FileSearchers
             If nResult > 0 Then
                 'First file
                 'Loop through files and call method recursively for dirs.
-                Do While FindNextFile(nResult, wfd)
+                Do
                     With Helper
                         .RaiseMyEvent(PRIBENIXCommon.Helper.Messkeys.GetInputFromUser, PRIBENIXCommon.Helper.ConnectionTypes.LocalHost, 0, 0, 0, "", "", "", "", 0, 0)
                     End With
@@ -1263,7 +1267,7 @@ Public Class FileSearchers
                             FindFilesTextOut(Folder & sFindFile)
                         End If
                     End If
-                Loop
+                Loop While FindNextFile(nResult, wfd)
 
                 'Loop until we bail, or are done finding files.
                 If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then
@@ -1390,7 +1394,7 @@ Public Class FileSearchers
                 For x = 1 To Helper.cFilesCol.Count
                     ' The test is a case-insensitive substring match of the extension within
                     ' WildList, so any extension that appears as part of a listed entry passes.
-                    If InStr(WildList, System.IO.Path.GetExtension(CStr(Helper.cFilesCol.Item(x)))) > 0 Then
+                    If System.IO.Path.GetExtension(CStr(Helper.cFilesCol.Item(x))) > "" And InStr(WildList, System.IO.Path.GetExtension(CStr(Helper.cFilesCol.Item(x)))) > 0 Then
                         ReDim Preserve arr(y)
                         arr(y) = CStr(Helper.cFilesCol.Item(x))
                         y += 1

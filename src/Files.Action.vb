@@ -326,7 +326,9 @@ Errors:
             Dim xGetFiles() As String, choosenWildcards(12) As String, _
             ziel() As String, FolderFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
             Dim n As Integer, j As Integer, strK As String, k As Integer, filestoDelete As String
-            xGetFiles = Split(Wildcards, "^", , CompareMethod.Text)
+            ' Empty suffixes are dropped, as a bare "*" would take every file of the folders.
+            xGetFiles = Wildcards.Split({"^"c}, StringSplitOptions.RemoveEmptyEntries)
+            If xGetFiles.Length = 0 Then Return False
             filestoDelete = ""
             ' GetFiles gets exactly 13 patterns. Missing slots repeat the first one, so
             ' ".tmp^.bak" gives "*.tmp", "*.bak", then "*.tmp" eleven more times. Suffixes after
@@ -508,9 +510,9 @@ Ender:
                 Else
                     oLink.WorkingDirectory = Info.FII.WorkingDirectory
                 End If
-                ' When WorkingDirectory is empty, this replaces the value taken from FII just
-                ' above with the target's folder.
-                If WorkingDirectory = "" Then
+                ' When WorkingDirectory is empty and a new target is given, this replaces the value
+                ' taken from FII just above with the target's folder.
+                If WorkingDirectory = "" And TargetFilePath > "" Then
                     oLink.WorkingDirectory = Path.GetDirectoryName(TargetFilePath)
                 End If
                 oLink.Save()
@@ -685,7 +687,7 @@ Ender:
         ''' </summary>
         Public Sub SplitFile(ByVal FileToSplit As String, ByVal SegSize As Long, ByVal DestLocFolder As String)
             Dim WriteFstream As FileStream, tl As Int32, Idxi As Int32, vFI As FileInfo, FileLen As Long,
-             FsegSize As Integer, multiCD As Boolean, multicdError As Boolean, cdSize As Integer, bReadStream() As Byte, Segments As Int32,
+             FsegSize As Long, multiCD As Boolean, multicdError As Boolean, cdSize As Long, bReadStream() As Byte, Segments As Int32,
             TWFile As String, BufferSegment As Int32, iBoolean As Boolean
             'Check inputs
             If SegSize = 0 Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Warning, 34, 32, 0, "", "", "", "", 0, 0) : Exit Sub
@@ -713,7 +715,7 @@ Ender:
             If Drives.DRW.DriveType = IO.DriveType.CDRom Or Drives.DRW.DriveType = IO.DriveType.Removable Then
                 If SegSize > Drives.DRW.FreeSizeB Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Warning, 34, 37, 0, "", "", "", "", 0, 0) : Exit Sub
                 multiCD = True
-                cdSize = System.Convert.ToInt32(Drives.DRW.FreeSizeB)
+                cdSize = Drives.DRW.FreeSizeB
             End If
             'Open source file
             Dim ReadFileFstream As New FileStream(FileToSplit, FileMode.Open, FileAccess.Read, FileShare.Read)
@@ -750,8 +752,8 @@ Ender:
                     RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Control_Status, WriteFstream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
 
                     ' multicdError is set when the source has been read to the end, so the part
-                    ' loop ends after that part is closed.
-                    If multicdError Then Exit For 'error checking
+                    ' loop ends after that part is closed, as it does after a user abort.
+                    If multicdError Or ScanResponse = ScanFilesResponse.Aborted Then Exit For 'error checking
                     If multiCD = True AndAlso FsegSize + Segments >= cdSize Then
                         If SoftFunctions.Message(Messkeys.FileTools, 38, 0, 0, MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.Information, SoftName) = MsgBoxResult.Cancel Then Exit For 'Message for media size
                     End If
@@ -903,7 +905,7 @@ Errors2:
                                                ByVal ErrorMessages As Boolean, ByVal AllowOverwriteHidden As Boolean, _
                                                ByVal FeedToActionTable As Boolean) As Boolean
             Dim iBoolean As Boolean = False, ReadFileFstream As FileStream, WriteFstream As FileStream, _
-            bReadStream() As Byte, vLenFile As Int32, Segments As Integer, UsePrg As Boolean = False, _
+            bReadStream() As Byte, vLenFile As Long, Segments As Integer, UsePrg As Boolean = False, _
             vAttributes As FileAttributes, vDAttributes As FileAttributes, SpecTrue As Boolean = False, vProceed As Boolean = True
             Try
                 Dim SourceInfo As FileInfo = My.Computer.FileSystem.GetFileInfo(SourceFile)

@@ -356,8 +356,8 @@ Partial Public Class Files
                 If SourceFiles = TargetFile Then Return False
                 If Not File.Exists(SourceFiles) Then Return False
                 If Not File.Exists(TargetFile) Then Return False
-                fs1 = New FileStream(SourceFiles, FileMode.Open)
-                fs2 = New FileStream(TargetFile, FileMode.Open)
+                fs1 = New FileStream(SourceFiles, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                fs2 = New FileStream(TargetFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 If fs1.Length <> fs2.Length Then
                     fs1.Close()
                     fs1.Dispose()
@@ -393,6 +393,8 @@ Partial Public Class Files
                 Return iBoolean
             Catch ex As Exception
                 Tempstring = ex.Message
+                If fs1 IsNot Nothing Then fs1.Close()
+                If fs2 IsNot Nothing Then fs2.Close()
                 Return False
             End Try
 
@@ -428,13 +430,13 @@ Errors:
             End Select
         End Function
         ''' <summary>
-        ''' Tests only the first five characters of the path. IfContainsWebPath tests the whole
-        ''' string.
+        ''' Tests only the first five characters of the path, six for "https:". IfContainsWebPath
+        ''' tests the whole string.
         ''' </summary>
         Public Shared Function IfWebPath(ByVal ifPath As String) As Boolean
             On Error Resume Next
             Tempstring = Strings.Left(ifPath, 5)
-            If InStr(Tempstring, "https:") > 0 Or InStr(Tempstring, "mms:") > 0 Or InStr(Tempstring, "http:") > 0 Or InStr(Tempstring, "www.") > 0 Or InStr(Tempstring, "ftp.") > 0 Then _
+            If InStr(Strings.Left(ifPath, 6), "https:") > 0 Or InStr(Tempstring, "mms:") > 0 Or InStr(Tempstring, "http:") > 0 Or InStr(Tempstring, "www.") > 0 Or InStr(Tempstring, "ftp.") > 0 Then _
             Return True Else Return False
         End Function
         ''' <summary>

@@ -2,10 +2,12 @@ Imports System.Windows.Forms
 Imports GaltaRel.Helper
 
 Public Class FileTests
-    Private Seen As New List(Of String)
+    Private Seen As New List(Of String), AbortOn As String
 
     Private Sub OnConnection(ByVal HpId As PRIBENIXCommon.Helper.Messkeys, ByVal ID As PRIBENIXCommon.Helper.ConnectionTypes, ByVal SIData1 As Object, ByVal SIData2 As Object, ByVal SIData3 As Object, ByVal SIData1Plus As String, ByVal SIData2Plus As String, ByVal SIData3Plus As String, ByVal PlainText As String, ByRef AddData As Object, ByRef AddData2 As Object)
         Seen.Add(ID.ToString & ":" & CStr(SIData1))
+        ' The user aborts when the job reports AbortOn.
+        If Seen.Last = AbortOn Then Helper.ScanResponse = ScanFilesResponse.Aborted
     End Sub
 
     ''' <summary>Runs Job as a host would, listening to Helper.Connection; a modal window it opens gets Text typed in and Button pressed. Returns the windows answered.</summary>
@@ -117,6 +119,7 @@ Public Class FileTests
             Files.Info.FII = Nothing
             Call New Files.Info().GetLinkInfo(Lnk)
             Assert.Equal({"new.dll, 5", "Mine", Target, "-a", "Ctrl+K"}, {Files.Info.FII.IconLocation, Files.Info.FII.Description, Files.Info.FII.Path, Files.Info.FII.AttributesDesc, Files.Info.FII.Hotkey})
+            Assert.True(A.EditShortCut(Lnk))
         End Using
     End Sub
 
@@ -127,6 +130,10 @@ Public Class FileTests
             Assert.True(Files.Info.CompareFilesContents(A, B, True))
             Assert.False(Files.Info.CompareFilesContents(A, C, True))
             Assert.True(Files.Info.CompareFilesContents(A, C, False))
+            ' Another program reading B does not stop the comparison.
+            Using IO.File.Open(B, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Assert.True(Files.Info.CompareFilesContents(A, B, True))
+            End Using
             Assert.False(Files.Info.IsOpen(C))
         End Using
     End Sub
@@ -137,6 +144,7 @@ Public Class FileTests
             Dim Zip As String = T.File("a.zip", "PK")
             Assert.True(Files.Info.IfArchiveTypeFolder("x\Y.GZIP"))
             Assert.True(Files.Info.IfWebPath("http://host/a"))
+            Assert.True(Files.Info.IfWebPath("https://host/a"))
             Assert.True(Files.Info.IfContainsWebPath("see www.host.org"))
             Assert.False(Files.Info.IsOpen(Zip))
             Using IO.File.Open(Zip, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
@@ -229,11 +237,14 @@ Public Class FileTests
     <InlineData(2621440, 1572864, "1572864 1048576")>
     <InlineData(2000, 2000, "")>
     <InlineData(2000, 1000 - 1, "")>
-    Public Sub SplitPartsHaveTheGivenSize(ByVal Length As Integer, ByVal SegSize As Long, ByVal Sizes As String)
+    <InlineData(3145728, 1572864, "1048576", "Instatus:36")>
+    Public Sub SplitPartsHaveTheGivenSize(ByVal Length As Integer, ByVal SegSize As Long, ByVal Sizes As String, Optional ByVal Abort As String = Nothing)
         Using T As New TempFolder
             Dim Src As String = T.File("d.bin")
             IO.File.WriteAllBytes(Src, Bytes(Length))
+            AbortOn = Abort
             Run(Sub() Call New Files.Action().SplitFile(Src, SegSize, T.Path))
+            Helper.ScanResponse = ScanFilesResponse.Accepted
             Assert.Equal(Sizes, String.Join(" ", IO.Directory.GetFiles(T.Path, "d.bin.0*").OrderBy(Function(F) F).Select(Function(F) New IO.FileInfo(F).Length)))
             If Sizes = "" Then Assert.Contains("Warning:34", Seen)
         End Using
