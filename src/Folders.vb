@@ -282,7 +282,7 @@ Public Class Folders
             Dim s As Integer
             Dim str_1 As New System.Text.StringBuilder(" ", 500)
             s = SHGetPathFromIDList(cID, str_1)
-            If s = 0 Or str_1.Length > 0 Then
+            If s <> 0 And str_1.Length > 0 Then
                 Return str_1.ToString
             End If
             Return ""
@@ -850,7 +850,7 @@ Public Class Folders
             If SpecFoldersTable.Rows.Count = 0 Then
                 PopulateSpecFoldersTable()
             End If
-            For i As Integer = 0 To SpecFoldersTable.Rows.Count
+            For i As Integer = 0 To SpecFoldersTable.Rows.Count - 1
                 MyRow = SpecFoldersTable.Rows(i)
                 If MyRow.DisplayName = DisplayName Then
                     Return MyRow

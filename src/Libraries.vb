@@ -59,6 +59,7 @@ Public Class Libraries
             ' is raised.
             If IsLibraryPath(vLibraryPath) = False Then
                 Message(Messkeys.Folder, 103, 0, 0, MsgBoxStyle.Exclamation, 0)
+                UnableDelete = True
                 Return False
             End If
             RaiseMyEvent(Messkeys.Application, ConnectionTypes.Status, SI(Messkeys.Library, 89), 0, 0, "", "", "", "", 0, 0)

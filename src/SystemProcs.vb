@@ -32,13 +32,14 @@ Public Class SystemProcs
             Dim shfi As IntPtr = Nothing
             Dim retVal As Integer
             If res = 0 Then
-                ' The 692-byte buffer is the wide SHFILEINFO: 12 bytes of fields, then 260
-                ' UTF-16 chars for the display name (520 bytes) and 80 for the type name (160
-                ' bytes), so 12 + 520 + 160 = 692.
+                ' The buffer is the wide SHFILEINFO: hIcon (IntPtr.Size bytes), iIcon and
+                ' dwAttributes (4 bytes each), then 260 UTF-16 chars for the display name (520
+                ' bytes) and 80 for the type name (160 bytes), so 692 bytes in a 32-bit process
+                ' and 696 in a 64-bit one.
                 Try
 
                     ' so allocate some memory to hold the SHFILEINFO structure
-                    shfi = Marshal.AllocCoTaskMem(692)
+                    shfi = Marshal.AllocCoTaskMem(IntPtr.Size + 688)
                     Dim uFlags As Integer
                     ' PIDL and DISPLAYNAME
                     uFlags = &H208
@@ -47,14 +48,14 @@ Public Class SystemProcs
 
                     ' and check the return value
 
-                    retVal = SystemCommons.SHGetFileInfoW(ppidl, 0, shfi, 692, uFlags)
+                    retVal = SystemCommons.SHGetFileInfoW(ppidl, 0, shfi, IntPtr.Size + 688, uFlags)
                     ' Returning here still runs the Finally block, so both the buffer and the
                     ' PIDL are freed on failure as well.
                     If retVal = 0 Then Return ""
 
-                    ' szDisplayName follows hIcon, iIcon and dwAttributes, 4 bytes each in the
-                    ' layout this buffer assumes, so the name starts at 4 + 4 + 4 = 12 bytes.
-                    Dim ptrDisplayName As New IntPtr(shfi.ToInt32 + 12)
+                    ' szDisplayName follows hIcon, iIcon and dwAttributes, so the name starts at
+                    ' IntPtr.Size + 4 + 4 bytes: 12 in a 32-bit process, 16 in a 64-bit one.
+                    Dim ptrDisplayName As New IntPtr(shfi.ToInt64 + IntPtr.Size + 8)
                     ' so we convert the address into a string
                     MyComputerName = Marshal.PtrToStringUni(ptrDisplayName)
                 Finally
@@ -208,12 +209,12 @@ Public Class SystemProcs
         End Function
 
         Private Declare Function DefineDosDevice Lib "kernel32" Alias _
-        "DefineDosDeviceA" (ByVal dwFlags As Long, _
+        "DefineDosDeviceA" (ByVal dwFlags As Integer, _
         ByVal lpDeviceName As String, _
         Optional ByVal lpTargetPath As String = vbNullString) _
-        As Long
+        As Integer
 
-        Private Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String, ByVal cch As Long) As Integer
+        Private Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String, ByVal cch As Integer) As Integer
 
         ''' <summary>
         ''' The title is truncated to fit the 255-char buffer. The returned length trims the
@@ -535,6 +536,7 @@ Public Class SystemProcs
                     Catch ex As Exception
                         Runtime.InteropServices.Marshal.ReleaseComObject(MyFolder)
                         Allocator.Free(ppbc)
+                        Return Rez
                     End Try
 
 
@@ -548,6 +550,8 @@ Public Class SystemProcs
                         Catch ex As Exception
                             Runtime.InteropServices.Marshal.ReleaseComObject(MyFolder)
                             Allocator.Free(ppbc)
+                            Runtime.InteropServices.Marshal.ReleaseComObject(csbIShellFolder)
+                            Return Rez
                         End Try
 
                         If Not NextEnum Is Nothing Then
@@ -1116,7 +1120,8 @@ Public Class SystemProcs
             End If
 
             If Not IsNothing(ptrIcn) Then
-                icn = System.Drawing.Icon.FromHandle(ptrIcn)
+                icn = CType(System.Drawing.Icon.FromHandle(ptrIcn).Clone, System.Drawing.Icon)
+                SystemCommons.DestroyIcon(ptrIcn)
             End If
 
             Return icn
@@ -1195,7 +1200,8 @@ CType(SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
 CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES, SystemCommons.SHGFI))
             End If
-            Dim IC As Icon = Icon.FromHandle(SHFI.hIcon)
+            ' Clone copies the icon, so the handle can be destroyed right after.
+            Dim IC As Icon = CType(Icon.FromHandle(SHFI.hIcon).Clone, Icon)
             GetDefaultIconFromFileAttr = IC
             SystemCommons.DestroyIcon(SHFI.hIcon)
 
