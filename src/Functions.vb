@@ -21,8 +21,8 @@ Public Class Functions
         Dim sb As New StringBuilder()
 
         sb.Append("mailto:" & RecipientAddress)
-        sb.Append("?subject= " & Subject)
-        sb.Append("&body=" & vBody)
+        sb.Append("?subject=" & Uri.EscapeDataString(Subject & ""))
+        sb.Append("&body=" & Uri.EscapeDataString(vBody & ""))
         If CCRecipientAddress > "" Then
             sb.Append("&cc=" & CCRecipientAddress)
         End If

@@ -100,6 +100,7 @@ Public Class TextProcs
 		lblTemp.Text = SomeText
 		frmTemp = lblTemp.CreateGraphics
 		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, PRIBENIXCommon.Options.SoftFont)
+		frmTemp.Dispose()
 		lblTemp.Dispose()
 		lblTemp = Nothing
 		Return SizeOfString.Height
@@ -113,6 +114,7 @@ Public Class TextProcs
 		Dim SizeOfString As SizeF = frmTemp.MeasureString(SomeText, PRIBENIXCommon.Options.SoftFont)
 		' Never below CurrentMaxLenght: a width of 120.6 with a max of 100 gives 121.
 		Dim Lenght As Integer = CInt(Math.Max(SizeOfString.Width, CSng(CurrentMaxLenght)))
+		frmTemp.Dispose()
 		lblTemp.Dispose()
 		lblTemp = Nothing
 		Return Lenght

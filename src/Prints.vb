@@ -47,6 +47,7 @@ Public Class Prints
             Case ".txt"
 
                 TekstToPrint = My.Computer.FileSystem.ReadAllText(vPathToPrint)
+                If Err.Number <> 0 Then Exit Sub
 
                 PrintText()
 

@@ -92,11 +92,15 @@ Public Class TextPictureTests
     Public Sub PrintsTextFileToDefaultPrinter()
         Using T As New TempFolder
             Dim Lines = Enumerable.Range(1, 150).Select(Function(i) "row " & i).ToArray
-            Dim Since = Date.Now.AddSeconds(-1)
-            Call New Prints().PrintTextFile(T.File("doc.txt", String.Join(vbLf, Lines)))
+            Dim Since = Date.Now.AddSeconds(-1), Pr As New Prints
+            Pr.PrintTextFile(T.File("doc.txt", String.Join(vbLf, Lines)))
             Dim Text = PrintedText(Since)
             Assert.StartsWith("doc.txt" & vbLf, Text)
             Assert.Equal(Lines, Text.Split({vbLf, vbFormFeed}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.StartsWith("row")).ToArray)
+            ' A missing file prints nothing (not doc.txt's text again), so the next job is the first to land.
+            Pr.PrintTextFile(T.File("gone.txt"))
+            Pr.PrintTextFile(T.File("end.txt", "end"))
+            Assert.StartsWith("end.txt" & vbLf & "end" & vbLf, PrintedText(Since))
         End Using
     End Sub
 

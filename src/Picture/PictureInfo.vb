@@ -130,8 +130,8 @@ End Class
             ' throwing.
             On Error Resume Next
             Dim Str As New System.IO.MemoryStream(bmpBytes)
+            ' The stream stays open: the image reads from it for as long as the image lives.
             Dim Img As Image = Image.FromStream(Str)
-            Str.Close()
             Return Img
         End Function
 
@@ -166,13 +166,14 @@ End Class
             On Error Resume Next
             Dim Str As New System.IO.MemoryStream(FromAray)
             Dim PcBox As Bitmap = New Bitmap(Str)
-            Str.Close()
-            Str.Dispose()
             ' PcBox is typed Bitmap, so this binds to the Image overload rather than calling
             ' itself.
             ConvertImage = ConvertImage(PcBox, ToPath, CheckForExistOut)
-            ' The decoded bitmap is only used for the save and is released here.
+            ' The decoded bitmap is only used for the save and is released here, then the stream
+            ' it reads from.
             PcBox.Dispose()
+            Str.Close()
+            Str.Dispose()
         End Function
 
         ''' <summary>
