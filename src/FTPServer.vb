@@ -623,7 +623,8 @@ Public Class FTPServer
             RaiseEvent Connection(ConnectionEnums.TransferComplete, CurrentFile)
 
         Catch ex As Exception
-
+            RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
+            RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 25, 0, 0, "", "", "", ex.Message)
         End Try
 
     End Sub
@@ -821,9 +822,9 @@ Public Class FTPServer
         Else
             mes = seperator(0)
         End If
-        ' A fourth character other than a space marks a continuation line of a multi-line reply,
-        ' such as "220-". In that case the next line is read, until a line like "220 Ready".
-        If bytes > 0 AndAlso Not mes.Substring(3, 1).Equals(" ") Then Return ReadReplyLine()
+        ' Any line other than three digits and a space, such as "220-" or a line of text, continues a
+        ' multi-line reply. In that case the next line is read, until a line like "220 Ready".
+        If bytes > 0 AndAlso Not mes Like "### *" Then Return ReadReplyLine()
         Return mes
     End Function
 
@@ -896,6 +897,12 @@ Public Class FTPServer
                 ServerStatuses.LoggedIN = False
 
             Case SocketAsyncOperation.Connect
+                ' A failed connect ends as in the synchronous branch, with no login.
+                If e.SocketError <> SocketError.Success Then
+                    RaiseEvent Connection(ConnectionEnums.ErrorOcurredStop, 0)
+                    RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 1, 0, 0, "", "", "", "")
+                    Exit Sub
+                End If
                 RaiseEvent Connection(ConnectionEnums.Connected, 0)
                 ReadServerReply()
                 ' A finished asynchronous connect continues with the same login step that the

@@ -212,10 +212,23 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub ADownloadIntoAMissingLocalFolderEndsInErrorOcurredStop()
+        Remote("a.txt", Bytes(3))
+        Connect()
+        Run(Sub() Ftp.DownloadFiles("a.txt", Here.File("none/a.txt"), False, "a.txt"))
+        Assert.Equal("ErrorOcurredStop", Seen.First)
+    End Sub
+
+    <Fact>
     Public Sub AServerThatGoesAwayEndsCommandsWithoutAHang()
         Connect()
         Server.Kill() : Server.WaitForExit()
         Run(Sub() Ftp.ServerDir("/"))
+        Assert.Equal("ErrorOcurredStop", Seen.First)
+        Seen.Clear()
+        Ftp.ServerStatuses.ConnectionMode = FTPServer.ConnectionModeEnums.Asynch
+        Run(Sub() Ftp.ConnectToServer())
+        WaitFor("ErrorOcurredStop")
         Assert.Equal("ErrorOcurredStop", Seen.First)
     End Sub
 
@@ -239,26 +252,35 @@ Public Class FtpTests
     End Sub
 
     ''' <summary>
-    ''' Reply reading, with a scripted server on 127.0.0.1 that sends the 150 and 226 of LIST and
-    ''' RETR in one piece, as a busy server may: each reply is still taken in turn.
+    ''' Reply reading, with a scripted server on 127.0.0.1 that sends its greeting's three lines and
+    ''' the listing's two entries in separate pieces, and the 150 and 226 of RETR in one piece, as a
+    ''' busy server may: each reply and the whole listing are still taken in turn.
     ''' </summary>
     <Fact>
-    Public Sub RepliesArrivingTogetherAreReadOneByOne()
+    Public Sub RepliesAndListingsAreReadWholeHoweverTheyArrive()
         Dim Ctl As New TcpListener(IPAddress.Loopback, 0), Dat As New TcpListener(IPAddress.Loopback, 0)
         Ctl.Start() : Dat.Start()
         Dim DP = CType(Dat.LocalEndpoint, IPEndPoint).Port
         Threading.Tasks.Task.Run(
             Sub()
                 Using C = Ctl.AcceptTcpClient(), R As New StreamReader(C.GetStream), W As New StreamWriter(C.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
-                    W.WriteLine("220 Hi")
+                    W.Write("220-Hi" & vbCrLf & "All is well" & vbCrLf) : Threading.Thread.Sleep(200) : W.WriteLine("220 Ready")
                     Dim Cmd = R.ReadLine()
                     While Cmd IsNot Nothing
                         Select Case Left(Cmd, 4)
                             Case "USER" : W.WriteLine("230 In")
                             Case "PASV" : W.WriteLine(String.Format("227 Passive (127,0,0,1,{0},{1})", DP >> 8, DP And 255))
-                            Case "LIST", "RETR"
+                            Case "LIST"
+                                W.WriteLine("150 Here")
+                                Using D = Dat.AcceptTcpClient(), DW As New StreamWriter(D.GetStream) With {.AutoFlush = True}
+                                    DW.Write("-rw-r--r--   1 root     root            3 Dec 15 20:47 a.txt" & vbCrLf)
+                                    Threading.Thread.Sleep(200)
+                                    DW.Write("-rw-r--r--   1 root     root            3 Dec 15 20:47 b.txt" & vbCrLf)
+                                End Using
+                                W.WriteLine("226 Done")
+                            Case "RETR"
                                 Using D = Dat.AcceptTcpClient(), DW As New StreamWriter(D.GetStream)
-                                    DW.Write(If(Cmd = "LIST", "-rw-r--r--   1 root     root            3 Dec 15 20:47 a.txt" & vbCrLf, "abc"))
+                                    DW.Write("abc")
                                 End Using
                                 Threading.Thread.Sleep(200)
                                 W.Write("150 Here" & vbCrLf & "226 Done" & vbCrLf)
@@ -270,6 +292,7 @@ Public Class FtpTests
             End Sub)
         Ftp.RemotePort = CType(Ctl.LocalEndpoint, IPEndPoint).Port
         Run(Sub() Ftp.ConnectToServer())
+        Assert.Equal({"a.txt", "b.txt"}, Ftp.FilesList.Select(Function(F) F.Text))
         Run(Sub() Ftp.DownloadFiles("a.txt", Here.File("a.txt"), False, "a.txt"))
         Run(Sub() Ftp.close())
         Ctl.Stop() : Dat.Stop()
