@@ -535,7 +535,7 @@ Public Class FTPServer
                 streamWrite.Close()
             End If
 
-            Dim fs As New IO.FileStream(locFileName, If(ResumeTransfer, IO.FileMode.Open, IO.FileMode.Create))
+            Dim fs As New IO.FileStream(locFileName, IO.FileMode.Open)
             Dim dt As Socket = createDataSocket()
             Dim offset As Long
             'if file transfer is resumed then get
@@ -575,6 +575,9 @@ Public Class FTPServer
                 RaiseMyEvent(Messkeys.FTP, ConnectionTypes.Errors, 25, 0, 0, "", "", "", Reply.Substring(4))
                 Exit Sub
             End If
+            ' The local file is cut to the resume offset (0 for a fresh download) only now that the
+            ' server sends the file, so a refused RETR leaves it as it was.
+            fs.SetLength(offset)
 
             RaiseEvent Connection(ConnectionEnums.TransferStart, CurrentFile)
 

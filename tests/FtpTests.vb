@@ -235,7 +235,8 @@ Public Class FtpTests
     ''' <summary>Each refusing reply reaches Helper.Connection as an error with the server's text.</summary>
     <Theory, InlineData("DELE", "Error No such file or directory."), InlineData("RNFR", "Error No such file or directory."),
         InlineData("RMD", "Error No such file or directory."), InlineData("MKD", "Error File exists."),
-        InlineData("SIZE", "Error /there is not retrievable."), InlineData("STOR", "Error Is a directory.")>
+        InlineData("SIZE", "Error /there is not retrievable."), InlineData("STOR", "Error Is a directory."),
+        InlineData("RETR", "Error No such file or directory.")>
     Public Sub RefusedCommandsRaiseTheServersText(ByVal Command As String, ByVal Expected As String)
         IO.Directory.CreateDirectory(Remote("there"))
         IO.File.WriteAllBytes(Here.File("there"), Bytes(10))
@@ -247,6 +248,7 @@ Public Class FtpTests
             Case "MKD" : Run(Sub() Ftp.mkdir("there"))
             Case "SIZE" : Assert.Equal(-1L, Ftp.GetFileSize("there"))
             Case "STOR" : Run(Sub() Ftp.upload(Here.File("there")))
+            Case "RETR" : Run(Sub() Ftp.DownloadFiles("none", Here.File("there"), False, "none")) : Assert.Equal(Bytes(10), IO.File.ReadAllBytes(Here.File("there")))
         End Select
         Assert.Contains(Expected, Seen.Select(Function(S) Left(S, Expected.Length)))
     End Sub
