@@ -131,8 +131,7 @@ End Class
             On Error Resume Next
             Dim Str As New System.IO.MemoryStream(bmpBytes)
             ' The stream stays open: the image reads from it for as long as the image lives.
-            Dim Img As Image = Image.FromStream(Str)
-            Return Img
+            Return Image.FromStream(Str)
         End Function
 
         ''' <summary>
