@@ -474,14 +474,14 @@ Public Class Explorer
                     Return Nothing
                 Case 1
                     Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.SelectedItems(0).ParsingName)
-                    she = ConvertToBSC(shel)
+                    she = ToShellFileInfo(shel)
 
                 Case Is > 1
                     Dim i As Integer
                     For i = 0 To explorerBrowser.Items.Count - 1
                         If explorerBrowser.SelectedItems.Contains(explorerBrowser.Items(i)) Then
                             Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.Items(i).ParsingName)
-                            she = ConvertToBSC(shel)
+                            she = ToShellFileInfo(shel)
                             Return she
                         End If
                     Next
@@ -877,14 +877,14 @@ Public Class Explorer
             Dim i As Integer
             For i = 0 To explorerBrowser.SelectedItems.Count - 1
                 Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.SelectedItems(i).ParsingName)
-                Dim sho As Helper.ShellFileInfo = ConvertToBSC(shel)
+                Dim sho As Helper.ShellFileInfo = ToShellFileInfo(shel)
 
                 If sho.IsFolder And Not sho.IsZip Then   ' go recursive
 
                     Dim item As String
                     For Each item In My.Computer.FileSystem.GetFiles(sho.Path, FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
                         Helper.cFilesCol.Add(sho)
                         EventDo()
                         If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Sub
@@ -904,14 +904,14 @@ Public Class Explorer
             Dim i As Integer
             For i = 0 To explorerBrowser.Items.Count - 1
                 Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.Items(i).ParsingName)
-                Dim sho As Helper.ShellFileInfo = ConvertToBSC(shel)
+                Dim sho As Helper.ShellFileInfo = ToShellFileInfo(shel)
 
                 If sho.IsFolder And Not sho.IsZip Then
 
                     Dim item As String
                     For Each item In My.Computer.FileSystem.GetFiles(sho.Path, FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
                         Helper.cFilesCol.Add(sho)
                         EventDo()
                         If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Sub
@@ -1177,7 +1177,7 @@ Public Class Explorer
             For i = 0 To explorerBrowser.SelectedItems.Count - 1
 
                 Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.SelectedItems(i).ParsingName)
-                Dim sho As Helper.ShellFileInfo = ConvertToBSC(shel)
+                Dim sho As Helper.ShellFileInfo = ToShellFileInfo(shel)
 
                 If Not sho.IsZip And sho.IsFolder Then   ' go recursive
 
@@ -1187,7 +1187,7 @@ Public Class Explorer
                     For Each item In My.Computer.FileSystem.GetDirectories(topPath, _
                                 FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
 
                         EventDo()
                         Helper.cFilesCol.Add(sho)
@@ -1198,7 +1198,7 @@ Public Class Explorer
                     For Each item In My.Computer.FileSystem.GetFiles(topPath, _
                                 FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
                         EventDo()
                         Helper.cFilesCol.Add(sho)
 
@@ -1219,7 +1219,7 @@ Public Class Explorer
 
             For i = 0 To explorerBrowser.Items.Count - 1
                 Dim shel As ShellObject = ShellObject.FromParsingName(explorerBrowser.Items(i).ParsingName)
-                Dim sho As Helper.ShellFileInfo = ConvertToBSC(shel)
+                Dim sho As Helper.ShellFileInfo = ToShellFileInfo(shel)
 
                 If Not sho.IsZip And sho.IsFolder Then   ' go recursive
 
@@ -1229,7 +1229,7 @@ Public Class Explorer
                     For Each item In My.Computer.FileSystem.GetDirectories(topPath, _
                                 FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
                         EventDo()
                         Helper.cFilesCol.Add(sho)
                         If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Sub
@@ -1237,7 +1237,7 @@ Public Class Explorer
                     For Each item In My.Computer.FileSystem.GetFiles(topPath, _
                                 FileIO.SearchOption.SearchAllSubDirectories, New String() {})
                         shel = ShellObject.FromParsingName(item)
-                        sho = ConvertToBSC(shel)
+                        sho = ToShellFileInfo(shel)
                         EventDo()
                         Helper.cFilesCol.Add(sho)
                         If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then Exit Sub
@@ -1345,7 +1345,7 @@ DDo:
     ''' Builds a Helper.ShellFileInfo from a shell item. Errors are skipped, so a property that
     ''' fails to read leaves its field at the default value.
     ''' </summary>
-    Private Function ConvertToBSC(ByVal she As ShellObject) As Helper.ShellFileInfo
+    Private Function ToShellFileInfo(ByVal she As ShellObject) As Helper.ShellFileInfo
 
         On Error Resume Next
 
