@@ -192,12 +192,12 @@ Public Class Explorer
                 ' with C:\a shown, gives "C:\a\report - Shortcut.lnk".
                 Dim dpath As String = IO.Path.Combine(LastShellInfo.ParsingName, IO.Path.GetFileNameWithoutExtension(spath) & " - Shortcut.lnk")
 
-                Dim FS_FileList As New Files.Action
-                If Not FS_FileList.CreateShortCut(IO.Path.GetFileName(spath), spath, dpath, "", "", "", 0) Then
+                Dim FileAction As New Files.Action
+                If Not FileAction.CreateShortCut(IO.Path.GetFileName(spath), spath, dpath, "", "", "", 0) Then
                     RaiseEvent Informacja(BarInfoTypes.Fails, SoftFunctions.SI(Messkeys.Warning, 54), Helper.ActionState.ReturnString)
                 End If
 
-                FS_FileList = Nothing
+                FileAction = Nothing
 
             Case Helper.BrowserActions.Run
                 Dim FolPath As String
