@@ -183,7 +183,7 @@ Public Class Explorer
             Case Helper.BrowserActions.PasteSelected
                 PasteFiles()
             Case Helper.BrowserActions.NewFolder
-                Dim As1 = Folders.CreateNewFolder(LastShellInfo.ParsingName)
+                Folders.CreateNewFolder(LastShellInfo.ParsingName)
 
             Case Helper.BrowserActions.Shortcut
 
@@ -519,8 +519,7 @@ Public Class Explorer
             Exit Sub
         End If
 
-        Dim Access As Boolean = Folders.IsAccessible(FullSourcePath, True)
-        If Not Access Then Exit Sub
+        If Not Folders.IsAccessible(FullSourcePath, True) Then Exit Sub
 
         ' This exits with a Success report and deletes nothing, so the event alone does not tell
         ' it apart from a real delete.
