@@ -1292,7 +1292,7 @@ Public Class Explorer
                         EventDo()
                         ' GoTo leaves both loops at once, so the progress-off and status events
                         ' still fire after an abort.
-                        If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then GoTo DDo
+                        If Helper.ScanResponse = Helper.ScanFilesResponse.Aborted Then GoTo ListingDone
                         RaiseEvent ListFiles(t.FullName, False)
 
                     Next
@@ -1309,7 +1309,7 @@ Public Class Explorer
 
             Next
         End If
-DDo:
+ListingDone:
         RaiseEvent Connection(Connections.ProgresOff, "", 0)
         RaiseEvent Informacja(BarInfoTypes.Success, "", "")
         ' Resetting here means an abort ends only this listing and does not stop the next scan.
