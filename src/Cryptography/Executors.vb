@@ -16,7 +16,7 @@ Friend Class Executors
 
 #Region "StringValue Crypto"
 
-    Private Function CreateKey(ByVal Algorithm As AlgorithmEnums, ByVal strPassword As String, ByVal Hashe As HASHEnums, ByVal KeySizo As Integer) As Byte()
+    Private Function CreateKey(ByVal Algorithm As AlgorithmEnums, ByVal strPassword As String, ByVal Hashe As HASHEnums, ByVal KeySize As Integer) As Byte()
         Dim bytDerivedKey As Security.Cryptography.Rfc2898DeriveBytes
         Dim bytValue As Byte()
         Dim bytSalt As Byte()
@@ -27,7 +27,7 @@ Friend Class Executors
             SaltStr = Left(SaltStr, 16)
             bytSalt = System.Text.Encoding.Unicode.GetBytes(SaltStr)
             bytDerivedKey = New Rfc2898DeriveBytes(bytValue, bytSalt, 1000)
-            bytResult = bytDerivedKey.GetBytes(CInt(KeySizo / 8))
+            bytResult = bytDerivedKey.GetBytes(CInt(KeySize / 8))
             V4 = bytDerivedKey.GetBytes(16)
         Catch cEx As Security.Cryptography.CryptographicException
             RaiseMyEvent(Messkeys.Functions, ConnectionTypes.General, 75, cEx.Message)
