@@ -112,23 +112,23 @@ Namespace Cryptography
         Public Shared Function GetKeySizes(ByVal Algorithm As CryptographyHelper.AlgorithmEnums) As String()
             On Error Resume Next
             Dim ReturnKeySizes() As String = Nothing
-            Dim Skipped() As KeySizes = Nothing
+            Dim LegalSizes() As KeySizes = Nothing
             Select Case Algorithm
                 Case AlgorithmEnums.AES
                     Dim CSP As New RijndaelManaged
-                    Skipped = CSP.LegalKeySizes
+                    LegalSizes = CSP.LegalKeySizes
                     ReturnKeySizes = New String(2) {"128", "192", "256"}
                 Case AlgorithmEnums.DES
                     Dim CSP As New DESCryptoServiceProvider
-                    Skipped = CSP.LegalKeySizes
+                    LegalSizes = CSP.LegalKeySizes
                     ReturnKeySizes = New String(0) {"64"}
                 Case AlgorithmEnums.TripleDES
                     Dim CSP As New TripleDESCryptoServiceProvider
-                    Skipped = CSP.LegalKeySizes
+                    LegalSizes = CSP.LegalKeySizes
                     ReturnKeySizes = New String(1) {"128", "192"}
                 Case AlgorithmEnums.RC2
                     Dim CSP As New RC2CryptoServiceProvider
-                    Skipped = CSP.LegalKeySizes
+                    LegalSizes = CSP.LegalKeySizes
                     ReturnKeySizes = New String(3) {"40", "64", "96", "128"}
             End Select
 
