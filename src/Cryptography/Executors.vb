@@ -698,12 +698,12 @@ Friend Class Executors
                 End Select
                 csCrypto.Write(byteArr, 0, byteArr.Length)
                 csCrypto.FlushFinalBlock()
-                Dim ws As Byte() = msTemp.ToArray
+                Dim Encrypted As Byte() = msTemp.ToArray
                 csCrypto.Close()
                 csCrypto.Dispose()
                 msTemp.Close()
                 msTemp.Dispose()
-                ReturnString = System.Convert.ToBase64String(ws)
+                ReturnString = System.Convert.ToBase64String(Encrypted)
 
             Else
 
