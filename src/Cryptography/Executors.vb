@@ -426,8 +426,7 @@ Friend Class Executors
                 bwh.Write(NewVHeader.Expire)
                 bwh.Write(NewVHeader.ExpireDate)
                 bwh.Write(NewVHeader.Tag)
-                Dim byteTmp = Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5")
-                byteResult = EncryptChunkData(NewVHeader, Pass, byteTmp)
+                byteResult = EncryptChunkData(NewVHeader, Pass, Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5"))
                 If byteResult Is Nothing Then
                     bCancel = True
                     Exit Try
@@ -905,8 +904,7 @@ Friend Class Executors
                 bwh.Write(NewVHeader.Expire)
                 bwh.Write(NewVHeader.ExpireDate)
                 bwh.Write(NewVHeader.Tag)
-                Dim byteTmp = Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5")
-                byteResult = EncryptChunkData(NewVHeader, Pass, byteTmp)
+                byteResult = EncryptChunkData(NewVHeader, Pass, Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5"))
                 If byteResult Is Nothing Then
                     ar.Succes = False
                     Exit Try
@@ -1143,8 +1141,7 @@ Friend Class Executors
             bwh.Write(vHeader.Expire)
             bwh.Write(vHeader.ExpireDate)
             bwh.Write(vHeader.Tag)
-            Dim byteTmp = Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5")
-            byteResult = EncryptChunkData(vHeader, Pass, byteTmp)
+            byteResult = EncryptChunkData(vHeader, Pass, Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography5"))
             If byteResult Is Nothing Then
                 ar.Succes = False
                 Exit Try
@@ -1457,8 +1454,7 @@ Friend Class Executors
             bwh.Write(NewVHeader.Alg.ToString())
             bwh.Write(NewVHeader.Hashe.ToString())
             bwh.Write(CUInt(NewVHeader.KeySize))
-            Dim byteTmp = Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography4")
-            byteResult = EncryptChunkData(NewVHeader, Pass, byteTmp)
+            byteResult = EncryptChunkData(NewVHeader, Pass, Encoding.UTF8.GetBytes("IxvonixFileManagerCryptography4"))
             If byteResult Is Nothing Then
                 bCancel = True
                 Exit Try
