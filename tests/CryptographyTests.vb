@@ -4,7 +4,7 @@ Imports Crypto = GaltaRel.Cryptography.Cryptography
 Imports Fn = GaltaRel.Cryptography.Functions
 
 ''' <summary>
-''' The cryptography jobs as a host runs them: it answers the "pass" and "salt" requests of
+''' The cryptography functions as a host calls them: it answers the "pass" and "salt" requests of
 ''' Helper.Connection and learns output paths from its "filecryptography" notice.
 ''' </summary>
 Public Class CryptographyTests
@@ -48,7 +48,7 @@ Public Class CryptographyTests
         Return Crypto.FileDecrypting(vFile, Pass, FileProcessingMethod.FileToText, True, Nothing, False, False, "", True, False)
     End Function
 
-    ' Job 1 with each algorithm at every key size GetKeySizes offers (job 8); the header records the choice.
+    ' A file encrypted to a file with each algorithm at every key size GetKeySizes offers; the header records the choice.
     <Theory>
     <InlineData(AlgorithmEnums.AES, "128 192 256")>
     <InlineData(AlgorithmEnums.DES, "64")>
@@ -65,7 +65,7 @@ Public Class CryptographyTests
         Next
     End Sub
 
-    ' Job 1 to an array and to text (Base64); both carry a header, so DataDecrypting takes them back.
+    ' A file encrypted to an array and to text (Base64); both carry a header, so DataDecrypting takes them back.
     <Fact>
     Public Sub FileEncryptingToArrayAndText()
         Assert.True(Crypto.FileEncrypting(Src, Pass, True, FileProcessingMethod.FileToArray, "", Nothing, True).Succes)
@@ -77,7 +77,7 @@ Public Class CryptographyTests
         Assert.Equal(Plain, Text.Encoding.UTF8.GetString(FileByte))
     End Sub
 
-    ' Job 2: the same encrypted file decrypted to a file, an array and text.
+    ' One encrypted file decrypted to a file, an array and text.
     <Fact>
     Public Sub FileDecryptingToFileArrayAndText()
         Dim Enc As String = Encrypt(Hdr(AlgorithmEnums.AES, 256))
@@ -88,7 +88,7 @@ Public Class CryptographyTests
         Assert.Equal(Plain, DecryptToText(Enc).ReturnString)
     End Sub
 
-    ' Job 3: the decrypted copy goes to RedirectPath or, without one, beside the encrypted file, which stays.
+    ' Opening an encrypted file: the decrypted copy goes to RedirectPath or, without one, beside the encrypted file, which stays.
     <Theory>
     <InlineData("view.txt")>
     <InlineData("")>
@@ -110,7 +110,7 @@ Public Class CryptographyTests
         Assert.True(S.ProceedToOpen)
     End Sub
 
-    ' Job 4
+    ' Text encrypted and decrypted with the default options and with a caller's header.
     <Fact>
     Public Sub TextRoundTrip()
         Assert.True(Crypto.TextEncrypting(Plain, Pass, True, FileProcessingMethod.DataToText))
@@ -123,7 +123,7 @@ Public Class CryptographyTests
         Assert.Equal(Plain, ReturnString)
     End Sub
 
-    ' Job 5: to an array and back; to a file (named *_ENCRYPTED), back to a file (*_DECRYPTED) and to an array.
+    ' Bytes encrypted to an array and back; to a file (named *_ENCRYPTED), back to a file (*_DECRYPTED) and to an array.
     <Fact>
     Public Sub DataRoundTrip()
         Dim Data As Byte() = Text.Encoding.UTF8.GetBytes(Plain)
@@ -138,7 +138,7 @@ Public Class CryptographyTests
         Assert.Equal(Data, FileByte)
     End Sub
 
-    ' Job 6: the header read from the encrypted file, its bytes and its text.
+    ' The header read from the encrypted file, its bytes and its text.
     <Theory>
     <InlineData("file")>
     <InlineData("array")>
@@ -155,7 +155,7 @@ Public Class CryptographyTests
         Assert.Equal({AlgorithmEnums.DES, HASHEnums.SHA1, 64S}, {CType(H.Alg, Object), H.Hashe, H.KeySize})
     End Sub
 
-    ' Job 7 on "abc" (CRC32 also on "c", whose CRC32 starts with a zero); job 8's ConvertToHash on the same names.
+    ' File and text hashes of "abc" (CRC32 also of "c", whose CRC32 starts with a zero); ConvertToHash on the same names.
     <Theory>
     <InlineData(HASHEnums.MD5, "900150983cd24fb0d6963f7d28e17f72")>
     <InlineData(HASHEnums.SHA1, "a9993e364706816aba3e25717850c26c9cd0d89d")>
