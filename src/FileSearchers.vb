@@ -341,9 +341,9 @@ Public Class FileSearchers
                 If FolderFile Then
                     ' Only the type name that ends up in Siw.szTypeName is used afterwards; it is
                     ' passed on as vDescription.
-                    SHGetFileInfo(sFolder & vFindFileW32, 0&, Siw, System.Runtime.InteropServices.Marshal.SizeOf(Siw), 1024)
+                    SHGetFileInfo(sFolder & vFindFileW32, 0&, Siw, System.Runtime.InteropServices.Marshal.SizeOf(Siw), SHGFI.SHGFI_TYPENAME)
                 Else
-                    SHGetFileInfo(sFolder & vFindFileW32, 0&, Siw, System.Runtime.InteropServices.Marshal.SizeOf(Siw), 16 Or 1024)
+                    SHGetFileInfo(sFolder & vFindFileW32, 0&, Siw, System.Runtime.InteropServices.Marshal.SizeOf(Siw), SHGFI.SHGFI_USEFILEATTRIBUTES Or SHGFI.SHGFI_TYPENAME)
                 End If
 
                 RaiseEvent FoundFile(sFolder & vFindFileW32, vAtrib, CurrSize, vDateModified, vDateAccessed, vDateCreated, vExto, Siw.szTypeName, FolderFile)
@@ -430,7 +430,7 @@ Public Class FileSearchers
                             If sFindFile <> "." And sFindFile <> ".." Then
                                 ' Any entry with the directory bit (16) set is descended, whatever
                                 ' other attribute bits it also has.
-                                If (wfd.dwFileAttributes And 16) <> 0 Then
+                                If (wfd.dwFileAttributes And FileAttributes.Directory) <> 0 Then
                                     ' Call this routine recursively for all
                                     'subdirectories to get all filesf
                                     FindFilesInFolderAsync(Folder & sFindFile)
@@ -549,7 +549,7 @@ Public Class FileSearchers
                         ' Only entries whose attributes are exactly 16, the directory bit alone,
                         ' are descended. A folder that also carries another attribute bit is not
                         ' searched.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             ' Call this routine recursively for all
                             'subdirectories to get all filesf
                             ListFilesNamesOnly(Folder & sFindFile)
@@ -595,7 +595,7 @@ Public Class FileSearchers
         If nResult > 0 Then
             'First file
             sFindFile = wfd.cFileName
-            If sFindFile <> "." And sFindFile <> ".." And wfd.dwFileAttributes <> 16 Then
+            If sFindFile <> "." And sFindFile <> ".." And wfd.dwFileAttributes <> FileAttributes.Directory Then
                 FilesCount += 1
                 CurFileSizes += Me.FileSizeWFD(wfd.nFileSizeHigh, wfd.nFileSizeLow)
             End If
@@ -612,7 +612,7 @@ Public Class FileSearchers
                 End If
 
                 sFindFile = wfd.cFileName
-                If sFindFile <> "." And sFindFile <> ".." And wfd.dwFileAttributes <> 16 Then
+                If sFindFile <> "." And sFindFile <> ".." And wfd.dwFileAttributes <> FileAttributes.Directory Then
                     FilesCount += 1
                     CurFileSizes += Me.FileSizeWFD(wfd.nFileSizeHigh, wfd.nFileSizeLow)
                 End If
@@ -643,7 +643,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         ' Same rule as above: only attributes equal to exactly 16 lead to a
                         ' recursive call.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             ' Call this routine recursively for all
                             'subdirectories
                             GetSizesInFolderAsync(Folder & sFindFile)
@@ -775,7 +775,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             ' Reached only for entries whose attributes equal exactly 16.
                             FindFilesInFolderSync(Folder & sFindFile)
                         End If
@@ -870,7 +870,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             FindFilesInFolderSyncFF(Folder & sFindFile)
                         End If
                     End If
@@ -960,7 +960,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             FindFilesInFolderSyncFiles(Folder & sFindFile)
                         End If
                     End If
@@ -1050,7 +1050,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             FindFoldersInSyncFiles(Folder & sFindFile)
                         End If
                     End If
@@ -1156,7 +1156,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             FindSpecificFile(Folder & sFindFile)
                         End If
                     End If
@@ -1263,7 +1263,7 @@ Public Class FileSearchers
                     If sFindFile <> "." And sFindFile <> ".." Then
                         'If the attribute of what we find is a directory then loop..
                         'Track found directories for more recursive searhing.
-                        If wfd.dwFileAttributes = 16 Then
+                        If wfd.dwFileAttributes = FileAttributes.Directory Then
                             FindFilesTextOut(Folder & sFindFile)
                         End If
                     End If
