@@ -190,7 +190,7 @@ Partial Public Class Files
         Public Shared Function PribenixShellCopyMove(ByVal FileName As String, ByRef DestDir As String, ByVal Action As pribenixCopyMethod, Optional ByVal Konfirm As Boolean = False, Optional ByVal MultDest As Boolean = False, Optional ByVal Asynch As Boolean = True) As Boolean
             ' Any runtime error jumps to the handler and returns False, which includes starting
             ' the worker while it is busy.
-            On Error GoTo Errorshit
+            On Error GoTo Errors
             FileOperation = New SHFILEOPSTRUCT()
             If FileName.EndsWith(vbNullChar) = False Then FileName &= ""
             FileOperation.fAnyOperationsAborted = 0
@@ -238,7 +238,7 @@ Partial Public Class Files
             End If
             FileOperation = Nothing
             Return vreturn
-Errorshit:
+Errors:
             Return False
         End Function
 
@@ -824,10 +824,10 @@ Ender:
                 iBoolean = False
                 ActionState.ReturnString = ex.Message
                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 150, ex.Message, 0, "", "", "", "", 0, 0)
-            Catch unam As Exception
+            Catch ex As Exception
                 iBoolean = False
-                ActionState.ReturnString = unam.Message
-                RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 150, unam.Message, 0, "", "", "", "", 0, 0)
+                ActionState.ReturnString = ex.Message
+                RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 150, ex.Message, 0, "", "", "", "", 0, 0)
             End Try
 Errors2:
             If iBoolean = False Then
@@ -1108,9 +1108,9 @@ Errors2:
 
                 ' Deletes permanently, so the overwritten file does not go to the Recycle Bin.
                 FileIO.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
-            Catch slask As Exception
+            Catch ex As Exception
                 iBoolean = True
-                If GiveMess Then SoftFunctions.Message(Messkeys.General, 112, slask.Message, 0, MsgBoxStyle.Critical, 0)
+                If GiveMess Then SoftFunctions.Message(Messkeys.General, 112, ex.Message, 0, MsgBoxStyle.Critical, 0)
             End Try
 Finishing:
             If UseProgres Then
