@@ -323,40 +323,40 @@ Errors:
             If cFilesCol.Count = 0 Then Return False
             Dim vReturn As Boolean
 
-            Dim xGetFiles() As String, choosenWildcards(12) As String, _
-            ziel() As String, FolderFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
+            Dim vSuffixes() As String, choosenWildcards(12) As String, _
+            vPatterns() As String, FolderFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
             Dim n As Integer, j As Integer, strK As String, k As Integer, filestoDelete As String
             ' Empty suffixes are dropped, as a bare "*" would take every file of the folders.
-            xGetFiles = Wildcards.Split({"^"c}, StringSplitOptions.RemoveEmptyEntries)
-            If xGetFiles.Length = 0 Then Return False
+            vSuffixes = Wildcards.Split({"^"c}, StringSplitOptions.RemoveEmptyEntries)
+            If vSuffixes.Length = 0 Then Return False
             filestoDelete = ""
             ' GetFiles gets exactly 13 patterns. Missing slots repeat the first one, so
             ' ".tmp^.bak" gives "*.tmp", "*.bak", then "*.tmp" eleven more times. Suffixes after
             ' the thirteenth are not used for folders.
             For n = 0 To 12 Step 1
-                If n <= xGetFiles.Length - 1 Then
-                    choosenWildcards(n) = "*" & xGetFiles(n)
+                If n <= vSuffixes.Length - 1 Then
+                    choosenWildcards(n) = "*" & vSuffixes(n)
                 Else
-                    choosenWildcards(n) = "*" & xGetFiles(0)
+                    choosenWildcards(n) = "*" & vSuffixes(0)
                 End If
             Next n
-            ziel = New String() {choosenWildcards(0), choosenWildcards(1), choosenWildcards(2), _
+            vPatterns = New String() {choosenWildcards(0), choosenWildcards(1), choosenWildcards(2), _
            choosenWildcards(3), choosenWildcards(4), choosenWildcards(5), choosenWildcards(6), _
            choosenWildcards(7), choosenWildcards(8), choosenWildcards(9), choosenWildcards(10), _
            choosenWildcards(11), choosenWildcards(12)}
             For j = 1 To cFilesCol.Count
                 strK = CStr(cFilesCol.Item(j))
                 If Folders.IsFolder(strK) Then
-                    FolderFiles = My.Computer.FileSystem.GetFiles(strK, Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, ziel)
+                    FolderFiles = My.Computer.FileSystem.GetFiles(strK, Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, vPatterns)
                     For k = 0 To FolderFiles.Count - 1 Step 1
                         filestoDelete &= FolderFiles.Item(k) & vbNullChar
                     Next k
                 Else
-                    For k = 0 To xGetFiles.Length - 1 Step 1
-                        If xGetFiles(k) > "" Then
+                    For k = 0 To vSuffixes.Length - 1 Step 1
+                        If vSuffixes(k) > "" Then
                             ' InStr follows Option Compare Text, so the match ignores case and can
                             ' hit in the middle of a name, for example ".tmp" in "a.tmpfile.txt".
-                            If InStr(strK, xGetFiles(k)) > 0 Then
+                            If InStr(strK, vSuffixes(k)) > 0 Then
                                 filestoDelete &= strK & vbNullChar
 
                             End If
