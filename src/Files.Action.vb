@@ -549,9 +549,9 @@ Ender:
         'Others
         Public Function SignFile(ByVal FileToSign As String, ByVal UseSignExe As Boolean) As Boolean
 
-            ' Signing settings come from the "Sign" registry key. Returns True on success, because
-            ' vReturn is used as a failure flag and inverted at the end.
-            Dim vReturn As Boolean, vCertSubjectName As String, _
+            ' Signing settings come from the "Sign" registry key. Returns True on success, the
+            ' inverse of vFailed.
+            Dim vFailed As Boolean, vCertSubjectName As String, _
             xPfx As String, xPvk As String, iDescript As String, vSpc As String, TimeS As String, Urlo As String
             xPfx = Reg.GetValue(True, "Sign", "Pfx", Nothing)
             xPvk = Reg.GetValue(True, "Sign", "Pvk", Nothing)
@@ -571,7 +571,7 @@ Ender:
 
             If UseSignExe Then
                 If My.Computer.FileSystem.FileExists(Combine(dirx, "Signcode.exe")) = False Then _
-                RaiseMyEvent(Messkeys.General, ConnectionTypes.Warning, 136, 137, 0, "", "", "", "Signcode.exe", "", "") : myProcess = Nothing : Return vReturn
+                RaiseMyEvent(Messkeys.General, ConnectionTypes.Warning, 136, 137, 0, "", "", "", "Signcode.exe", "", "") : myProcess = Nothing : Return vFailed
                 myProcess.StartInfo.FileName = dirx & "\Signcode.exe"
                 myProcess.StartInfo.Arguments = "-spc " & Chr(34) & vSpc & Chr(34) & " -v " & Chr(34) & xPvk & _
                 Chr(34) & " -n " & Chr(34) & iDescript & Chr(34) & " -i " & Urlo & " -" & "$ individual -t " & TimeS & " " & Chr(34) & FileToSign & Chr(34)
@@ -585,14 +585,14 @@ Ender:
                     If StandardOutput > "" Then
 
                         If InStr(LCase(StandardOutput), "succedded") = 0 Then
-                            vReturn = True
+                            vFailed = True
                             RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 126, StandardOutput, 0, "", "", "", "", "", "")
                         End If
                     End If
                 End If
             Else
                 If My.Computer.FileSystem.FileExists(Combine(dirx, "Signtool.exe")) = False Then _
-                RaiseMyEvent(Messkeys.General, ConnectionTypes.Warning, 136, 137, 0, "", "", "", "Signtool.exe", "", "") : myProcess = Nothing : Return vReturn
+                RaiseMyEvent(Messkeys.General, ConnectionTypes.Warning, 136, 137, 0, "", "", "", "Signtool.exe", "", "") : myProcess = Nothing : Return vFailed
                 myProcess.StartInfo.FileName = dirx & "\Signtool.exe"
                 ' The /p value is read from ActionState.ReturnString, so the caller must place it
                 ' there before calling.
@@ -609,12 +609,12 @@ Ender:
                 If myProcess.ExitCode > 0 Then
                     StandardOutput = myProcess.StandardError.ReadToEnd()
                     If StandardOutput = "" Then StandardOutput = myProcess.StandardOutput.ReadToEnd()
-                    vReturn = True
+                    vFailed = True
                     RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 126, StandardOutput, 0, "", "", "", "", "", "")
                 End If
             End If
             myProcess = Nothing
-            Return Not vReturn
+            Return Not vFailed
         End Function
 
         ''' <summary>
@@ -632,7 +632,7 @@ Ender:
             If Not Folders.IsAccessible(DestLocFolder, True) Then Exit Sub
 
             ' FileMode.Create below truncates an existing target before the first part is written.
-            Dim WriteTargetFile As String = Combine(DestLocFolder, FileTarget), iBoolean As Boolean = False
+            Dim WriteTargetFile As String = Combine(DestLocFolder, FileTarget), vFailed As Boolean = False
             'Create a new file and a new stream reader in target location
 
             Dim WriteFstream As New FileStream(WriteTargetFile, FileMode.Create, FileAccess.Write, FileShare.Write)
@@ -669,12 +669,12 @@ Ender:
                     Exit For
                 Next i
             Catch mess As Exception
-                iBoolean = True
+                vFailed = True
                 RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.ErrorStatus, 39, mess.Message, 0, "", "", "", "", 0, 0)
             Finally
                 'Do some cleaning
-                If iBoolean = False Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Control_Status, WriteFstream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
-                If iBoolean = False Then RaiseMyEvent(Messkeys.General, ConnectionTypes.Completed, 133, WriteTargetFile, 0, "", "", "", "", 0, 0)
+                If vFailed = False Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Control_Status, WriteFstream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
+                If vFailed = False Then RaiseMyEvent(Messkeys.General, ConnectionTypes.Completed, 133, WriteTargetFile, 0, "", "", "", "", 0, 0)
             End Try
 
             WriteFstream.Flush()
@@ -688,7 +688,7 @@ Ender:
         Public Sub SplitFile(ByVal FileToSplit As String, ByVal SegSize As Long, ByVal DestLocFolder As String)
             Dim WriteFstream As FileStream, tl As Int32, Idxi As Int32, vFI As FileInfo, FileLen As Long,
              FsegSize As Long, multiCD As Boolean, multicdError As Boolean, cdSize As Long, bReadStream() As Byte, Segments As Int32,
-            TWFile As String, BufferSegment As Int32, iBoolean As Boolean
+            TWFile As String, BufferSegment As Int32, vFailed As Boolean
             'Check inputs
             If SegSize = 0 Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Warning, 34, 32, 0, "", "", "", "", 0, 0) : Exit Sub
             ' Zero is checked before this, so each case gets its own warning message.
@@ -759,10 +759,10 @@ Ender:
                     End If
                 Next Idxi
             Catch mess As Exception
-                iBoolean = True
+                vFailed = True
                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 39, mess.Message, 0, "", "", "", "", 0, 0)
             Finally
-                If iBoolean = False Then RaiseMyEvent(Messkeys.General, ConnectionTypes.Completed, 132, FileToSplit, 0, "", "", "", "", 0, 0)
+                If vFailed = False Then RaiseMyEvent(Messkeys.General, ConnectionTypes.Completed, 132, FileToSplit, 0, "", "", "", "", 0, 0)
             End Try
             ReadFileFstream.Close()
             ReadFileFstream.Dispose()
@@ -781,7 +781,7 @@ Ender:
         ''' reason and returns False.
         ''' </summary>
         Public Shared Function CheckActionStatus(ByVal vFile As String, ByVal ForAction As pribenixCopyMethod, ByVal isFolder As Boolean) As Boolean
-            Dim iBoolean As Boolean = False
+            Dim vAllowed As Boolean = False
             ActionState.ReturnString = ""
             ' Paths starting with "::{" are shell namespace items, not file system paths, and they
             ' pass together with an empty path.
@@ -804,7 +804,7 @@ Ender:
                     Dim authsD As AuthorizationRuleCollection = Directory.GetAccessControl(vFile).GetAccessRules(True, True, GetType(System.Security.Principal.NTAccount))
                     If authsD.Count > 0 Then
                         For Each rar As FileSystemAccessRule In authsD
-                            If rar.AccessControlType = AccessControlType.Allow Then iBoolean = True : Exit For
+                            If rar.AccessControlType = AccessControlType.Allow Then vAllowed = True : Exit For
                         Next
                     Else
                         ActionState.ReturnString = "Unauthorized Access"
@@ -813,7 +813,7 @@ Ender:
                     Dim authsF As AuthorizationRuleCollection = File.GetAccessControl(vFile).GetAccessRules(True, True, GetType(System.Security.Principal.NTAccount))
                     If authsF.Count > 0 Then
                         For Each rar2 As FileSystemAccessRule In authsF
-                            If rar2.AccessControlType = AccessControlType.Allow Then iBoolean = True : Exit For
+                            If rar2.AccessControlType = AccessControlType.Allow Then vAllowed = True : Exit For
                         Next
                     Else
                         ActionState.ReturnString = "Unauthorized Access"
@@ -821,16 +821,16 @@ Ender:
                 End If
 
             Catch ex As UnauthorizedAccessException
-                iBoolean = False
+                vAllowed = False
                 ActionState.ReturnString = ex.Message
                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 150, ex.Message, 0, "", "", "", "", 0, 0)
             Catch ex As Exception
-                iBoolean = False
+                vAllowed = False
                 ActionState.ReturnString = ex.Message
                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ErrorStatus, 150, ex.Message, 0, "", "", "", "", 0, 0)
             End Try
 Errors2:
-            If iBoolean = False Then
+            If vAllowed = False Then
                 Dim ActionTableRow As HelperTables.ActionStatusRow = ActionLogTable.NewActionStatusRow
                 Dim bImage As System.Drawing.Bitmap
                 bImage = SystemProcs.SystemImageListManager.GetDefaultImageFromFileAttr(vFile, True)
@@ -852,7 +852,7 @@ Errors2:
                 ActionLogTable.Rows.Add(ActionTableRow)
                 Return False
             Else
-                Return iBoolean
+                Return vAllowed
             End If
         End Function
 
@@ -904,7 +904,7 @@ Errors2:
         Public Shared Function BinaryReadWrite(ByVal SourceFile As String, ByVal DestinationFile As String, _
                                                ByVal ErrorMessages As Boolean, ByVal AllowOverwriteHidden As Boolean, _
                                                ByVal FeedToActionTable As Boolean) As Boolean
-            Dim iBoolean As Boolean = False, ReadFileFstream As FileStream, WriteFstream As FileStream, _
+            Dim vFailed As Boolean = False, ReadFileFstream As FileStream, WriteFstream As FileStream, _
             bReadStream() As Byte, vLenFile As Long, Segments As Integer, UsePrg As Boolean = False, _
             vAttributes As FileAttributes, vDAttributes As FileAttributes, SpecTrue As Boolean = False, vProceed As Boolean = True
             Try
@@ -996,7 +996,7 @@ Errors2:
                             ActionTableRow.Status = SoftFunctions.SI(Messkeys.General, 165)
                             ActionLogTable.Rows.Add(ActionTableRow)
                         Else
-                            iBoolean = True
+                            vFailed = True
                         End If
                     End If
                 End If
@@ -1014,11 +1014,11 @@ Errors2:
                     ActionTableRow.Status = ex.Message
                     ActionLogTable.Rows.Add(ActionTableRow)
                 Else
-                    iBoolean = True
+                    vFailed = True
                 End If
                 ActionState.ReturnString = ex.Message
             End Try
-            Return Not iBoolean
+            Return Not vFailed
         End Function
         ''' <summary>
         ''' Overwrites the file in two passes, first zeros and then random bytes, and then deletes
@@ -1027,7 +1027,7 @@ Errors2:
         ''' </summary>
         Public Function Shred(ByVal filepath As String, ByVal UseProgres As Boolean, Optional ByVal GiveMess As Boolean = True) As Boolean
             Dim rnd As Random, vLen As Integer, fsWrite As FileStream, bReadStream() As Byte, realWrite As Boolean
-            Dim bw As BinaryWriter, proceedings As Integer, iBoolean As Boolean = False
+            Dim bw As BinaryWriter, proceedings As Integer, vFailed As Boolean = False
             Try
                 ' Jumps past the work but still closes the progress display when UseProgres is
                 ' set.
@@ -1109,14 +1109,14 @@ Errors2:
                 ' Deletes permanently, so the overwritten file does not go to the Recycle Bin.
                 FileIO.FileSystem.DeleteFile(filepath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
             Catch ex As Exception
-                iBoolean = True
+                vFailed = True
                 If GiveMess Then SoftFunctions.Message(Messkeys.General, 112, ex.Message, 0, MsgBoxStyle.Critical, 0)
             End Try
 Finishing:
             If UseProgres Then
                 RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressControl, 0, 0, 0, "", "", "", "closeprogress", 0, 0)
             End If
-            Return Not iBoolean
+            Return Not vFailed
         End Function
 
     End Class

@@ -369,7 +369,7 @@ Partial Public Class Files
                 End If
 
                 ' Without DeepCompare, equal length alone is taken as a match.
-                Dim iBoolean As Boolean = True
+                Dim vSame As Boolean = True
                 If DeepCompare Then
                     Dim filebyte As Integer, filebyte2 As Integer
                     ' Both streams have the same length here, so both reach -1 together at the end
@@ -379,7 +379,7 @@ Partial Public Class Files
                         filebyte2 = fs2.ReadByte
                         If filebyte <> filebyte2 Then
                             SoftFunctions.EventDo()
-                            iBoolean = False
+                            vSame = False
                             Exit Do
                         End If
                     Loop Until filebyte = -1
@@ -390,7 +390,7 @@ Partial Public Class Files
                 fs2.Close()
                 fs2.Dispose()
 
-                Return iBoolean
+                Return vSame
             Catch ex As Exception
                 Tempstring = ex.Message
                 If fs1 IsNot Nothing Then fs1.Close()
