@@ -622,8 +622,8 @@ Ender:
         ''' Any file of that name is replaced. An abort keeps what was already written.
         ''' </summary>
         Public Sub JoinFiles(ByVal FileTarget As String, ByVal DestLocFolder As String)
-            Dim i As Int32, strTestArray As String
-            Dim Segments As Int32
+            Dim i As Int32, vPartName As String
+            Dim vBufferSize As Int32
             Dim BufferSegment As Int32
             Dim bReadStream() As Byte
             If JustFilesTable.Rows.Count = 0 Then _
@@ -640,16 +640,16 @@ Ender:
                 For i = 1 To JustFilesTable.Rows.Count Step 1
                     ' Combine returns Location unchanged when it is rooted, so parts given as full
                     ' paths are read from their own folders.
-                    strTestArray = CType(JustFilesTable.Rows.Item(i - 1), HelperTables.JustFilesRow).Location
-                    RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Instatus, 46, strTestArray, 0, "", "", "", "", 0, 0)
+                    vPartName = CType(JustFilesTable.Rows.Item(i - 1), HelperTables.JustFilesRow).Location
+                    RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Instatus, 46, vPartName, 0, "", "", "", "", 0, 0)
                     'Create file stream to read from source location
-                    Dim ReadFileFstream As New FileStream(Combine(DestLocFolder, strTestArray), FileMode.Open, FileAccess.Read, FileShare.Read)
+                    Dim ReadFileFstream As New FileStream(Combine(DestLocFolder, vPartName), FileMode.Open, FileAccess.Read, FileShare.Read)
                     ' The buffer is the smaller of 1 MB and the part length, so a 300 KB part uses
                     ' a 300 KB buffer. An empty part gets a zero-length array and is skipped at
                     ' once.
-                    Segments = 1048576 'One MB at a time
-                    If ReadFileFstream.Length < Segments Then Segments = ReadFileFstream.Length
-                    ReDim bReadStream(Segments - 1)
+                    vBufferSize = 1048576 'One MB at a time
+                    If ReadFileFstream.Length < vBufferSize Then vBufferSize = ReadFileFstream.Length
+                    ReDim bReadStream(vBufferSize - 1)
                     'Actual reading from file a chunk
                     Do
                         BufferSegment = ReadFileFstream.Read(bReadStream, 0, bReadStream.Length)
@@ -687,7 +687,7 @@ Ender:
         ''' </summary>
         Public Sub SplitFile(ByVal FileToSplit As String, ByVal SegSize As Long, ByVal DestLocFolder As String)
             Dim WriteFstream As FileStream, tl As Int32, Idxi As Int32, vFI As FileInfo, FileLen As Long,
-             FsegSize As Long, multiCD As Boolean, multicdError As Boolean, cdSize As Long, bReadStream() As Byte, Segments As Int32,
+             FsegSize As Long, multiCD As Boolean, vSourceEnded As Boolean, cdSize As Long, bReadStream() As Byte, vBufferSize As Int32,
             TWFile As String, BufferSegment As Int32, vFailed As Boolean
             'Check inputs
             If SegSize = 0 Then RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Warning, 34, 32, 0, "", "", "", "", 0, 0) : Exit Sub
@@ -704,11 +704,11 @@ Ender:
             'Calculate segments
             tl = CType(Math.Ceiling(FileLen / SegSize), Integer)
             'Calculate read file segments (typical 1 MB)
-            Segments = 1048576
+            vBufferSize = 1048576
             ' The read buffer is the smaller of 1 MB and SegSize.
-            If SegSize < Segments Then Segments = SegSize
+            If SegSize < vBufferSize Then vBufferSize = SegSize
             'Check if it's a CD or Dvd and media size
-            multiCD = False : multicdError = False : cdSize = 0
+            multiCD = False : vSourceEnded = False : cdSize = 0
             Drives.OneDriveInfo(DestLocFolder)
             ' On CD and removable drives the first part must fit the free space, and the user is
             ' asked before each further part.
@@ -728,7 +728,7 @@ Ender:
 
                     WriteFstream = New FileStream(Combine(DestLocFolder, TWFile), FileMode.Create, FileAccess.Write, FileShare.Write)
 
-                    ReDim bReadStream(Segments - 1) : BufferSegment = 0 : FsegSize = 0 'Set variables
+                    ReDim bReadStream(vBufferSize - 1) : BufferSegment = 0 : FsegSize = 0 'Set variables
 
                     ' Read segment per segment
                     Do
@@ -739,7 +739,7 @@ Ender:
                         ' Check if segment is completed
                         If FsegSize >= SegSize Then Exit Do
                         'Check if reached end of file
-                        If ReadFileFstream.Position >= FileLen Then multicdError = True : Exit Do
+                        If ReadFileFstream.Position >= FileLen Then vSourceEnded = True : Exit Do
                         SoftFunctions.EventDo()
                         If ScanResponse = ScanFilesResponse.Aborted Then _
                         Exit Do
@@ -751,10 +751,10 @@ Ender:
 
                     RaiseMyEvent(Messkeys.FileTools, ConnectionTypes.Control_Status, WriteFstream.Name, "", "", "", "", "", "UpdateFileInfo", 0, 0)
 
-                    ' multicdError is set when the source has been read to the end, so the part
+                    ' vSourceEnded is set when the source has been read to the end, so the part
                     ' loop ends after that part is closed, as it does after a user abort.
-                    If multicdError Or ScanResponse = ScanFilesResponse.Aborted Then Exit For 'error checking
-                    If multiCD = True AndAlso FsegSize + Segments >= cdSize Then
+                    If vSourceEnded Or ScanResponse = ScanFilesResponse.Aborted Then Exit For 'error checking
+                    If multiCD = True AndAlso FsegSize + vBufferSize >= cdSize Then
                         If SoftFunctions.Message(Messkeys.FileTools, 38, 0, 0, MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.Information, SoftName) = MsgBoxResult.Cancel Then Exit For 'Message for media size
                     End If
                 Next Idxi
@@ -861,7 +861,7 @@ Errors2:
         ''' a message.
         ''' </summary>
         Public Shared Sub CreateNewFile(ByVal vDirpath As String)
-            Dim vFile As String, ztr As String, vBytes() As Byte
+            Dim vFile As String, vExt As String, vBytes() As Byte
             Try
                 If Not Folders.IsAccessible(vDirpath, True) Then Exit Sub
 
@@ -871,8 +871,8 @@ Errors2:
                     vFile = Combine(vDirpath, SoftFunctions.InputDialogSet.UserAnswer)
                     If My.Computer.FileSystem.FileExists(vFile) Then _
                     SoftFunctions.Message(Messkeys.Browser, 55, vFile, 0, MsgBoxStyle.Exclamation, SoftName) : Exit Sub
-                    ztr = LCase(GetExtension(vFile))
-                    If ztr = ".zip" Then
+                    vExt = LCase(GetExtension(vFile))
+                    If vExt = ".zip" Then
 
                         ' ReDim (21) gives 22 bytes. The first four are set and the rest stay
                         ' zero.
@@ -905,7 +905,7 @@ Errors2:
                                                ByVal ErrorMessages As Boolean, ByVal AllowOverwriteHidden As Boolean, _
                                                ByVal FeedToActionTable As Boolean) As Boolean
             Dim vFailed As Boolean = False, ReadFileFstream As FileStream, WriteFstream As FileStream, _
-            bReadStream() As Byte, vLenFile As Long, Segments As Integer, UsePrg As Boolean = False, _
+            bReadStream() As Byte, vLenFile As Long, vPercent As Integer, UsePrg As Boolean = False, _
             vAttributes As FileAttributes, vDAttributes As FileAttributes, SpecTrue As Boolean = False, vProceed As Boolean = True
             Try
                 Dim SourceInfo As FileInfo = My.Computer.FileSystem.GetFileInfo(SourceFile)
@@ -958,8 +958,8 @@ Errors2:
                         knt = ReadFileFstream.Read(bReadStream, 0, bReadStream.Length)
                         If knt > 0 Then WriteFstream.Write(bReadStream, 0, knt) Else Exit Do
                         If UsePrg Then vLenFile += knt : _
-                        Segments = Mathematic.PercentOf(vLenFile, ReadFileFstream.Length) : _
-                        RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, Segments, ReadFileFstream.Length, 0, "", "", "", "", 0, 0)
+                        vPercent = Mathematic.PercentOf(vLenFile, ReadFileFstream.Length) : _
+                        RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, vPercent, ReadFileFstream.Length, 0, "", "", "", "", 0, 0)
                         SoftFunctions.EventDo()
                         If ScanResponse = ScanFilesResponse.Aborted Then _
                         Exit Do
@@ -1027,7 +1027,7 @@ Errors2:
         ''' </summary>
         Public Function Shred(ByVal filepath As String, ByVal UseProgres As Boolean, Optional ByVal GiveMess As Boolean = True) As Boolean
             Dim rnd As Random, vLen As Integer, fsWrite As FileStream, bReadStream() As Byte, realWrite As Boolean
-            Dim bw As BinaryWriter, proceedings As Integer, vFailed As Boolean = False
+            Dim bw As BinaryWriter, vPercent As Integer, vFailed As Boolean = False
             Try
                 ' Jumps past the work but still closes the progress display when UseProgres is
                 ' set.
@@ -1080,11 +1080,11 @@ Errors2:
                                 Array.Clear(bReadStream, 0, bReadStream.Length)
                                 If vLen > 0 Then fsWrite.Seek(-vLen, SeekOrigin.Current) : bw.Write(bReadStream, 0, vLen) Else Exit Do
                                 SoftFunctions.EventDo()
-                                RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, proceedings, fsWrite.Length, 0, "", "", "", "", 0, 0)
+                                RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, vPercent, fsWrite.Length, 0, "", "", "", "", 0, 0)
                                 If ScanResponse = ScanFilesResponse.Aborted Then Exit For
                                 ' Both passes share one scale of Length times 2. Halfway through
                                 ' pass 2 of a 4 MB file gives 6 MB of 8 MB.
-                                proceedings = Mathematic.PercentOfCurr(fsWrite.Position + (fsWrite.Length * (i - 1)), fsWrite.Length * 2)
+                                vPercent = Mathematic.PercentOfCurr(fsWrite.Position + (fsWrite.Length * (i - 1)), fsWrite.Length * 2)
                             Loop
                         Case 2
                             Do
@@ -1094,8 +1094,8 @@ Errors2:
                                 Next j
                                 If vLen > 0 Then fsWrite.Seek(-vLen, SeekOrigin.Current) : bw.Write(bReadStream, 0, vLen) Else Exit Do
                                 SoftFunctions.EventDo()
-                                proceedings = Mathematic.PercentOfCurr(fsWrite.Position + (fsWrite.Length * (i - 1)), fsWrite.Length * 2)
-                                RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, proceedings, fsWrite.Length, 0, "", "", "", "", 0, 0)
+                                vPercent = Mathematic.PercentOfCurr(fsWrite.Position + (fsWrite.Length * (i - 1)), fsWrite.Length * 2)
+                                RaiseMyEvent(Messkeys.General, ConnectionTypes.ProgressValue, vPercent, fsWrite.Length, 0, "", "", "", "", 0, 0)
                                 If ScanResponse = ScanFilesResponse.Aborted Then Exit For
                             Loop
                     End Select
