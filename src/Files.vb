@@ -466,7 +466,7 @@ Errors:
         ''' </summary>
         Public Shared Function IsFileFromArchive(ByVal PathToExamine As String) As ArchPathStatus
             On Error Resume Next
-            Dim xarch As String = "", xpath As ArchPathStatus
+            Dim xarch As String = "", vStatus As ArchPathStatus
             Dim vLowerPath As String = LCase(PathToExamine)
             ' Later tests overwrite earlier ones, so ".bzip2" wins over ".bzip" and ".gzip" over
             ' ".gz". Keep the longer names after the shorter ones.
@@ -481,9 +481,9 @@ Errors:
             ' it is treated as a path inside the archive.
             If xarch > "" Then
                 If vLowerPath.EndsWith(xarch) Then
-                    xpath.IsMainArchiveFile = True
-                    xpath.MainPath = PathToExamine
-                    xpath.BasePath = ""
+                    vStatus.IsMainArchiveFile = True
+                    vStatus.MainPath = PathToExamine
+                    vStatus.BasePath = ""
                 Else
                     ' Only .zip and .tar paths are split into archive and inner path. For the
                     ' other types both flags stay False.
@@ -493,14 +493,14 @@ Errors:
                             ' The split path is accepted only when the archive file really exists,
                             ' so a folder named "x.zip" does not count.
                             If My.Computer.FileSystem.FileExists(xa(0) & xarch) Then
-                                xpath.MainPath = xa(0) & xarch
-                                xpath.BasePath = xa(1)
-                                xpath.IsFromWithinArchive = True
+                                vStatus.MainPath = xa(0) & xarch
+                                vStatus.BasePath = xa(1)
+                                vStatus.IsFromWithinArchive = True
                             End If
                     End Select
                 End If
             End If
-            Return xpath
+            Return vStatus
         End Function
         'InstanceFunctions
         Public Sub GetLinkInfo(ByVal vLinkToCheck As String)
@@ -766,31 +766,31 @@ Partial Public Class Files
         Public Shared Function ParsePath(ByVal vpath As String, ByVal ThreeWay As Boolean) As System.Collections.Specialized.StringCollection
             On Error Resume Next
             Dim vReturn As New System.Collections.Specialized.StringCollection, s1 As String
-            Dim asString As String() = Nothing, j As Integer, vPaath As String = vpath, conZ As String, vPos As Integer
+            Dim asString As String() = Nothing, j As Integer, vRoot As String = vpath, vSeparator As String, vPos As Integer
             s1 = ""
-            conZ = CStr(System.IO.Path.DirectorySeparatorChar)
+            vSeparator = CStr(System.IO.Path.DirectorySeparatorChar)
             ' For a UNC path the root is cut at the separator after the server name, so
             ' "\\srv\share\x.txt" gets the root "\\srv\" and "share" is kept as a folder.
-            If vPaath.StartsWith("\\") Then
-                vPos = vPaath.IndexOf(conZ, 3)
-                vPaath = vPaath.Substring(0, vPos)
-                If Not vPaath.EndsWith(conZ) Then vPaath = vPaath & conZ
+            If vRoot.StartsWith("\\") Then
+                vPos = vRoot.IndexOf(vSeparator, 3)
+                vRoot = vRoot.Substring(0, vPos)
+                If Not vRoot.EndsWith(vSeparator) Then vRoot = vRoot & vSeparator
             Else
-                vPaath = GetPathRoot(vPaath)
+                vRoot = GetPathRoot(vRoot)
             End If
 
-            vReturn.Add(vPaath)
-            s1 = Replace(vpath, vPaath, "", 1, 1)
+            vReturn.Add(vRoot)
+            s1 = Replace(vpath, vRoot, "", 1, 1)
             s1 = GetDirectoryName(s1)
             If s1 > "" Then
-                If s1.StartsWith(conZ) Then s1 = s1.Remove(0, 1)
-                If Not s1.EndsWith(conZ) Then s1 = s1 & conZ
+                If s1.StartsWith(vSeparator) Then s1 = s1.Remove(0, 1)
+                If Not s1.EndsWith(vSeparator) Then s1 = s1 & vSeparator
             End If
             If ThreeWay Then
                 vReturn.Add(s1)
             Else
                 If s1 > "" Then
-                    asString = Split(s1, conZ)
+                    asString = Split(s1, vSeparator)
                     For j = 0 To asString.Length - 1 Step 1
                         vReturn.Add(asString(j))
                     Next j
