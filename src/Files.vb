@@ -728,13 +728,13 @@ Partial Public Class Files
         ''' </summary>
         Public Shared Function IncFileName(ByRef PathToCheck As String) As String
             On Error Resume Next
-            Dim gIncNum As Single = 1, iBoolean As Boolean = True
-            Dim CheckPath As String, NewINpath As String
+            Dim gIncNum As Single = 1, vSearching As Boolean = True
+            Dim CheckPath As String, vBaseName As String
             If My.Computer.FileSystem.FileExists(PathToCheck) Then
-                NewINpath = GetFileNameWithoutExtension(PathToCheck)
-                Do While iBoolean
+                vBaseName = GetFileNameWithoutExtension(PathToCheck)
+                Do While vSearching
                     gIncNum += 1
-                    CheckPath = Combine(GetDirectoryName(PathToCheck), NewINpath) & Str(gIncNum) & GetExtension(PathToCheck)
+                    CheckPath = Combine(GetDirectoryName(PathToCheck), vBaseName) & Str(gIncNum) & GetExtension(PathToCheck)
                     If Not My.Computer.FileSystem.FileExists(CheckPath) Then Return CheckPath
                 Loop
             End If
@@ -746,13 +746,13 @@ Partial Public Class Files
         ''' </summary>
         Public Shared Function IncDirName(ByRef PathToCheck As String) As String
             On Error Resume Next
-            Dim gIncNum As Single = 1, iBoolean As Boolean = True
-            Dim CheckPath As String, NewINpath As String
+            Dim gIncNum As Single = 1, vSearching As Boolean = True
+            Dim CheckPath As String, vBaseName As String
             If My.Computer.FileSystem.DirectoryExists(PathToCheck) Then
-                NewINpath = GetFileName(PathToCheck)
-                Do While iBoolean
+                vBaseName = GetFileName(PathToCheck)
+                Do While vSearching
                     gIncNum += 1
-                    CheckPath = Combine(GetDirectoryName(PathToCheck), NewINpath) & " (" & gIncNum & ")"
+                    CheckPath = Combine(GetDirectoryName(PathToCheck), vBaseName) & " (" & gIncNum & ")"
                     If Not My.Computer.FileSystem.DirectoryExists(CheckPath) Then Return CheckPath
                 Loop
             End If
