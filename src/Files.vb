@@ -291,9 +291,8 @@ Partial Public Class Files
         ''' </summary>
         Public Shared Function FileDescription() As String
             On Error Resume Next
-            Dim r As Integer, dwFlags As Integer, tFI As New SHFILEINFO
+            Dim dwFlags As Integer, tFI As New SHFILEINFO
             dwFlags = SHGFI.SHGFI_TYPENAME Or SHGFI.SHGFI_USEFILEATTRIBUTES ' Only type Name info
-            r = Marshal.SizeOf(tFI)
             SHGetFileInfo(m_sFileName, 0, tFI, Marshal.SizeOf(tFI), dwFlags)
             Return tFI.szTypeName
         End Function
