@@ -147,7 +147,7 @@ Public Class FTPServer
                 Exit While
             End If
         End While
-        Dim separator = New Char() {CType(ControlChars.Lf, Char)}
+        Dim separator = New Char() {ControlChars.Lf}
         'closes connection
         mySocket.Close()
 
@@ -814,7 +814,7 @@ Public Class FTPServer
                 Exit While
             End If
         End While
-        Dim Separator = New Char() {CType(ControlChars.Lf, Char)}
+        Dim Separator = New Char() {ControlChars.Lf}
         Dim seperator() As String = mes.Split(Separator, 2)
         Rest = If(seperator.Length > 1, seperator(1), "")
 
