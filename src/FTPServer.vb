@@ -815,15 +815,15 @@ Public Class FTPServer
             End If
         End While
         Dim Separator = New Char() {ControlChars.Lf}
-        Dim seperator() As String = mes.Split(Separator, 2)
-        Rest = If(seperator.Length > 1, seperator(1), "")
+        Dim lines() As String = mes.Split(Separator, 2)
+        Rest = If(lines.Length > 1, lines(1), "")
 
         If mes.Length > 2 Then
             ' Only the first line is taken; the text after it is kept in Rest for the next reply.
             ' Example: "150 Here\r\n226 Done\r\n" gives "150 Here\r", which still carries the CR.
-            mes = seperator(seperator.Length - 2)
+            mes = lines(lines.Length - 2)
         Else
-            mes = seperator(0)
+            mes = lines(0)
         End If
         ' Any line other than three digits and a space, such as "220-" or a line of text, continues a
         ' multi-line reply. In that case the next line is read, until a line like "220 Ready".
