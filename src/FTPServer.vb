@@ -338,21 +338,21 @@ Public Class FTPServer
     End Function
     Public Sub Disconnect()
         On Error Resume Next
-        Dim vah As Boolean
+        Dim pending As Boolean
         Dim vah2 As Boolean
 
 
         Select Case ServerStatuses.ConnectionMode
             Case ConnectionModeEnums.Asynch
 
-                vah = False
-                vah = ServerSocket.DisconnectAsync(sEvents)
+                pending = False
+                pending = ServerSocket.DisconnectAsync(sEvents)
 
 
                 ' DisconnectAsync returns False when it finished synchronously, and then no
                 ' Completed callback follows. So the Disconected event and the status change have
                 ' to happen here.
-                If Not vah Then
+                If Not pending Then
                     RaiseEvent Connection(ConnectionEnums.Disconected, 0)
                     ServerStatuses.LoggedIN = False
                 End If
@@ -427,11 +427,11 @@ Public Class FTPServer
 
                     sEvents.RemoteEndPoint = EndPoint
 
-                    Dim vah As Boolean = ServerSocket.ConnectAsync(sEvents)
+                    Dim pending As Boolean = ServerSocket.ConnectAsync(sEvents)
 
 
 
-                    If Not vah Then
+                    If Not pending Then
                         RaiseEvent Connection(ConnectionEnums.Connected, 0)
                         ReadServerReply()
                         ConnectionEstablished()
