@@ -339,7 +339,6 @@ Public Class FTPServer
     Public Sub Disconnect()
         On Error Resume Next
         Dim pending As Boolean
-        Dim vah2 As Boolean
 
 
         Select Case ServerStatuses.ConnectionMode
@@ -358,7 +357,6 @@ Public Class FTPServer
                 End If
 
             Case ConnectionModeEnums.Synch
-                vah2 = False
                 ServerSocket.Disconnect(False)
 
 
