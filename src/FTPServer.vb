@@ -476,7 +476,7 @@ Public Class FTPServer
     Private Sub SendCommand(ByVal command As String)
         On Error Resume Next
         ' Every command is terminated with CR LF as the protocol requires.
-        Dim command1 As [Byte]() = System.Text.Encoding.ASCII.GetBytes((command & vbCr + vbLf).ToCharArray)
+        Dim commandBytes As [Byte]() = System.Text.Encoding.ASCII.GetBytes((command & vbCr + vbLf).ToCharArray)
 
         Select Case ServerStatuses.ConnectionMode
             Case ConnectionModeEnums.Asynch
@@ -485,14 +485,14 @@ Public Class FTPServer
                 ' stops the next one. The reply is then read as in synchronous mode.
                 Dim sendEvents As New SocketAsyncEventArgs
                 AddHandler sendEvents.Completed, AddressOf FTPServer_Completed
-                sendEvents.SetBuffer(command1, 0, command1.Length)
+                sendEvents.SetBuffer(commandBytes, 0, commandBytes.Length)
                 ServerSocket.SendAsync(sendEvents)
                 ReadServerReply()
 
             Case ConnectionModeEnums.Synch
                 ' In synchronous mode the reply is read right away, so retValue and Reply describe
                 ' this command when the call returns.
-                ServerSocket.Send(command1, command1.Length, 0)
+                ServerSocket.Send(commandBytes, commandBytes.Length, 0)
                 ReadServerReply()
 
         End Select
