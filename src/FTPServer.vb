@@ -274,13 +274,13 @@ Public Class FTPServer
 
         RaiseEvent Connection(ConnectionEnums.ListingReady, 0)
     End Sub
-    Private Function GetMatchingRegex(line As String) As MatchCollection
+    Private Function GetMatchingRegex(listing As String) As MatchCollection
 
         On Error Resume Next
         Dim rx As Regex
         For i As Integer = 0 To ParseFormats.Length - 1
             rx = New Regex(String.Join("|", ParseFormats))
-            Dim matches As MatchCollection = rx.Matches(line)
+            Dim matches As MatchCollection = rx.Matches(listing)
 
             If matches.Count > 0 Then
                 Return matches
