@@ -105,8 +105,8 @@ Public Class ArchiveTests
         Return If(File.Exists(P), File.ReadAllText(P), Nothing)
     End Function
 
-    ' Jobs 1 and 2: an existing archive is replaced when the user agrees; each kind comes back
-    ' whole into a new folder; BZip2 and GZip hold the first file only.
+    ' Compression and whole extraction: an existing archive is replaced when the user agrees;
+    ' each kind comes back whole into a new folder; BZip2 and GZip hold the first file only.
     <Theory>
     <InlineData(ArchHelper.ArchType.ZIP, "out/docs/sub/b.txt")>
     <InlineData(ArchHelper.ArchType.TAR, "out/docs/sub/b.txt")>
@@ -122,7 +122,7 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Jobs 1-3 with the ZIP password setting; the extractions ask for it.
+    ' Compression and extraction with the ZIP password setting; the extractions ask for it.
     <Fact>
     Public Sub PasswordZipIsEncryptedAndExtractsWithTheAnsweredPassword()
         Using T As New TempFolder
@@ -148,7 +148,8 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 3: the part of the entry path below BasePath is kept; the viewer takes the file alone.
+    ' Selected entries: the part of the entry path below BasePath is kept; the viewer takes the
+    ' file alone.
     <Theory>
     <InlineData(ArchHelper.ArchType.ZIP, False, "sub/b.txt")>
     <InlineData(ArchHelper.ArchType.TAR, False, "sub/b.txt")>
@@ -162,7 +163,7 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 5.
+    ' A new folder entry inside an existing ZIP.
     <Fact>
     Public Sub FolderIsCreatedInsideZip()
         Using T As New TempFolder
@@ -172,7 +173,7 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 6.
+    ' Selected entries are deleted from a ZIP.
     <Fact>
     Public Sub SelectedEntriesAreDeletedFromZip()
         Using T As New TempFolder
@@ -184,7 +185,7 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 7.
+    ' A selected entry is copied from one ZIP into another.
     <Fact>
     Public Sub SelectedEntryIsCopiedIntoAnotherZip()
         Using T As New TempFolder
@@ -196,7 +197,7 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 8: a byte of stored data changed makes the CRC fail; a file cut short is no ZIP.
+    ' The ZIP test: a byte of stored data changed makes the CRC fail; a file cut short is no ZIP.
     <Theory>
     <InlineData("", True)>
     <InlineData("byte", False)>
@@ -216,7 +217,8 @@ Public Class ArchiveTests
         End Using
     End Sub
 
-    ' Job 9, on the rows a listing leaves (listing itself needs shell32, absent here).
+    ' An archive folder selects everything below it, on the rows a listing leaves (listing itself
+    ' needs shell32, absent here).
     <Fact>
     Public Sub ArchiveFolderSelectsEverythingBelowIt()
         Dim L As New ArchiveLister
