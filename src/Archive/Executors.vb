@@ -62,7 +62,7 @@ Public Class Executors
             Result.ReturnString = TargetDestArchive
             ' Applies to every entry put after this line.
             F1.Password = Pass
-            F1.SetLevel(CInt(ArchHelper.OPT.ZIPLevel))
+            F1.SetLevel(ArchHelper.OPT.ZIPLevel)
             TF = New ZipEntryFactory
             For i = 1 To cFilesCol.Count
                 FInfo = cFilesCol.Item(i)
@@ -94,7 +94,7 @@ Public Class Executors
                     Entry = TF.NameTransform.TransformFile(Entry)
                     Dim F2 As New ZipEntry(Entry)
                     Dim F33 As FileStream = File.OpenRead(SourcePath)
-                    Dim SegCnt As Long = Convert.ToInt64(F33.Length - 1)
+                    Dim SegCnt As Long = F33.Length - 1
                     F2.DateTime = CType(FInfo.Data2, IO.FileInfo).LastWriteTime
                     ' The size is declared before PutNextEntry writes the entry header.
                     F2.Size = F33.Length
@@ -404,7 +404,7 @@ Public Class Executors
         ' Cleared so a remembered overwrite answer from an earlier operation does not apply here.
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
-            Using F1 As New ZipInputStream(File.OpenRead(CStr(ZipFilePath)))
+            Using F1 As New ZipInputStream(File.OpenRead(ZipFilePath))
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 93, 0, 0, ZipFilePath, "", "", "", "", 0)
                 F1.Password = Archives.CurrentPassword
 
@@ -562,7 +562,7 @@ Public Class Executors
 
         Dim FilesComressed As Integer = 0
         Dim CompressedAll As Integer = 0
-        Dim ZipFileObj As New ZipFile(CStr(OutputZipFilePath))
+        Dim ZipFileObj As New ZipFile(OutputZipFilePath)
         Dim MErrors As Boolean
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
@@ -657,7 +657,7 @@ Public Class Executors
                         If ZipFileObj.FindEntry(Target, False) = -1 Then
                             ZipFileObj.BeginUpdate()
                             ZipFileObj.AddDirectory(Target)
-                            RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, CStr(pth), 0, "", "", "", "", "", 0)
+                            RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, pth, 0, "", "", "", "", "", 0)
                             RaiseMyEvent(Messkeys.Message_error, ConnectionTypes.labelstat, 0, 0, 0, "", "", "", "", 0, 0)
                             FilesComressed += 1
                             ZipFileObj.CommitUpdate()
@@ -696,7 +696,7 @@ Public Class Executors
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
             ZipFileObj.IsStreamOwner = False
-            Using ZipFi As New ZipInputStream(File.OpenRead(CStr(SourceZipFilePath)))
+            Using ZipFi As New ZipInputStream(File.OpenRead(SourceZipFilePath))
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 93, 0, 0, SourceZipFilePath, "", "", "", "", 0)
 
                 Dim ENT As ZipEntry = ZipFi.GetNextEntry
@@ -865,7 +865,7 @@ Public Class Executors
                         ZipFile.Delete(Ent)
                         CompressedAll += 1
                         FilesComressed += 1
-                        RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, CStr(pth), 0, "", "", "", "", "", 0)
+                        RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, pth, 0, "", "", "", "", "", 0)
                         RaiseMyEvent(Messkeys.Message_error, ConnectionTypes.labelstat, 0, 0, 0, "", "", "", "", 0, 0)
                         ' Each deletion is committed on its own, so deletions made before an abort
                         ' are kept.
@@ -896,7 +896,7 @@ Public Class Executors
         ArchHelper.LoadArchOpt()
         Dim FilesComressed As Integer = 0
         Dim CompressedAll As Integer = 0
-        Dim ZipFileObj As New ZipFile(CStr(OutputZipFilePath))
+        Dim ZipFileObj As New ZipFile(OutputZipFilePath)
         Dim MErrors As Boolean
         Try
             ZipFileObj.BufferSize = ArchHelper.OPT.BufferSize
@@ -997,7 +997,7 @@ Public Class Executors
         If My.Computer.FileSystem.FileExists(FName) Then FileIO.FileSystem.DeleteFile(FName, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
         If Not Directory.Exists(DestinationFolder) Then System.IO.Directory.CreateDirectory(DestinationFolder)
         RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 83, 0, 0, BZipFilePath, "", "", "", "", 0)
-        Dim inStream As FileStream = File.OpenRead(CStr(BZipFilePath))
+        Dim inStream As FileStream = File.OpenRead(BZipFilePath)
         Dim outStream As FileStream = File.Create(FName)
         ' With isStreamOwner True, Decompress closes both streams itself.
         BZip2.Decompress(inStream, outStream, True)
@@ -1025,7 +1025,7 @@ Public Class Executors
             ' block sizes run from 1 to 9.
             Dim BZippLevel As Integer = Reg.GetValue(DR, "Archiver\BZIP2", "BZIP2Level", 5)
 
-            Dim inStream As FileStream = File.OpenRead(CStr(n))
+            Dim inStream As FileStream = File.OpenRead(n)
             Dim outStream As FileStream = File.Create(TargetDestPath)
             ' With isStreamOwner True, Compress closes both streams itself.
             BZip2.Compress(inStream, outStream, True, BZippLevel)
@@ -1068,7 +1068,7 @@ Public Class Executors
         If Not Directory.Exists(DestinationFolder) Then System.IO.Directory.CreateDirectory(DestinationFolder)
         Dim Buffer(4095) As Byte
         ' Disposing the GZipInputStream also closes the file it wraps.
-        Using inStream As System.IO.Stream = New GZipInputStream(File.OpenRead(CStr(ZipFilePath)))
+        Using inStream As System.IO.Stream = New GZipInputStream(File.OpenRead(ZipFilePath))
             Using sw As FileStream = File.Create(FName)
                 StreamUtils.Copy(inStream, sw, Buffer)
             End Using
@@ -1089,7 +1089,7 @@ Public Class Executors
             ' The GZip stream is the outer Using, so it is disposed last. Its dispose writes the
             ' GZip trailer after all the data is copied, and then closes the target file.
             Using inStream As System.IO.Stream = New GZipOutputStream(File.Create(TargetDestPath))
-                Using sw As FileStream = File.OpenRead(CStr(n))
+                Using sw As FileStream = File.OpenRead(n)
                     StreamUtils.Copy(sw, inStream, Buffer)
                 End Using
             End Using
@@ -1398,7 +1398,7 @@ Public Class Executors
         Dim dsfsd As Boolean
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
-            Using F1 As New TarInputStream(File.OpenRead(CStr(TarFilePath)))
+            Using F1 As New TarInputStream(File.OpenRead(TarFilePath))
 
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 93, 0, 0, TarFilePath, "", "", "", "", 0)
                 Dim ENT As TarEntry = F1.GetNextEntry
