@@ -303,7 +303,7 @@ Public Class ArchiveLister
 
         CurrentArchive = FileName
 
-        wFolderInfo = 17409
+        wFolderInfo = SHGFI.SHGFI_SYSICONINDEX Or SHGFI.SHGFI_TYPENAME Or SHGFI.SHGFI_SMALLICON
         SystemCommons.SHGetFileInfo(IO.Path.GetExtension(My.Application.Info.DirectoryPath & "\Lang"), 0, sInfo, SystemCommons.cbFileInfo, wFolderInfo)
         NFileType = sInfo.szTypeName
         ' The folder icon and type name are looked up once and reused for every folder row built
@@ -312,7 +312,7 @@ Public Class ArchiveLister
 
         sInfo = New SystemCommons.SHFILEINFO
 
-        dwFolderInfo = 17425
+        dwFolderInfo = SHGFI.SHGFI_SYSICONINDEX Or SHGFI.SHGFI_TYPENAME Or SHGFI.SHGFI_USEFILEATTRIBUTES Or SHGFI.SHGFI_SMALLICON
 
         Try
             RaiseMyEvent(Messkeys.Log, ConnectionTypes.ShowingContents, 93, FileName, 0, "", "", "", "", "", 0)
@@ -546,7 +546,7 @@ Public Class ArchiveLister
 
         CurrentArchive = FileName
 
-        dwFolderInfo = 17409
+        dwFolderInfo = SHGFI.SHGFI_SYSICONINDEX Or SHGFI.SHGFI_TYPENAME Or SHGFI.SHGFI_SMALLICON
         SystemCommons.SHGetFileInfo(IO.Path.GetExtension(My.Application.Info.DirectoryPath & "\Lang"), 0, sInfo, SystemCommons.cbFileInfo, dwFolderInfo)
         NFileType = sInfo.szTypeName
         FolderInfo = sInfo.iIcon
@@ -599,7 +599,7 @@ Public Class ArchiveLister
                 If nsFile.IsFolder = False Then
                     nsFile.Attribute = IO.FileAttributes.Compressed
 
-                    dwFolderInfo = 17425
+                    dwFolderInfo = SHGFI.SHGFI_SYSICONINDEX Or SHGFI.SHGFI_TYPENAME Or SHGFI.SHGFI_USEFILEATTRIBUTES Or SHGFI.SHGFI_SMALLICON
 
                     SystemCommons.SHGetFileInfo(IO.Path.GetExtension(nsFile.Path), 0, LoopSIcon, SystemCommons.cbFileInfo, dwFolderInfo)
                     sLVI.ImageIndex = LoopSIcon.iIcon

@@ -342,37 +342,37 @@ Namespace Archive
             End If
 
             If OPT.ExcludeAttrUseDE And Atrr > -1 Then
-                If InStr(OPT.ExcludeAttrDataDE, "readonly") > 0 And (Atrr And 1) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "readonly") > 0 And (Atrr And System.IO.FileAttributes.ReadOnly) <> 0 Then
                     If FeedToActionTable Then mResults = 174 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "hidden") > 0 And (Atrr And 2) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "hidden") > 0 And (Atrr And System.IO.FileAttributes.Hidden) <> 0 Then
                     If FeedToActionTable Then mResults = 175 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "system") > 0 And (Atrr And 4) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "system") > 0 And (Atrr And System.IO.FileAttributes.System) <> 0 Then
                     If FeedToActionTable Then mResults = 176 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "compressed") > 0 And (Atrr And 2048) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "compressed") > 0 And (Atrr And System.IO.FileAttributes.Compressed) <> 0 Then
                     If FeedToActionTable Then mResults = 177 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "encrypted") > 0 And (Atrr And 16384) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "encrypted") > 0 And (Atrr And System.IO.FileAttributes.Encrypted) <> 0 Then
                     If FeedToActionTable Then mResults = 178 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "reparsepoint") > 0 And (Atrr And 1024) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "reparsepoint") > 0 And (Atrr And System.IO.FileAttributes.ReparsePoint) <> 0 Then
                     If FeedToActionTable Then mResults = 179 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "sparsefile") > 0 And (Atrr And 512) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "sparsefile") > 0 And (Atrr And System.IO.FileAttributes.SparseFile) <> 0 Then
                     If FeedToActionTable Then mResults = 180 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "offline") > 0 And (Atrr And 4096) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "offline") > 0 And (Atrr And System.IO.FileAttributes.Offline) <> 0 Then
                     If FeedToActionTable Then mResults = 181 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "archive") > 0 And (Atrr And 32) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "archive") > 0 And (Atrr And System.IO.FileAttributes.Archive) <> 0 Then
                     If FeedToActionTable Then mResults = 182 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "notindexed") > 0 And (Atrr And 8192) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "notindexed") > 0 And (Atrr And System.IO.FileAttributes.NotContentIndexed) <> 0 Then
                     If FeedToActionTable Then mResults = 183 : GoTo BB Else Return False
                 End If
-                If InStr(OPT.ExcludeAttrDataDE, "temporary") > 0 And (Atrr And 256) <> 0 Then
+                If InStr(OPT.ExcludeAttrDataDE, "temporary") > 0 And (Atrr And System.IO.FileAttributes.Temporary) <> 0 Then
                     If FeedToActionTable Then mResults = 184 : GoTo BB Else Return False
                 End If
             End If
