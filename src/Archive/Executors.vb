@@ -107,13 +107,13 @@ Public Class Executors
 
                     While (True)
                         If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                        Dim SADD(copylen - 1) As Byte
-                        Dim AAA As Integer = F33.Read(SADD, 0, copylen)
-                        If AAA > 0 Then
-                            F1.Write(SADD, 0, AAA)
+                        Dim Chunk(copylen - 1) As Byte
+                        Dim BytesRead As Integer = F33.Read(Chunk, 0, copylen)
+                        If BytesRead > 0 Then
+                            F1.Write(Chunk, 0, BytesRead)
 
                             If AllSize > 1048576 Then
-                                SizeAcc += AAA
+                                SizeAcc += BytesRead
                                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                             End If
 
@@ -219,7 +219,7 @@ Public Class Executors
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 83, 0, 0, ZipFilePath, "", "", "", 0, 0)
                 ' Set before any entry is read, so encrypted entries can be decrypted.
                 F1.Password = Archives.CurrentPassword
-                Dim DDD As Boolean = False
+                Dim ToExtract As Boolean = False
                 Dim BufferLen As Integer = ArchHelper.OPT.BufferSize
                 ' The progress window opens only when the total is larger than one read buffer.
                 If AllSize > BufferLen Then
@@ -246,19 +246,19 @@ Public Class Executors
                     If Ent.IsFile Then
                         ' Only file entries go through the filter and count toward the "of N" in
                         ' the final status. Directory entries are always created.
-                        DDD = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.DateTime, Ent.ExternalFileAttributes, Ent.Size, True)
+                        ToExtract = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.DateTime, Ent.ExternalFileAttributes, Ent.Size, True)
                         FilesNeedToBeDeCompressed += 1
                     Else
-                        DDD = True
+                        ToExtract = True
                     End If
 
-                    If DDD Then
+                    If ToExtract Then
                         If pth.Length > 0 Then
-                            Dim RF88 As String = System.IO.Path.Combine(DestinationFolder, pth)
+                            Dim EntryFolder As String = System.IO.Path.Combine(DestinationFolder, pth)
                             ' The directory time is set only when this call created the folder, so
                             ' a folder that already existed keeps its own time.
-                            If Not Directory.Exists(RF88) Then
-                                System.IO.Directory.CreateDirectory(RF88)
+                            If Not Directory.Exists(EntryFolder) Then
+                                System.IO.Directory.CreateDirectory(EntryFolder)
                                 If Ent.IsDirectory Then System.IO.Directory.SetLastWriteTime(flp, Ent.DateTime)
                             End If
                         End If
@@ -295,15 +295,15 @@ Public Class Executors
                                     Dim isover As Boolean = False
                                     While (True)
                                         If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                                        Dim SADD(BufferLen - 1) As Byte
+                                        Dim Chunk(BufferLen - 1) As Byte
                                         ' Read returns 0 at the end of the current entry's data,
                                         ' which ends the loop; the stream is then ready for the
                                         ' next GetNextEntry.
-                                        Dim AAA As Integer = F1.Read(SADD, 0, BufferLen)
-                                        If AAA > 0 Then
-                                            sw.Write(SADD, 0, AAA)
+                                        Dim BytesRead As Integer = F1.Read(Chunk, 0, BufferLen)
+                                        If BytesRead > 0 Then
+                                            sw.Write(Chunk, 0, BytesRead)
                                             If AllSize > BufferLen Then
-                                                SizeAcc += AAA
+                                                SizeAcc += BytesRead
                                                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                                             End If
                                         Else
@@ -478,12 +478,12 @@ Public Class Executors
                                         ExtractedCount += 1
                                         While (True)
                                             If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                                            Dim SADD(BufferLen - 1) As Byte
-                                            Dim AAA As Integer = F1.Read(SADD, 0, BufferLen)
-                                            If AAA > 0 Then
-                                                sw.Write(SADD, 0, AAA)
+                                            Dim Chunk(BufferLen - 1) As Byte
+                                            Dim BytesRead As Integer = F1.Read(Chunk, 0, BufferLen)
+                                            If BytesRead > 0 Then
+                                                sw.Write(Chunk, 0, BytesRead)
                                                 If AllSize > 1048576 Then
-                                                    SizeAcc += AAA
+                                                    SizeAcc += BytesRead
                                                     RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                                                 End If
                                             Else
@@ -1147,7 +1147,7 @@ Public Class Executors
             Using F1 As New TarInputStream(File.OpenRead(TarFilePath))
                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 83, 0, 0, TarFilePath, "", "", "", 0, 0)
                 Dim BufferLen As Integer = ArchHelper.OPT.BufferSize
-                Dim DDD As Boolean = False
+                Dim ToExtract As Boolean = False
                 If AllSize > BufferLen Then
                     RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.toplabel, 0, 0, 0, "", "", "", "openprogress", 0, 0)
                 End If
@@ -1168,17 +1168,17 @@ Public Class Executors
                     ' without a message and are not counted.
                     If Not IsInsideFolder(DestinationFolder, flp) Then Continue Do
                     If Not Ent.IsDirectory Then
-                        DDD = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.ModTime, -1, Ent.Size, True)
+                        ToExtract = Archives.FilterFilesForDeCompression(Ent.Name, flp, Ent.ModTime, -1, Ent.Size, True)
                         FilesNeedToBeDeCompressed += 1
                     Else
-                        DDD = True
+                        ToExtract = True
                     End If
 
-                    If DDD Then
+                    If ToExtract Then
                         If pth.Length > 0 Then
-                            Dim RF88 As String = System.IO.Path.Combine(DestinationFolder, pth)
-                            If Not Directory.Exists(RF88) Then
-                                System.IO.Directory.CreateDirectory(RF88)
+                            Dim EntryFolder As String = System.IO.Path.Combine(DestinationFolder, pth)
+                            If Not Directory.Exists(EntryFolder) Then
+                                System.IO.Directory.CreateDirectory(EntryFolder)
                                 If Ent.IsDirectory Then System.IO.Directory.SetLastWriteTime(flp, Ent.ModTime)
                             End If
                         End If
@@ -1207,12 +1207,12 @@ Public Class Executors
                                     Dim isover As Boolean = False
                                     While (True)
                                         If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                                        Dim SADD(BufferLen - 1) As Byte
-                                        Dim AAA As Integer = F1.Read(SADD, 0, BufferLen)
-                                        If AAA > 0 Then
-                                            sw.Write(SADD, 0, AAA)
+                                        Dim Chunk(BufferLen - 1) As Byte
+                                        Dim BytesRead As Integer = F1.Read(Chunk, 0, BufferLen)
+                                        If BytesRead > 0 Then
+                                            sw.Write(Chunk, 0, BytesRead)
                                             If AllSize > BufferLen Then
-                                                SizeAcc += AAA
+                                                SizeAcc += BytesRead
                                                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                                             End If
                                         Else
@@ -1301,12 +1301,12 @@ Public Class Executors
 
                     While (True)
                         If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                        Dim SADD(copylen - 1) As Byte
-                        Dim AAA As Integer = F33.Read(SADD, 0, copylen)
-                        If AAA > 0 Then
-                            F1.Write(SADD, 0, AAA)
+                        Dim Chunk(copylen - 1) As Byte
+                        Dim BytesRead As Integer = F33.Read(Chunk, 0, copylen)
+                        If BytesRead > 0 Then
+                            F1.Write(Chunk, 0, BytesRead)
                             If AllSize > 1048576 Then
-                                SizeAcc += AAA
+                                SizeAcc += BytesRead
                                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                             End If
                         Else
@@ -1460,12 +1460,12 @@ Public Class Executors
                                         ExtractedCount += 1
                                         While (True)
                                             If ScanResponse = ScanFilesResponse.Aborted Then Exit While
-                                            Dim SADD(BufferLen - 1) As Byte
-                                            Dim AAA As Integer = F1.Read(SADD, 0, BufferLen)
-                                            If AAA > 0 Then
-                                                sw.Write(SADD, 0, AAA)
+                                            Dim Chunk(BufferLen - 1) As Byte
+                                            Dim BytesRead As Integer = F1.Read(Chunk, 0, BufferLen)
+                                            If BytesRead > 0 Then
+                                                sw.Write(Chunk, 0, BytesRead)
                                                 If AllSize > 1048576 Then
-                                                    SizeAcc += AAA
+                                                    SizeAcc += BytesRead
                                                     RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.progress, PercentOf(SizeAcc, AllSize), 0, 0, "", "", "", "", 0, 0)
                                                 End If
                                             Else
