@@ -452,11 +452,11 @@ Public Class Executors
                                     If Not ForceOverwriteForViewer Then
                                         FilesTODeCompress = Archives.FilterFilesForDeCompression(ENT.Name, Target, ENT.DateTime, ENT.ExternalFileAttributes, ENT.Size, True)
                                         If FilesTODeCompress Then
-                                            ' Target may come back renamed. tert.Proceed False
-                                            ' means Cancel and ends the whole extraction.
-                                            Dim tert As ActionResults = SeeIfTargetCanBeOverwritten(Target, False)
-                                            If tert.Proceed = False Then MErrors = True : Exit While
-                                            FilesTODeCompress = tert.Succes
+                                            ' Target may come back renamed. TargetCheck.Proceed
+                                            ' False means Cancel and ends the whole extraction.
+                                            Dim TargetCheck As ActionResults = SeeIfTargetCanBeOverwritten(Target, False)
+                                            If TargetCheck.Proceed = False Then MErrors = True : Exit While
+                                            FilesTODeCompress = TargetCheck.Succes
                                         End If
                                     End If
 
@@ -595,7 +595,7 @@ Public Class Executors
 
                     ZipFileObj.Password = HasloDest
                     CompressedAll += 1
-                    Dim DSTSFile As Boolean = True
+                    Dim AddFile As Boolean = True
                     If Not Files.Info.FII.ISDirectory Then
                         Target = ZipFileObj.NameTransform.TransformFile(Target)
                         If ZipFileObj.FindEntry(Target, True) > -1 Then
@@ -608,26 +608,26 @@ Public Class Executors
                                     MyMes(Messkeys.Message_error, 55, Target, 54, 3, MyMsgIcons.None, MyMessageButtonsType.Standard, 0, False)
                                     Select Case MyMessSetup.Response
                                         Case MessageResponsesEnum.IncrementNameR
-                                            DSTSFile = True
+                                            AddFile = True
                                         Case MessageResponsesEnum.AsForPreviousR
                                             MyMessSetup.Response = MessageResponsesEnum.NULL
-                                            DSTSFile = True
+                                            AddFile = True
                                         Case MessageResponsesEnum.NoForPreviousR
                                             MyMessSetup.Response = MessageResponsesEnum.NULL
-                                            DSTSFile = False
+                                            AddFile = False
                                         Case MessageResponsesEnum.NoR
-                                            DSTSFile = False
+                                            AddFile = False
                                         Case MessageResponsesEnum.Cancel
                                             MErrors = True
                                             Exit Try
                                     End Select
                                 Case MessageResponsesEnum.AsForPreviousR, MessageResponsesEnum.IncrementNameR
-                                    DSTSFile = True
+                                    AddFile = True
                                 Case MessageResponsesEnum.NoForPreviousR, MessageResponsesEnum.NoR
-                                    DSTSFile = False
+                                    AddFile = False
                             End Select
                         End If
-                        If DSTSFile Then
+                        If AddFile Then
                             If pth <> String.Empty Then
                                 ' Every file gets its own BeginUpdate/CommitUpdate pair.
                                 ZipFileObj.BeginUpdate()
@@ -635,14 +635,14 @@ Public Class Executors
                                 ' The whole source file is read into memory and handed to ZipFile
                                 ' through MemoryDataSource.
                                 Dim Buff(SourceStructure.Length - 1) As Byte
-                                Dim SDFDSF As Integer = SourceStructure.Read(Buff, 0, Buff.Length)
+                                Dim ReadCount As Integer = SourceStructure.Read(Buff, 0, Buff.Length)
                                 SourceStructure.Close()
                                 SourceStructure.Dispose()
-                                Dim STRDT As New MemoryDataSource(Buff)
-                                STRDT.GetSource()
-                                ZipFileObj.Add(STRDT, Target)
+                                Dim DataSource As New MemoryDataSource(Buff)
+                                DataSource.GetSource()
+                                ZipFileObj.Add(DataSource, Target)
                                 FilesComressed += 1
-                                STRDT = Nothing
+                                DataSource = Nothing
                                 RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, Path.GetFileName(FileName), 0, "", "", "", "", "", 0)
                                 RaiseMyEvent(Messkeys.Message_error, ConnectionTypes.labelstat, 0, 0, 0, "", "", "", "", 0, 0)
                                 ZipFileObj.CommitUpdate()
@@ -708,22 +708,22 @@ Public Class Executors
                     End If
                     For i = 1 To cFilesCol.Count
                         EventDo()
-                        Dim DSTSFile As Boolean = False
+                        Dim CopyEntry As Boolean = False
                         Dim SourceFilePath As String = cFilesCol.Item(i)
                         ' A selection ending in "/" stands for a folder. It matches every entry
                         ' whose name contains it, so "docs/" matches "docs/a.txt" and
                         ' "docs/sub/b.txt".
                         If SourceFilePath.EndsWith("/") Then
-                            Dim bbh As String = Replace(ENT.Name, "/", "\", , , CompareMethod.Text)
-                            Dim cde As String = Replace(SourceFilePath, "/", "\", , , CompareMethod.Text)
-                            If InStr(bbh, cde, CompareMethod.Text) > 0 Then
-                                DSTSFile = True
+                            Dim EntryPath As String = Replace(ENT.Name, "/", "\", , , CompareMethod.Text)
+                            Dim SelectedPath As String = Replace(SourceFilePath, "/", "\", , , CompareMethod.Text)
+                            If InStr(EntryPath, SelectedPath, CompareMethod.Text) > 0 Then
+                                CopyEntry = True
                             End If
                         ElseIf SourceFilePath = ENT.Name Then
                             ' Any other selection must equal the entry name exactly.
-                            DSTSFile = True
+                            CopyEntry = True
                         End If
-                        If DSTSFile Then
+                        If CopyEntry Then
                             Dim pth As String = ""
                             Dim pth1 As String = Path.GetDirectoryName(ENT.Name)
                             Dim fnm As String = Path.GetFileName(ENT.Name)
@@ -760,38 +760,38 @@ Public Class Executors
                                             MyMes(Messkeys.Message_error, 55, pth, 54, 2, MyMsgIcons.None, MyMessageButtonsType.Standard, 0, False)
                                             Select Case MyMessSetup.Response
                                                 Case MessageResponsesEnum.IncrementNameR
-                                                    DSTSFile = True
+                                                    CopyEntry = True
                                                 Case MessageResponsesEnum.AsForPreviousR
                                                     MyMessSetup.Response = MessageResponsesEnum.NULL
-                                                    DSTSFile = True
+                                                    CopyEntry = True
                                                 Case MessageResponsesEnum.NoForPreviousR
                                                     MyMessSetup.Response = MessageResponsesEnum.NULL
-                                                    DSTSFile = False
+                                                    CopyEntry = False
                                                 Case MessageResponsesEnum.NoR
-                                                    DSTSFile = False
+                                                    CopyEntry = False
                                                 Case MessageResponsesEnum.Cancel
                                                     MErrors = True
                                                     Exit While
                                             End Select
                                         Case MessageResponsesEnum.AsForPreviousR, MessageResponsesEnum.IncrementNameR
-                                            DSTSFile = True
+                                            CopyEntry = True
                                         Case MessageResponsesEnum.NoForPreviousR, MessageResponsesEnum.NoR
-                                            DSTSFile = False
+                                            CopyEntry = False
                                     End Select
 
                                 End If
-                                If DSTSFile Then
+                                If CopyEntry Then
                                     If fnm <> String.Empty Then
                                         ZipFileObj.BeginUpdate()
                                         ' The entry is read whole, since a data descriptor leaves
                                         ' its declared size -1.
                                         Dim MS As New MemoryStream : ZipFi.CopyTo(MS) : Dim Buff() As Byte = MS.ToArray
-                                        Dim SDFDSF As Integer = ZipFi.Read(Buff, 0, Buff.Length)
-                                        Dim STRDT As New MemoryDataSource(Buff)
-                                        STRDT.GetSource()
-                                        ZipFileObj.Add(STRDT, pth)
+                                        Dim ReadCount As Integer = ZipFi.Read(Buff, 0, Buff.Length)
+                                        Dim DataSource As New MemoryDataSource(Buff)
+                                        DataSource.GetSource()
+                                        ZipFileObj.Add(DataSource, pth)
                                         FilesComressed += 1
-                                        STRDT = Nothing
+                                        DataSource = Nothing
                                         RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 7, ENT.Name, 0, "", "", "", "", "", 0)
                                         ZipFileObj.CommitUpdate()
                                     End If
@@ -1395,7 +1395,7 @@ Public Class Executors
         End Try
         If MErrors Then Return False
         Dim SizeAcc As Long
-        Dim dsfsd As Boolean
+        Dim FilesTODeCompress As Boolean
         MyMessSetup.Response = MessageResponsesEnum.NULL
         Try
             Using F1 As New TarInputStream(File.OpenRead(TarFilePath))
@@ -1405,17 +1405,17 @@ Public Class Executors
                 While Not IsNothing(ENT)
                     For i = 1 To cFilesCol.Count
                         EventDo()
-                        dsfsd = False
+                        FilesTODeCompress = False
                         Dim SourceFilePath As String = cFilesCol.Item(i)
                         Dim Target As String = ""
                         Dim pth As String = Path.GetDirectoryName(ENT.Name)
                         Dim fnm As String = Path.GetFileName(ENT.Name)
                         If SourceFilePath = ENT.Name And Not ENT.IsDirectory Then
-                            dsfsd = True
+                            FilesTODeCompress = True
                             FilesNeedToBeDeCompressed += 1
 
                         End If
-                        If dsfsd Then
+                        If FilesTODeCompress Then
                             If NewName > "" And Not ENT.IsDirectory Then fnm = NewName
                             RaiseMyEvent(Messkeys.errorstatus, ConnectionTypes.bottomlabel, 93, fnm, 0, "", "", "", "", "", 0)
 
@@ -1431,18 +1431,18 @@ Public Class Executors
                             End If
                             If Not IsInsideFolder(DestinationFolder, Target) Then Exit For
                             If fnm <> String.Empty Then
-                                If dsfsd Then
+                                If FilesTODeCompress Then
                                     If Not ForceOverwriteForViewer Then
-                                        dsfsd = Archives.FilterFilesForDeCompression(ENT.Name, Target, ENT.ModTime, -1, ENT.Size, True)
-                                        If dsfsd Then
-                                            ' Target may come back renamed. tert.Proceed False
-                                            ' means Cancel and ends the whole extraction.
-                                            Dim tert As ActionResults = SeeIfTargetCanBeOverwritten(Target, False)
-                                            If tert.Proceed = False Then MErrors = True : Exit While
-                                            dsfsd = tert.Succes
+                                        FilesTODeCompress = Archives.FilterFilesForDeCompression(ENT.Name, Target, ENT.ModTime, -1, ENT.Size, True)
+                                        If FilesTODeCompress Then
+                                            ' Target may come back renamed. TargetCheck.Proceed
+                                            ' False means Cancel and ends the whole extraction.
+                                            Dim TargetCheck As ActionResults = SeeIfTargetCanBeOverwritten(Target, False)
+                                            If TargetCheck.Proceed = False Then MErrors = True : Exit While
+                                            FilesTODeCompress = TargetCheck.Succes
                                         End If
                                     End If
-                                    If dsfsd Then
+                                    If FilesTODeCompress Then
                                         Dim pthneed As String = System.IO.Path.GetDirectoryName(Target)
                                         ' A length over 3 keeps a bare drive root such as "C:\"
                                         ' from reaching CreateDirectory.
