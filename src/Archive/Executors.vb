@@ -1020,10 +1020,9 @@ Public Class Executors
             Dim FInfo As Helper.ShellFileInfo
             FInfo = cFilesCol.Item(1)
             Dim n As String = FInfo.Path
-            Dim DR As Boolean = True
             ' The compression level comes from the registry, with 5 passed as the default. BZip2
             ' block sizes run from 1 to 9.
-            Dim BZippLevel As Integer = Reg.GetValue(DR, "Archiver\BZIP2", "BZIP2Level", 5)
+            Dim BZippLevel As Integer = Reg.GetValue(True, "Archiver\BZIP2", "BZIP2Level", 5)
 
             Dim inStream As FileStream = File.OpenRead(n)
             Dim outStream As FileStream = File.Create(TargetDestPath)
