@@ -273,7 +273,7 @@ Public Class ArchiveLister
 
         Dim bombs As Boolean
 
-        Dim damn As Boolean
+        Dim PasswordAsked As Boolean
         Try
             ' If ReadHeader reports an existing header, the file is refused as not an archive.
             ' Errors while reading the header are ignored, and the file is then read as a ZIP.
@@ -317,11 +317,11 @@ Public Class ArchiveLister
         Try
             RaiseMyEvent(Messkeys.Log, ConnectionTypes.ShowingContents, 93, FileName, 0, "", "", "", "", "", 0)
 
-            Dim iS3 As Integer = 5
-            ReDim FilesList(iS3)
-            Dim iS4 As Integer = 5
+            Dim FilesBound As Integer = 5
+            ReDim FilesList(FilesBound)
+            Dim FoldersBound As Integer = 5
 
-            ReDim FoldersList(iS4)
+            ReDim FoldersList(FoldersBound)
 
             Do
                 Dim FItem As Zip.ZipEntry = zis.GetNextEntry()
@@ -331,7 +331,7 @@ Public Class ArchiveLister
                         ' The password is asked for only once per listing, at the first encrypted
                         ' entry. Later encrypted entries keep the password already set on the
                         ' stream.
-                        If damn = False Then
+                        If PasswordAsked = False Then
                             RaiseMyEvent(Messkeys.Prompt, ConnectionTypes.PasswordRequest, 0, 0, 0, "", "", "", "passarch", CObj(FileName), 0)
                             ' A reply of "cancel" aborts the listing. The Finally block then
                             ' empties all lists through CleanUp and the function returns False.
@@ -347,7 +347,7 @@ Public Class ArchiveLister
                                 CurrentPassword = Archives.CurrentPassword
                             End If
 
-                            damn = True
+                            PasswordAsked = True
                         End If
                     Else
                         zis.Password = CurrentPassword
@@ -423,8 +423,8 @@ Public Class ArchiveLister
                     sLVI.Tag = nsFile
                     FilesList(i_file) = sLVI
                     i_file += 1
-                    If i_file > iS3 Then
-                        iS3 = iS3 + 5 : ReDim Preserve FilesList(iS3)
+                    If i_file > FilesBound Then
+                        FilesBound = FilesBound + 5 : ReDim Preserve FilesList(FilesBound)
                         RaiseMyEvent(Messkeys.Status, ConnectionTypes.LoadingItems, 0, 0, 0, "", "", "", "", 0, 0)
                     End If
                 End If
@@ -479,7 +479,7 @@ Public Class ArchiveLister
 
                             FoldersList(i_folder) = zLVI
                             i_folder += 1
-                            If i_folder > iS4 Then iS4 = iS4 + 5 : ReDim Preserve FoldersList(iS4)
+                            If i_folder > FoldersBound Then FoldersBound = FoldersBound + 5 : ReDim Preserve FoldersList(FoldersBound)
                         End If
                     Next
                 End If
@@ -556,11 +556,11 @@ Public Class ArchiveLister
         Try
             RaiseMyEvent(Messkeys.Log, ConnectionTypes.ShowingContents, 93, 0, 0, FileName, "", "", "", "", 0)
 
-            Dim iS3 As Integer = 5
-            ReDim FilesList(iS3)
-            Dim iS4 As Integer = 5
+            Dim FilesBound As Integer = 5
+            ReDim FilesList(FilesBound)
+            Dim FoldersBound As Integer = 5
 
-            ReDim FoldersList(iS4)
+            ReDim FoldersList(FoldersBound)
 
             Do
                 Dim FItem As ICSharpCode.SharpZipLib.Tar.TarEntry = zis.GetNextEntry()
@@ -619,8 +619,8 @@ Public Class ArchiveLister
                     sLVI.Tag = nsFile
                     FilesList(i_file) = sLVI
                     i_file += 1
-                    If i_file > iS3 Then
-                        iS3 = iS3 + 5 : ReDim Preserve FilesList(iS3)
+                    If i_file > FilesBound Then
+                        FilesBound = FilesBound + 5 : ReDim Preserve FilesList(FilesBound)
                         RaiseMyEvent(Messkeys.Status, ConnectionTypes.LoadingItems, 0, 0, 0, "", "", "", "", 0, 0)
                     End If
                 End If
@@ -668,7 +668,7 @@ Public Class ArchiveLister
 
                             FoldersList(i_folder) = zLVI
                             i_folder += 1
-                            If i_folder > iS4 Then iS4 = iS4 + 5 : ReDim Preserve FoldersList(iS4) : RaiseMyEvent(Messkeys.Status, ConnectionTypes.LoadingItems, 0, 0, 0, "", "", "", "", 0, 0)
+                            If i_folder > FoldersBound Then FoldersBound = FoldersBound + 5 : ReDim Preserve FoldersList(FoldersBound) : RaiseMyEvent(Messkeys.Status, ConnectionTypes.LoadingItems, 0, 0, 0, "", "", "", "", 0, 0)
                         End If
                     Next
                 End If
