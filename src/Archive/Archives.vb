@@ -123,7 +123,7 @@ Namespace Archive
 
         Public Shared Function CompressToArchive(ByVal BaseFolder As String, ByVal DestinationFolder As String, Optional ByVal ArchivType As ArchType = ArchType.DefaultArch, Optional ByVal ArchiveFileName As String = "") As ActionResults
             On Error Resume Next
-            Dim tt As String
+            Dim ArchivePath As String
             Dim bsc As ShellFileInfo
             If cFilesCol.Count = 0 Then
                 SoftFunctions.Message(Messkeys.Info, 2, 78)
@@ -147,32 +147,32 @@ Namespace Archive
             End Select
 
 
-            tt = IO.Path.Combine(DestinationFolder, ArchiveFileName)
-            If My.Computer.FileSystem.FileExists(tt) Then
-                If Files.Info.CollectionFilesContains(tt) Then
-                    RaiseMyEvent(Messkeys.Info, ConnectionTypes.Abort, 199, 200, 201, , IO.Path.GetFileName(tt), , , 0, 0)
+            ArchivePath = IO.Path.Combine(DestinationFolder, ArchiveFileName)
+            If My.Computer.FileSystem.FileExists(ArchivePath) Then
+                If Files.Info.CollectionFilesContains(ArchivePath) Then
+                    RaiseMyEvent(Messkeys.Info, ConnectionTypes.Abort, 199, 200, 201, , IO.Path.GetFileName(ArchivePath), , , 0, 0)
                     Return Nothing
                 Else
-                    If SoftFunctions.Message(Messkeys.Question, 55, tt, 54, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
+                    If SoftFunctions.Message(Messkeys.Question, 55, ArchivePath, 54, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.No Then
                         RaiseMyEvent(Messkeys.Info, ConnectionTypes.Cancel, , , , , , , , 0, 0)
                         Return Nothing
                     End If
-                    FileIO.FileSystem.DeleteFile(tt, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                    FileIO.FileSystem.DeleteFile(ArchivePath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                 End If
             End If
             Dim Exc As New Executors
             Dim Result As New ActionResults
             cFoldersCol.Clear()
-            cFoldersCol.Add(tt)
+            cFoldersCol.Add(ArchivePath)
             Select Case ArchivType
                 Case ArchType.ZIP
-                    Result = Exc.CreateZipArchive(BaseFolder, tt)
+                    Result = Exc.CreateZipArchive(BaseFolder, ArchivePath)
                 Case ArchType.BZIP2
-                    Result = Exc.CreateBZipArchive(BaseFolder, tt)
+                    Result = Exc.CreateBZipArchive(BaseFolder, ArchivePath)
                 Case ArchType.GZIP
-                    Result = Exc.CreateGZipArchive(BaseFolder, tt)
+                    Result = Exc.CreateGZipArchive(BaseFolder, ArchivePath)
                 Case ArchType.TAR
-                    Result = Exc.CreateTarArchive(BaseFolder, tt)
+                    Result = Exc.CreateTarArchive(BaseFolder, ArchivePath)
             End Select
             Exc = Nothing
             Return Result
@@ -322,14 +322,14 @@ Namespace Archive
             On Error Resume Next
             Dim mResults As Short
             If OPT.OverwiteDE Then Return True
-            Dim HH As Bitmap
+            Dim FileIcon As Bitmap
 
             Dim Raw As HelperTables.ActionStatusRow
             If OPT.SkipIfOlderDE Then
                 If My.Computer.FileSystem.FileExists(FileDestPath) Then
-                    Dim TB As Date
-                    TB = My.Computer.FileSystem.GetFileInfo(FileDestPath).LastWriteTime
-                    If DateDiff(DateInterval.Minute, vDateModified, TB) > 0 Then
+                    Dim TargetModified As Date
+                    TargetModified = My.Computer.FileSystem.GetFileInfo(FileDestPath).LastWriteTime
+                    If DateDiff(DateInterval.Minute, vDateModified, TargetModified) > 0 Then
                         If FeedToActionTable Then mResults = 173 : GoTo BB Else Return False
                     End If
                 End If
@@ -442,9 +442,9 @@ BB:
             Raw = Files.Action.ActionLogTable.NewActionStatusRow
 
 
-            HH = SystemProcs.SystemImageListManager.GetDefaultImageFromFileAttr(FileExtracted, True)
-            Raw.Icon = GaltaRel.Picture.ImageConvert.BmpToBytes(HH)
-            HH.Dispose()
+            FileIcon = SystemProcs.SystemImageListManager.GetDefaultImageFromFileAttr(FileExtracted, True)
+            Raw.Icon = GaltaRel.Picture.ImageConvert.BmpToBytes(FileIcon)
+            FileIcon.Dispose()
             Raw.TargetFile = FileDestPath
             Raw.SourceFile = FileExtracted
             Raw.FileName = IO.Path.GetFileName(FileDestPath)
