@@ -37,7 +37,7 @@ Public Class Folders
                 ' A plain folder is not created at the Libraries root. The user is asked instead,
                 ' a No returns without creating anything, and a Yes creates a new library.
                 If BaseFolderPath.Equals(KnownFolders.Libraries.Path) Then
-                    If PRIBENIXCommon.SoftFunctions.Message(12, 193, 194, , MsgBoxStyle.YesNo Or MsgBoxStyle.Information Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.Yes Then
+                    If PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 193, 194, , MsgBoxStyle.YesNo Or MsgBoxStyle.Information Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.Yes Then
                         Dim LL As New GaltaRel.Libraries
                         LL.CreateLibrary()
                         LL = Nothing
@@ -52,7 +52,7 @@ Public Class Folders
                     FolderName = LL.GetDefaultSaveLocation(FolderName)
                     LL = Nothing
                     If FolderName.Equals(KnownFolders.Libraries.Path) Then
-                        PRIBENIXCommon.SoftFunctions.Message(12, 193, 196, 197, MsgBoxStyle.Information)
+                        PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 193, 196, 197, MsgBoxStyle.Information)
                         Return RaportString
                     End If
                 End If
@@ -62,13 +62,13 @@ Public Class Folders
         ' that follows decides which event is raised and what is returned.
         My.Computer.FileSystem.CreateDirectory(FolderName)
         If My.Computer.FileSystem.DirectoryExists(FolderName) Then
-            Helper.RaiseMyEvent(12, 1, PRIBENIXCommon.SoftFunctions.SI(12, 71), FolderName, 0, "", "", "", "", 0, 0)
+            Helper.RaiseMyEvent(Messkeys.Folder, ConnectionTypes.Status, PRIBENIXCommon.SoftFunctions.SI(Messkeys.Folder, 71), FolderName, 0, "", "", "", "", 0, 0)
             RaportString.Succes = True
             RaportString.Proceed = True
             RaportString.ReturnString = FolderName
             Return RaportString
         End If
-        Helper.RaiseMyEvent(12, 1, PRIBENIXCommon.SoftFunctions.SI(12, 74), FolderName, 0, "", "", "", "", 0, 0)
+        Helper.RaiseMyEvent(Messkeys.Folder, ConnectionTypes.Status, PRIBENIXCommon.SoftFunctions.SI(Messkeys.Folder, 74), FolderName, 0, "", "", "", "", 0, 0)
         ' Failure returns Nothing, while refusals above return RaportString. Callers should check
         ' both the result and Succes.
         Return Nothing
@@ -98,7 +98,7 @@ Public Class Folders
                 End If
             End If
         Catch ex As Exception
-            Helper.RaiseMyEvent(12, PRIBENIXCommon.Helper.ConnectionTypes.ERRORMESSAGE, 193, _
+            Helper.RaiseMyEvent(Messkeys.Folder, PRIBENIXCommon.Helper.ConnectionTypes.ERRORMESSAGE, 193, _
                                 ex.Message, 0, "", "", "", "", 0, 0)
             IfDirDontExistCreate = ""
         End Try
@@ -145,12 +145,12 @@ Public Class Folders
         If vPath.StartsWith("\\") Then
             If System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable = True Then
                 If System.IO.Directory.Exists(vPath) = False Then
-                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(12, 4, vPath, , MsgBoxStyle.Information)
+                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 4, vPath, , MsgBoxStyle.Information)
                     Return False
                 Else : Return True
                 End If
             Else
-                If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(12, 6, , , MsgBoxStyle.Information)
+                If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 6, , , MsgBoxStyle.Information)
                 Return False
             End If
         ElseIf vPath.StartsWith("::{") Then : Return True
@@ -159,15 +159,15 @@ Public Class Folders
         ' error is skipped, VDrive stays Nothing, and the next branch reports it.
         Dim VDrive As New System.IO.DriveInfo(System.IO.Path.GetPathRoot(vPath))
         If VDrive Is Nothing Then
-            If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(12, 74, vPath, , MsgBoxStyle.Critical)
+            If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 74, vPath, , MsgBoxStyle.Critical)
             Return False
         Else
             Select Case VDrive.DriveType
                 Case IO.DriveType.Unknown, IO.DriveType.NoRootDirectory
-                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(12, 74, vPath, , MsgBoxStyle.Critical)
+                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 74, vPath, , MsgBoxStyle.Critical)
                     Return False
                 Case IO.DriveType.CDRom
-                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(1, 103, 104, , MsgBoxStyle.Information)
+                    If GiveErrorInfo = True Then PRIBENIXCommon.SoftFunctions.Message(Messkeys.General, 103, 104, , MsgBoxStyle.Information)
                     Return False
                 Case Else
                     If GiveErrorInfo = True Then
@@ -180,7 +180,7 @@ Public Class Folders
                             End If
                             ' On Yes the folder is created and True is returned. Errors from
                             ' CreateDirectory are skipped, so they do not change the result.
-                            If PRIBENIXCommon.SoftFunctions.Message(12, 119, vPath, 120, MsgBoxStyle.Information Or MsgBoxStyle.YesNo) = MsgBoxResult.No Then Return False Else : My.Computer.FileSystem.CreateDirectory(vPath)
+                            If PRIBENIXCommon.SoftFunctions.Message(Messkeys.Folder, 119, vPath, 120, MsgBoxStyle.Information Or MsgBoxStyle.YesNo) = MsgBoxResult.No Then Return False Else : My.Computer.FileSystem.CreateDirectory(vPath)
 
                         End If
                     Else : Return My.Computer.FileSystem.DirectoryExists(vPath)
@@ -221,7 +221,7 @@ Public Class Folders
             Helper.ActionState.ReturnString = ex.Message
         End Try
         If b = False Then
-            Helper.RaiseMyEvent(12, PRIBENIXCommon.Helper.ConnectionTypes.ERRORMESSAGE, 150, Helper.ActionState.ReturnString, 0, "", "", "", "", 0, 0)
+            Helper.RaiseMyEvent(Messkeys.Folder, PRIBENIXCommon.Helper.ConnectionTypes.ERRORMESSAGE, 150, Helper.ActionState.ReturnString, 0, "", "", "", "", 0, 0)
         End If
         Return b
     End Function
