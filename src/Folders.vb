@@ -112,8 +112,7 @@ Public Class Folders
         'On zipped archives, the only way to determine if we're going to open an archive or a
         'subfolder path within one is to check if we are dealing with a file from the root
         'If i.e. we're no longer handling zipped archives we should just remove this part of code.
-        Dim vExtension As String = vPath
-        Select Case LCase$(System.IO.Path.GetExtension(vExtension))
+        Select Case LCase$(System.IO.Path.GetExtension(vPath))
             Case ".zip", ".cab"
                 Exit Function
             Case ".tib"
@@ -127,11 +126,11 @@ Public Class Folders
         ElseIf vPath.StartsWith("\\") Then
             ' For UNC paths PathIsDirectory is tried first, and DirectoryExists decides when it
             ' does not report 1.
-            If PathIsDirectory(vExtension) = 1 Then Return True
+            If PathIsDirectory(vPath) = 1 Then Return True
             If My.Computer.FileSystem.DirectoryExists(vPath) Then Return True Else : Return False
         End If
         ' Any non-zero result from PathIsDirectory counts as a directory.
-        If PathIsDirectory(vExtension) = 0 Then Return False Else : Return True
+        If PathIsDirectory(vPath) = 0 Then Return False Else : Return True
     End Function
     ''' <summary>
     ''' An empty path gives False. UNC paths need an available network and an existing directory,
@@ -173,10 +172,9 @@ Public Class Folders
                     If GiveErrorInfo = True Then
                         If Not My.Computer.FileSystem.DirectoryExists(vPath) Then
                             If SystemProcs.MyComputer.OS = SystemProcs.MyComputer.KomputerSystem.Win7 Then
-                                Dim Vl As String = KnownFolders.Libraries.Path
                                 ' Under Windows 7, a missing path below the Libraries path counts
                                 ' as accessible, and no folder is offered for creation.
-                                If vPath.StartsWith(Vl) Then Return True
+                                If vPath.StartsWith(KnownFolders.Libraries.Path) Then Return True
                             End If
                             ' On Yes the folder is created and True is returned. Errors from
                             ' CreateDirectory are skipped, so they do not change the result.
@@ -196,7 +194,6 @@ Public Class Folders
     ''' </summary>
     Public Shared Function IsPermission(ByVal vFolder As String) As Boolean
 
-        Dim vDirectoryInfo As String = vFolder
         ' The shared ReturnString is preset so that a folder with no Allow rule reports this text.
         ' Callers read it after the call.
         Helper.ActionState.ReturnString = "Unauthorized Access"
@@ -204,7 +201,7 @@ Public Class Folders
         Try
             ' Inherited rules are included, and SIDs are translated to NTAccount names. Any
             ' failure, including a translation failure, lands in one of the Catch blocks below.
-            Dim acl As System.Security.AccessControl.AuthorizationRuleCollection = IO.Directory.GetAccessControl(vDirectoryInfo).GetAccessRules(True, True, GetType(System.Security.Principal.NTAccount))
+            Dim acl As System.Security.AccessControl.AuthorizationRuleCollection = IO.Directory.GetAccessControl(vFolder).GetAccessRules(True, True, GetType(System.Security.Principal.NTAccount))
             If acl.Count > 0 Then
                 For Each accessRule As System.Security.AccessControl.FileSystemAccessRule In acl
                     If accessRule.AccessControlType = System.Security.AccessControl.AccessControlType.Allow Then
