@@ -248,11 +248,11 @@ Public Class Folders
             Dim tstr As String
             tstr = ""
             Dim s As Integer
-            Dim str_1 As System.Text.StringBuilder
+            Dim PathBuffer As System.Text.StringBuilder
             ' The buffer starts as one space with a capacity of 500. The API writes over it and
             ' the marshaler resets its length.
-            str_1 = New System.Text.StringBuilder(" ", 500)
-            s = SHGetSpecialFolderPath(IntPtr.Zero, str_1, cID, False)
+            PathBuffer = New System.Text.StringBuilder(" ", 500)
+            s = SHGetSpecialFolderPath(IntPtr.Zero, PathBuffer, cID, False)
             If s = 0 Then
                 Select Case cID
                     Case SystemCommons.CSIDL.DESKTOP
@@ -266,7 +266,7 @@ Public Class Folders
                 End Select
 
             Else
-                tstr = str_1.ToString
+                tstr = PathBuffer.ToString
 
             End If
             Return tstr
@@ -277,10 +277,10 @@ Public Class Folders
         Public Shared Function GetPathFromIntPtr(ByVal cID As IntPtr) As String
             On Error Resume Next
             Dim s As Integer
-            Dim str_1 As New System.Text.StringBuilder(" ", 500)
-            s = SHGetPathFromIDList(cID, str_1)
-            If s <> 0 And str_1.Length > 0 Then
-                Return str_1.ToString
+            Dim PathBuffer As New System.Text.StringBuilder(" ", 500)
+            s = SHGetPathFromIDList(cID, PathBuffer)
+            If s <> 0 And PathBuffer.Length > 0 Then
+                Return PathBuffer.ToString
             End If
             Return ""
         End Function
@@ -456,8 +456,8 @@ Public Class Folders
             On Error Resume Next
             ' The literals have no braces, so only the text BetweenChars returns for "{" and "}"
             ' can match.
-            Dim TestResult2 As String = PRIBENIXCommon.DataRoutines.BetweenChars(vpath, "{", "}")
-            Select Case TestResult2
+            Dim GuidText As String = PRIBENIXCommon.DataRoutines.BetweenChars(vpath, "{", "}")
+            Select Case GuidText
                 Case "00021400-0000-0000-C000-000000000046"
                     Return SystemCommons.CSIDL.DESKTOP
                 Case "00021401-0000-0000-C000-000000000046"
@@ -539,11 +539,11 @@ Public Class Folders
         ''' </summary>
         Public Shared Function GUIDToPath(ByVal GuidPath As String) As String
             On Error Resume Next
-            Dim TestResult As SystemCommons.CSIDL = GUIDToCLSID(GuidPath)
-            If TestResult = SystemCommons.CSIDL.NONE Then
+            Dim FolderCsidl As SystemCommons.CSIDL = GUIDToCLSID(GuidPath)
+            If FolderCsidl = SystemCommons.CSIDL.NONE Then
                 GUIDToPath = GuidToLiteral(GuidPath)
             Else
-                GUIDToPath = CLSIDtoPath(TestResult)
+                GUIDToPath = CLSIDtoPath(FolderCsidl)
                 If GUIDToPath = "" Then
                     GUIDToPath = GuidToLiteral(GuidPath)
                 End If
@@ -551,8 +551,8 @@ Public Class Folders
         End Function
         Private Shared Function GuidToLiteral(ByVal vpath As String) As String
             On Error Resume Next
-            Dim TestResult2 As String = PRIBENIXCommon.DataRoutines.BetweenChars(vpath, "{", "}")
-            Select Case TestResult2
+            Dim GuidText As String = PRIBENIXCommon.DataRoutines.BetweenChars(vpath, "{", "}")
+            Select Case GuidText
                 Case "00021400-0000-0000-C000-000000000046"
                     Return "Desktop"
                 Case "00021401-0000-0000-C000-000000000046"
