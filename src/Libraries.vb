@@ -14,14 +14,12 @@ Public Class Libraries
         ' If loading fails, the result is left as Nothing instead of throwing.
         On Error Resume Next
         Dim [Lib] As ShellLibrary
-        Dim TmpString As String
-        TmpString = GetLibName(vLibraryPath)
-        [Lib] = ShellLibrary.Load(TmpString, False)
+        [Lib] = ShellLibrary.Load(GetLibName(vLibraryPath), False)
         GetDefaultSaveLocation = [Lib].DefaultSaveFolder
         [Lib].Close()
     End Function
     Public Function AddFolder(vLibraryPath As String) As Boolean
-        Dim UnableCreate As Boolean
+        Dim UnableAdd As Boolean
         Dim LibName As String, TmpString As String = ""
         Dim [Lib] As ShellLibrary
         Dim i As Integer
@@ -38,14 +36,14 @@ Public Class Libraries
             Next
             [Lib].Close()
         Catch Ex As Exception
-            UnableCreate = True
+            UnableAdd = True
             RaiseMyEvent(Messkeys.Application, ConnectionTypes.Status, SI(Messkeys.Application, 74), Ex.Message, 0, "", "", "", "", 0, 0)
         Finally
             ' With an empty folder collection this still reports success, with an empty folder
             ' name.
-            If UnableCreate = False Then RaiseMyEvent(Messkeys.Application, ConnectionTypes.System, SI(Messkeys.Folder, 104), TmpString, 0, "", "", "", "", 0, 0)
+            If UnableAdd = False Then RaiseMyEvent(Messkeys.Application, ConnectionTypes.System, SI(Messkeys.Folder, 104), TmpString, 0, "", "", "", "", 0, 0)
         End Try
-        Return UnableCreate = False
+        Return UnableAdd = False
     End Function
     Public Function DeleteFolderFromLibrary(vLibraryPath As String) As Boolean
         Dim UnableDelete As Boolean
@@ -91,9 +89,7 @@ Public Class Libraries
     Public Shared Function IsLibraryPath(vPath As String) As Boolean
         ' A failure such as a Nothing path leaves the result False.
         On Error Resume Next
-        Dim LibPath As String
-        LibPath = KnownFolders.Libraries.Path
-        If vPath.StartsWith(LibPath) = True Then IsLibraryPath = True
+        If vPath.StartsWith(KnownFolders.Libraries.Path) = True Then IsLibraryPath = True
     End Function
     Public Shared Function GetLibraryPath() As String
         On Error Resume Next
