@@ -406,7 +406,7 @@ Public Class SystemProcs
 
                         Dim requestedColourDepth As Integer = 32
                         ' ORIGSIZE | NOBORDER | QUALITY = &H40 | &H100 | &H200 = &H340.
-                        Dim flags As EIEIFLAG = CType(EIEIFLAG.IEIFLAG_ORIGSIZE Or EIEIFLAG.IEIFLAG_NOBORDER Or EIEIFLAG.IEIFLAG_QUALITY, EIEIFLAG)
+                        Dim flags As EIEIFLAG = EIEIFLAG.IEIFLAG_ORIGSIZE Or EIEIFLAG.IEIFLAG_NOBORDER Or EIEIFLAG.IEIFLAG_QUALITY
 
                         Dim flagsInt As Int32 = CType(flags, Int32)
 
@@ -1004,7 +1004,7 @@ Public Class SystemProcs
             'we just want one instance of our system image lists
             If Initialized Then Exit Sub
             'get the system image list
-            Dim uFlags As Int32 = CType(SystemCommons.SHGFI.USEFILEATTRIBUTES Or SystemCommons.SHGFI.SYSICONINDEX Or SystemCommons.SHGFI.SMALLICON, SystemCommons.SHGFI)
+            Dim uFlags As Int32 = SystemCommons.SHGFI.USEFILEATTRIBUTES Or SystemCommons.SHGFI.SYSICONINDEX Or SystemCommons.SHGFI.SMALLICON
             Dim fi As New SystemCommons.SHFILEINFO
 
             smImgList = SystemCommons.SHGetFileInfo(".txt", _
@@ -1012,7 +1012,7 @@ Public Class SystemProcs
             fi, SystemCommons.cbFileInfo, uFlags)
 
 
-            uFlags = CType(SystemCommons.SHGFI.USEFILEATTRIBUTES Or SystemCommons.SHGFI.SYSICONINDEX Or SystemCommons.SHGFI.LARGEICON, SystemCommons.SHGFI)
+            uFlags = SystemCommons.SHGFI.USEFILEATTRIBUTES Or SystemCommons.SHGFI.SYSICONINDEX Or SystemCommons.SHGFI.LARGEICON
             lgImgList = SystemCommons.SHGetFileInfo(".txt", _
             SystemCommons.FILE_ATTRIBUTE_NORMAL, _
             fi, SystemCommons.cbFileInfo, uFlags)
@@ -1034,17 +1034,17 @@ Public Class SystemProcs
             Dim res As New System.IntPtr
 
             If smallIcon Then
-                flags = CType(SystemCommons.SHGFI.USEFILEATTRIBUTES Or _
+                flags = SystemCommons.SHGFI.USEFILEATTRIBUTES Or _
                 SystemCommons.SHGFI.SYSICONINDEX Or _
-                SystemCommons.SHGFI.SMALLICON, SystemCommons.SHGFI)
+                SystemCommons.SHGFI.SMALLICON
 
                 res = SystemCommons.SHGetFileInfo( _
                 FileName, 0, _
                 fi, cbFileInfo, flags)
             Else
-                flags = CType(SystemCommons.SHGFI.USEFILEATTRIBUTES Or _
+                flags = SystemCommons.SHGFI.USEFILEATTRIBUTES Or _
                 SystemCommons.SHGFI.SYSICONINDEX Or _
-                SystemCommons.SHGFI.LARGEICON, SystemCommons.SHGFI)
+                SystemCommons.SHGFI.LARGEICON
 
                 res = SystemCommons.SHGetFileInfo( _
                 FileName, 0, _
@@ -1075,8 +1075,8 @@ Public Class SystemProcs
             Dim res As System.IntPtr
 
             If smallIcon Then
-                flags = CType(SystemCommons.SHGFI.SYSICONINDEX Or _
-                SystemCommons.SHGFI.SMALLICON, SystemCommons.SHGFI)
+                flags = SystemCommons.SHGFI.SYSICONINDEX Or _
+                SystemCommons.SHGFI.SMALLICON
 
                 res = SystemCommons.SHGetFileInfo( _
                 FileName, 0, _
@@ -1084,8 +1084,8 @@ Public Class SystemProcs
             Else
 
 
-                flags = CType(SystemCommons.SHGFI.SYSICONINDEX Or _
-                SystemCommons.SHGFI.LARGEICON, SystemCommons.SHGFI)
+                flags = SystemCommons.SHGFI.SYSICONINDEX Or _
+                SystemCommons.SHGFI.LARGEICON
 
                 res = SystemCommons.SHGetFileInfo( _
                 FileName, 0, _
@@ -1136,11 +1136,11 @@ Public Class SystemProcs
             If SmallIcon Then
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, _
                 System.Runtime.InteropServices.Marshal.SizeOf(SHFI), _
-               CType(SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON, SystemCommons.SHGFI))
+               SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON)
             Else
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, _
                 System.Runtime.InteropServices.Marshal.SizeOf(SHFI), _
-                CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON, SystemCommons.SHGFI))
+                SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON)
 
             End If
             ' FromHicon makes its own bitmap, so the icon handle can be destroyed right after.
@@ -1155,12 +1155,12 @@ ByVal FileName As String, ByVal SmallIcon As Boolean) As Icon
             Dim SHFI_Size As Integer = System.Runtime.InteropServices.Marshal.SizeOf(SHFI)
             If SmallIcon Then
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
-CType(SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON, SystemCommons.SHGFI))
+SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON)
                 Dim ico As New Icon(Icon.FromHandle(SHFI.hIcon), 16, 16)
                 GetDefaultIconFromFileDisk = ico
             Else
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
-CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON, SystemCommons.SHGFI))
+SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON)
                 Dim ico As New Icon(Icon.FromHandle(SHFI.hIcon), 32, 32)
                 GetDefaultIconFromFileDisk = ico
             End If
@@ -1175,12 +1175,12 @@ CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON, SystemCommons.S
             Dim SHFI_Size As Integer = System.Runtime.InteropServices.Marshal.SizeOf(SHFI)
             If SmallIcon Then
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, _
-CType(System.Runtime.InteropServices.Marshal.SizeOf(SHFI), Int32), _
-CType(SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES, SystemCommons.SHGFI))
+System.Runtime.InteropServices.Marshal.SizeOf(SHFI), _
+SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES)
             Else
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, _
-CType(System.Runtime.InteropServices.Marshal.SizeOf(SHFI), Int32), _
-CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES, SystemCommons.SHGFI))
+System.Runtime.InteropServices.Marshal.SizeOf(SHFI), _
+SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES)
             End If
             ' FromHicon makes its own bitmap, so the icon handle can be destroyed right after.
             Dim bmp As Bitmap = Bitmap.FromHicon(SHFI.hIcon)
@@ -1195,10 +1195,10 @@ CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons
             Dim SHFI_Size As Integer = System.Runtime.InteropServices.Marshal.SizeOf(SHFI)
             If SmallIcon Then
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
-CType(SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES, SystemCommons.SHGFI))
+SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES)
             Else
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
-CType(SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES, SystemCommons.SHGFI))
+SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES)
             End If
             ' Clone copies the icon, so the handle can be destroyed right after.
             Dim IC As Icon = CType(Icon.FromHandle(SHFI.hIcon).Clone, Icon)
