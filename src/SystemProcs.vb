@@ -42,7 +42,7 @@ Public Class SystemProcs
                     shfi = Marshal.AllocCoTaskMem(IntPtr.Size + 688)
                     Dim uFlags As Integer
                     ' PIDL and DISPLAYNAME
-                    uFlags = &H208
+                    uFlags = SystemCommons.SHGFI.PIDL Or SystemCommons.SHGFI.DISPLAYNAME
                     ' now get the pointer back from the call 
 
 
@@ -1236,7 +1236,7 @@ SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI
         ByVal forStateImages As Boolean)
             On Error Resume Next
             Initializer()
-            Dim viewIL As Integer = 0
+            Dim viewIL As Integer = TVSIL_NORMAL
             If forStateImages Then
                 viewIL = TVSIL_STATE
             End If
