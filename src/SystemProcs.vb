@@ -92,13 +92,13 @@ Public Class SystemProcs
             End Get
             Set(ByVal Value As KomputerSystem)
                 vOS = Value
-                Dim major1 As Integer = Environment.OSVersion.Version.Major
-                Dim minor1 As Integer = Environment.OSVersion.Version.Minor
-                If major1 <= 5 Then
+                Dim major As Integer = Environment.OSVersion.Version.Major
+                Dim minor As Integer = Environment.OSVersion.Version.Minor
+                If major <= 5 Then
                     vOS = KomputerSystem.WinXP
                 End If
-                If major1 >= 6 Then
-                    If minor1 = 0 Then
+                If major >= 6 Then
+                    If minor = 0 Then
                         vOS = KomputerSystem.Vista
                     Else
                         vOS = KomputerSystem.Win7
@@ -814,12 +814,12 @@ Public Class SystemProcs
 
                     ' If no PIDL could be bound, parentFolder is still Nothing here. The call
                     ' below then throws, and the method returns ContextMenuError.
-                    Dim hr As SystemCommons.IUnknown = Nothing
+                    Dim menuObject As SystemCommons.IUnknown = Nothing
 
 
                     'now get the IContextMenu2 instance
 
-                    parentFolder.GetUIObjectOf(IntPtr.Zero, parents.Length, parents, iid, rgfReserved, hr)
+                    parentFolder.GetUIObjectOf(IntPtr.Zero, parents.Length, parents, iid, rgfReserved, menuObject)
 
                     ' The IContextMenu2 from the previous popup is kept until now, because
                     ' WndProc forwards owner-draw messages to it while its menu is shown.
@@ -828,7 +828,7 @@ Public Class SystemProcs
                         Me.contextMenu2 = Nothing
                     End If
 
-                    Me.contextMenu2 = TryCast(hr, Win32.IContextMenu2)
+                    Me.contextMenu2 = TryCast(menuObject, Win32.IContextMenu2)
 
                     If Not Me.contextMenu2 Is Nothing Then
 
@@ -1261,7 +1261,7 @@ SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI
             On Error Resume Next
 
             If MyComputer.OS = MyComputer.KomputerSystem.WinXP Or she.IsArchiveFile Then
-                Dim ThumbPath As String
+                Dim ThumbExtension As String
                 ' Archive entries and UNC paths skip the shell lookup. Disks get the network
                 ' image, folders the folder image, and archive files an icon chosen by
                 ' extension alone, since they are not on disk.
@@ -1313,14 +1313,14 @@ SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI
                 ' Dispose.
                 Dim Bm As New Bitmap(thumb.ThumbNail)
 
-                ThumbPath = LCase(System.IO.Path.GetExtension(she.Path))
+                ThumbExtension = LCase(System.IO.Path.GetExtension(she.Path))
                 If Not rez.FromSgfi And she.IsFolder Then
                     Bm.MakeTransparent()
                 Else
                     ' InStr finds the extension anywhere in the list, for example ".png" at
                     ' position 5. An empty extension returns 1, so files without an extension
                     ' are made transparent too.
-                    If InStr(".gif.png.lnk", ThumbPath, CompareMethod.Text) > 0 Then
+                    If InStr(".gif.png.lnk", ThumbExtension, CompareMethod.Text) > 0 Then
                         Bm.MakeTransparent()
 
                     End If
