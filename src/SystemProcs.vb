@@ -1156,13 +1156,11 @@ ByVal FileName As String, ByVal SmallIcon As Boolean) As Icon
             If SmallIcon Then
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
 SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON)
-                Dim ico As New Icon(Icon.FromHandle(SHFI.hIcon), 16, 16)
-                GetDefaultIconFromFileDisk = ico
+                GetDefaultIconFromFileDisk = New Icon(Icon.FromHandle(SHFI.hIcon), 16, 16)
             Else
                 SystemCommons.SHGetFileInfo(FileName, 0, SHFI, SHFI_Size, _
 SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON)
-                Dim ico As New Icon(Icon.FromHandle(SHFI.hIcon), 32, 32)
-                GetDefaultIconFromFileDisk = ico
+                GetDefaultIconFromFileDisk = New Icon(Icon.FromHandle(SHFI.hIcon), 32, 32)
             End If
             SystemCommons.DestroyIcon(SHFI.hIcon)
 
@@ -1201,8 +1199,7 @@ SystemCommons.SHGFI.SMALLICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI
 SystemCommons.SHGFI.LARGEICON Or SystemCommons.SHGFI.ICON Or SystemCommons.SHGFI.USEFILEATTRIBUTES)
             End If
             ' Clone copies the icon, so the handle can be destroyed right after.
-            Dim IC As Icon = CType(Icon.FromHandle(SHFI.hIcon).Clone, Icon)
-            GetDefaultIconFromFileAttr = IC
+            GetDefaultIconFromFileAttr = CType(Icon.FromHandle(SHFI.hIcon).Clone, Icon)
             SystemCommons.DestroyIcon(SHFI.hIcon)
 
         End Function
