@@ -6,7 +6,7 @@ Imports PRIBENIXCommon.SystemCommons
 Imports OSKind = GaltaRel.SystemProcs.MyComputer.KomputerSystem
 
 ''' <summary>
-''' Jobs of Folders.vb, Libraries.vb and SystemProcs.vb. Libraries made here live under HOME and
+''' Tests of Folders.vb, Libraries.vb and SystemProcs.vb. Libraries made here live under HOME and
 ''' are deleted in Dispose; the OS kind and the special folders table are restored there.
 ''' </summary>
 Public Class FolderTests
@@ -14,11 +14,11 @@ Public Class FolderTests
     Private ReadOnly Seen As New List(Of String)
     Private ReadOnly Tf As New TempFolder
     Private ReadOnly L As New Libraries
-    Private ReadOnly LibName As String = "i12-" & Guid.NewGuid.ToString("N")
+    Private ReadOnly LibName As String = "FolderTests-" & Guid.NewGuid.ToString("N")
     Private ReadOnly LibFile As String = Path.Combine(Libraries.GetLibraryPath, LibName & ".library-ms")
     Private ReadOnly WasOS As OSKind = SystemProcs.MyComputer.OS
 
-    ''' <summary>Sets the OS kind the jobs branch on, through MyComputer's own field.</summary>
+    ''' <summary>Sets the OS kind the routines branch on, through MyComputer's own field.</summary>
     Private Class Pin
         Inherits SystemProcs.MyComputer
         Shared Sub OS(ByVal Kind As OSKind)
@@ -36,7 +36,7 @@ Public Class FolderTests
         RemoveHandler Helper.Connection, AddressOf OnConnection
         Pin.OS(WasOS)
         Folders.ShellFolders.SpecFoldersTable.Rows.Clear()
-        For Each F As String In Directory.GetFiles(Libraries.GetLibraryPath, "i12-*")
+        For Each F As String In Directory.GetFiles(Libraries.GetLibraryPath, "FolderTests-*")
             File.Delete(F)
         Next
         Tf.Dispose()
@@ -59,7 +59,7 @@ Public Class FolderTests
         Return ShellLibrary.Load(LibName, True).Contains(Folder)
     End Function
 
-    ' ---- One test a job ----
+    ' ---- The routines at work ----
 
     <Fact>
     Public Sub CreateNewFolderIncrementsTheName()
@@ -161,7 +161,7 @@ Public Class FolderTests
         Assert.Equal(New Size(32, 32), Thumb(Tf.File("gone.png"), 0).Size)
     End Sub
 
-    ' ---- Rules the jobs rest on ----
+    ' ---- Rules the routines rest on ----
 
     <Theory>
     <InlineData("a/b.txt", "a", Nothing)>
