@@ -31,7 +31,7 @@ Public Class FileTests
         Return B
     End Function
 
-    ' ---- One test a job ----
+    ' ---- The routines at work ----
 
     <Fact>
     Public Sub SplitThenJoinGivesTheFileBack()
@@ -229,7 +229,7 @@ Public Class FileTests
         End Try
     End Sub
 
-    ' ---- Rules the jobs rest on ----
+    ' ---- Rules the routines rest on ----
 
     <Theory>
     <InlineData(4096, 1024, "1024 1024 1024 1024")>
