@@ -77,6 +77,16 @@ Public Class CryptographyTests
         Assert.Equal(Plain, Text.Encoding.UTF8.GetString(FileByte))
     End Sub
 
+    ' The text FileToText gives: ReadHeader's text form finds its header, TextDecrypting to an array gives the file back.
+    <Fact>
+    Public Sub FileEncryptingToTextReadsBackAsText()
+        Dim R = Crypto.FileEncrypting(Src, Pass, False, FileProcessingMethod.FileToText, "", Hdr(AlgorithmEnums.DES, 64), True)
+        Dim H As HeaderInfo = ReadHeader(True, R.ReturnString, Security.Cryptography.CryptoStreamMode.Read, False, False)
+        Assert.Equal({AlgorithmEnums.DES, 64S}, {CType(H.Alg, Object), H.KeySize})
+        Assert.True(Crypto.TextDecrypting(R.ReturnString, Pass, FileProcessingMethod.DataToArray))
+        Assert.Equal(File.ReadAllBytes(Src), FileByte)
+    End Sub
+
     ' One encrypted file decrypted to a file, an array and text.
     <Fact>
     Public Sub FileDecryptingToFileArrayAndText()
@@ -138,19 +148,14 @@ Public Class CryptographyTests
         Assert.Equal(Data, FileByte)
     End Sub
 
-    ' The header read from the encrypted file, its bytes and its text.
+    ' The header read from the encrypted file and its bytes (from its text in FileEncryptingToTextReadsBackAsText).
     <Theory>
     <InlineData("file")>
     <InlineData("array")>
-    <InlineData("text")>
-    Public Sub ReadHeaderFromFileArrayOrText(ByVal Source As String)
+    Public Sub ReadHeaderFromFileOrArray(ByVal Source As String)
         Dim Enc As String = Encrypt(Hdr(AlgorithmEnums.DES, 64))
         Dim Mode = Security.Cryptography.CryptoStreamMode.Read, H As HeaderInfo
-        Select Case Source
-            Case "file" : H = ReadHeader(Enc, Mode, False, False)
-            Case "array" : H = ReadHeader(File.ReadAllBytes(Enc), Mode, False, False)
-            Case Else : H = ReadHeader(True, File.ReadAllText(Enc), Mode, False, False)
-        End Select
+        If Source = "file" Then H = ReadHeader(Enc, Mode, False, False) Else H = ReadHeader(File.ReadAllBytes(Enc), Mode, False, False)
         Assert.True(H.Existing And H.Proceed)
         Assert.Equal({AlgorithmEnums.DES, HASHEnums.SHA1, 64S}, {CType(H.Alg, Object), H.Hashe, H.KeySize})
     End Sub

@@ -185,7 +185,8 @@ Namespace Cryptography
         ''' <remarks></remarks>
         Public Shared Function ReadHeader(ByVal UseText As Boolean, ByVal TextString As String, ByVal Tryb As CryptoStreamMode, ByVal GiveMessage As Boolean, ByVal GiveInfo As Boolean) As HeaderInfo
             On Error Resume Next
-            Dim TextBytes() As Byte = Encoding.UTF8.GetBytes(TextString)
+            ' An encrypted text is read as FileEncrypting's FileToText writes it, in Base64; a text to encrypt by its UTF-8 bytes.
+            Dim TextBytes() As Byte = If(Tryb = CryptoStreamMode.Read, System.Convert.FromBase64String(TextString), Encoding.UTF8.GetBytes(TextString))
             Dim HeaderBytes(500) As Byte
             If TextBytes.Length <= 500 Then
                 ReDim HeaderBytes(TextBytes.Length)

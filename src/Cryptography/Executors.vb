@@ -368,7 +368,7 @@ Friend Class Executors
 
     Friend Function CryptographyArrayToArray(ByVal TextToProcess As String, ByRef TargetArray As Byte(), ByVal Pass As String, ByVal Tryb As CryptoStreamMode, ByVal DoCheckHeader As Boolean, ByRef vHeader As HeaderInfo, Optional ByVal RedirectPath As String = "") As Boolean
         On Error Resume Next
-        Dim InByte As Byte() = System.Text.Encoding.UTF8.GetBytes(TextToProcess)
+        Dim InByte As Byte() = If(Tryb = CryptoStreamMode.Read, System.Convert.FromBase64String(TextToProcess), System.Text.Encoding.UTF8.GetBytes(TextToProcess))
         Return CryptographyArrayToArray(InByte, Pass, Tryb, DoCheckHeader, vHeader, RedirectPath)
     End Function
 
@@ -831,7 +831,7 @@ Friend Class Executors
 
         On Error Resume Next
 
-        Dim NewTeksToDncrypt As Byte() = System.Text.Encoding.UTF8.GetBytes(TeksToDncrypt)
+        Dim NewTeksToDncrypt As Byte() = System.Convert.FromBase64String(TeksToDncrypt)
         Return DecryptArrayToFile(NewTeksToDncrypt, FileToWrite, Pass, DoCheckHeader, vHeader, RedirectPath)
 
 
